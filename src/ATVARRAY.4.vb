@@ -5,7 +5,7 @@ Imports System.ComponentModel
 Imports Microsoft.Win32
 
 Partial Public Class ATVArray
-    Inherits ATVINTERFACESLib.ATVPersistence
+    Implements ATVINTERFACESLib.ATVPersistence
 
     'BEXTeamB - ATV 8L : Output Array Size can not be defined during ATV construction Start
     'XI 6630 can get property quality for ATVArray during PROC execute when array contains items exceeding its default/initial size.
@@ -72,7 +72,7 @@ Partial Public Class ATVArray
     ''' <summary>
     ''' Index is 1-based and taken as an absolute position, with no set or stream offset.
     ''' </summary>
-    Public Overridable Function GetField(ByVal Index As Integer) As Object
+    Public Overridable Function GetField(ByVal Index As Integer) As Object Implements ATVInterfacesVB.IATVArray.GetField
         GetField = mInputs(Index - 1)
     End Function
     Public Sub SetStatus(ByVal New_V As Short)
@@ -83,7 +83,7 @@ Partial Public Class ATVArray
     ''' Reset_Renamed True rebuilds every array. False keeps existing elements and fills only the
     ''' new tail.
     ''' </summary>
-    Public Overridable Sub SetSize(ByVal Size As Short, Optional ByVal Dat As Object = "", Optional ByVal Reset_Renamed As Boolean = True)
+    Public Overridable Sub SetSize(ByVal Size As Short, Optional ByVal Dat As Object = "", Optional ByVal Reset_Renamed As Boolean = True) Implements ATVInterfacesVB.IATVArray.SetSize
         'Purpose to set the array size to the requested Value by the Control
         Dim i As Short
         ' Size 0 still keeps one slot in each array, with a cleared source and an enabled,
@@ -294,7 +294,7 @@ Partial Public Class ATVArray
             mSize = Size
         End If
     End Sub
-    Public Function GetSize() As Short
+    Public Function GetSize() As Short Implements ATVInterfacesVB.IATVArray.GetSize
         GetSize = mSize
     End Function
 
@@ -343,7 +343,7 @@ Partial Public Class ATVArray
     ''' Writes the raw input, updates its data source, refreshes the bound cells and stores the SI
     ''' copy. Index is relative to the current set and stream.
     ''' </summary>
-    Public Sub SetField(ByVal Dat As String, Optional ByVal Index As Short = 1)
+    Public Sub SetField(ByVal Dat As String, Optional ByVal Index As Short = 1) Implements ATVInterfacesVB.IATVArray.SetField
         Dim blAddedNewStreams As Boolean
 
         ' Index resolution and any growth of the arrays happen under the lock; the source, cell
@@ -503,7 +503,7 @@ Partial Public Class ATVArray
     ''' Adds one value. An Index from 1 to mSize-1 inserts it before that position; any other Index
     ''' appends it.
     ''' </summary>
-    Public Sub Insert(ByVal Dat As Object, Optional ByVal Index As Short = 0)
+    Public Sub Insert(ByVal Dat As Object, Optional ByVal Index As Short = 0) Implements ATVInterfacesVB.IATVArray.Insert
         Dim j As Short
         ' The first value goes into slot 0. This path does not mark the host dirty.
         If mSize = 0 Then

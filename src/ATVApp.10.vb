@@ -6,7 +6,7 @@ Imports System.ComponentModel
 Imports System.Windows.Forms
 
 Partial Public Class ATVApp
-    Inherits ATVINTERFACESLib.ATVPersistence
+    Implements ATVINTERFACESLib.ATVPersistence
     Implements ATVInterfacesVB.IATVApp
     Implements INotifyPropertyChanged
 
@@ -15,7 +15,7 @@ Partial Public Class ATVApp
 
 #End Region
 
-    Public Function GetPrintableNodes() As clsPrintNodes Implements ATVInterfacesVB.IATVApp.GetPrintableNodes
+    Public Function GetPrintableNodes() As IclsPrintNodes Implements ATVInterfacesVB.IATVApp.GetPrintableNodes
         LoadMDIForm()
 
         If mBrowsers Is Nothing Then
@@ -333,7 +333,7 @@ Partial Public Class ATVApp
     ''' is able to update itself with the latest values.
     ''' </summary>
     ''' <param name="Arrays">The arraay instance</param>
-    Public Sub UpdateControlsInArrays(ByVal Arrays As ATVInterfacesVB.IATVArrays)
+    Public Sub UpdateControlsInArrays(ByVal Arrays As ATVInterfacesVB.IATVArrays) Implements IATVApp.UpdateControlsInArrays
         Dim Key As String
         ' A view model bound to several arrays is refreshed once per key, not once per array.
         Dim GridAndControls As New HashSet(Of String)
@@ -387,7 +387,7 @@ Partial Public Class ATVApp
     ''' a SetData call is made.
     ''' </summary>
     ''' <param name="Scalars">The scalar instance</param>
-    Public Sub UpdateControlsInScalars(ByVal Scalars As ATVInterfacesVB.IATVScalars)
+    Public Sub UpdateControlsInScalars(ByVal Scalars As ATVInterfacesVB.IATVScalars) Implements IATVApp.UpdateControlsInScalars
         Dim item As ATVScalar
         Dim control As CControls
 

@@ -1,10 +1,10 @@
 Imports ATVCalculationEngineLib
 Imports ATVPropertySystem1Lib
-Imports AspenTech.EDR.Resources
+Imports BelneLia.EDR.Resources
 Imports DatabaseManager
 
 Partial Public Class ATVApp
-    Inherits ATVINTERFACESLib.ATVPersistence
+    Implements ATVINTERFACESLib.ATVPersistence
     Implements ATVInterfacesVB.IATVApp
     Implements System.ComponentModel.INotifyPropertyChanged
 

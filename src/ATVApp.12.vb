@@ -11,7 +11,7 @@ Imports ATVInterfacesVB
 Imports System.Threading
 
 Partial Public Class ATVApp
-    Inherits ATVINTERFACESLib.ATVPersistence
+    Implements ATVINTERFACESLib.ATVPersistence
     Implements IATVApp
     Implements INotifyPropertyChanged
 

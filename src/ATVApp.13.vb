@@ -8,7 +8,7 @@ Imports ATVImperial
 Imports System.Windows.Forms
 
 Partial Public Class ATVApp
-    Inherits ATVINTERFACESLib.ATVPersistence
+    Implements ATVINTERFACESLib.ATVPersistence
     Implements IATVApp, INotifyPropertyChanged
 
 

@@ -8,10 +8,10 @@ Imports ATVCoilWoundProps
 Imports ATVPropertiesHelper
 Imports DatabaseManager
 Imports Aspenv8
-Imports AspenTech.EDR.Resources
+Imports BelneLia.EDR.Resources
 
 Partial Public Class ATVApp
-    Inherits ATVPersistence
+    Implements ATVPersistence
     Implements IATVApp
     Implements ComponentModel.INotifyPropertyChanged
 

@@ -9,7 +9,7 @@ Imports System.Runtime.CompilerServices
 Imports System.Text.RegularExpressions
 
 Partial Public Class ATVApp
-    Inherits ATVINTERFACESLib.ATVPersistence
+    Implements ATVINTERFACESLib.ATVPersistence
     Implements IATVApp
     Implements INotifyPropertyChanged
 
@@ -404,7 +404,7 @@ Partial Public Class ATVApp
         textCell = cell.Text
         ' Only cells whose text is recognised as a variable are linked. Other cells keep their
         ' comment.
-        If (IsBJACVar(textCell, eVartype)) Then
+        If (IsJALDEVIKVar(textCell, eVartype)) Then
 
             ' This flag stays False while the comment is rewritten and the cell is added. It is
             ' set back to True only after AddCell returns.

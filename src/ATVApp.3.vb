@@ -4,7 +4,7 @@ Imports ATVInterfacesVB
 Imports System.ComponentModel
 
 Partial Public Class ATVApp
-    Inherits ATVINTERFACESLib.ATVPersistence
+    Implements ATVINTERFACESLib.ATVPersistence
     Implements IATVApp
     Implements INotifyPropertyChanged
 
@@ -94,7 +94,7 @@ Partial Public Class ATVApp
         ' A comment that is not a unit list names a single variable. It is connected at slot 0
         ' with no composite comment.
         If (Not UnitCommentReg.IsMatch(compositeUnitComment)) Then
-            If (IsBJACVar(compositeUnitComment, varType)) Then
+            If (IsJALDEVIKVar(compositeUnitComment, varType)) Then
                 Connect(cell, varType, scalar, 0, "")
             End If
         Else
@@ -112,7 +112,7 @@ Partial Public Class ATVApp
             CheckUnitConsistenceForCell(compositeUnitComment, cellValue)
             For i As Integer = 0 To lstComment.Count - 1
                 strExcelID = lstComment(i)
-                If (IsBJACVar(strExcelID, varType)) Then
+                If (IsJALDEVIKVar(strExcelID, varType)) Then
                     Connect(cell, varType, scalar, i + 1, compositeUnitComment)
                 End If
             Next
@@ -134,7 +134,7 @@ Partial Public Class ATVApp
             Exit Sub
         End If
         If (Not UnitCommentReg.IsMatch(compositeUnitComment)) Then
-            If (IsBJACVar(compositeUnitComment, varType)) Then
+            If (IsJALDEVIKVar(compositeUnitComment, varType)) Then
                 ConnectGear(sheetID, cell, varType, 0, "")
                 ' Chars is zero-based, so this tests the 17th character. Only a comment with "U"
                 ' there gets a unit list after the single connection.
@@ -163,7 +163,7 @@ Partial Public Class ATVApp
             CheckUnitConsistenceForCell(compositeUnitComment, cellValue)
             For i As Integer = 0 To lstComment.Count - 1
                 strExcelID = lstComment(i)
-                If (IsBJACVar(strExcelID, varType)) Then
+                If (IsJALDEVIKVar(strExcelID, varType)) Then
                     ConnectGear(sheetID, cell, varType, i + 1, compositeUnitComment)
                 End If
             Next
@@ -188,7 +188,7 @@ Partial Public Class ATVApp
             Exit Sub
         End If
         If (Not UnitCommentReg.IsMatch(compositeUnitComment)) Then
-            If (IsBJACVar(compositeUnitComment, varType)) Then
+            If (IsJALDEVIKVar(compositeUnitComment, varType)) Then
                 ConnectGearEx(sheetID, cell, varType, 0, "", showValue)
                 If (compositeUnitComment.Chars(16) <> "U") Then
                     Exit Sub
@@ -209,7 +209,7 @@ Partial Public Class ATVApp
 
             For i As Integer = 0 To lstComment.Count - 1
                 strExcelID = lstComment(i)
-                If (IsBJACVar(strExcelID, varType)) Then
+                If (IsJALDEVIKVar(strExcelID, varType)) Then
                     ConnectGearEx(sheetID, cell, varType, i + 1, compositeUnitComment, showValue)
                 End If
             Next
@@ -267,7 +267,7 @@ nextCell:
         If (String.IsNullOrEmpty(s)) Then GoTo exitGetCellLabelArrayList
 
         labelVT = Nothing
-        If (IsBJACVar(s, labelVT)) Then
+        If (IsJALDEVIKVar(s, labelVT)) Then
             labelArray.Add(labelVT.Name)
             i = i + 1I
             GoTo nextCell
@@ -318,7 +318,7 @@ nextCell:
         If (String.IsNullOrEmpty(s)) Then GoTo exitGetCellLabelArrayList
 
         labelVT = Nothing
-        If (IsBJACVar(s, labelVT)) Then
+        If (IsJALDEVIKVar(s, labelVT)) Then
             labelArray.Add(labelVT.Name)
             i = i + 1I
             GoTo nextCell

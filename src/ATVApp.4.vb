@@ -10,7 +10,6 @@ Partial Public Class ATVApp
     Implements ATVINTERFACESLib.ATVPersistence, ATVInterfacesVB.IATVApp, System.ComponentModel.INotifyPropertyChanged
 
 
-    Public Event ExcelSheetChanged As ATVInterfacesVB.IATVApp.ExcelSheetChangedEventHandler Implements ATVInterfacesVB.IATVApp.ExcelSheetChanged
 
 
     ''' <summary>

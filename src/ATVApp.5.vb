@@ -9,9 +9,9 @@ Imports ATVINTERFACESLib
 Imports ATVInterfacesVB
 
 Partial Public Class ATVApp
-    Inherits ATVINTERFACESLib.ATVPersistence
+    Implements ATVINTERFACESLib.ATVPersistence
     Implements ATVInterfacesVB.IATVApp
-    Implements ComponentModel.INotifyPropertyChanged
+    Implements System.ComponentModel.INotifyPropertyChanged
 
     'regular expression that matches comment elements
     'regular expression that matches unit comments
@@ -29,7 +29,7 @@ Partial Public Class ATVApp
         If nResult Is Nothing OrElse nResult.Count = 1 Then
             Return Nothing
         End If
-        For Each str In nResult
+        For Each str As String In nResult
             If Not str.StartsWith("JALDEVIKVariable.") OrElse str.Length < 17 OrElse str(16) <> "U" Then
                 Return Nothing
             End If

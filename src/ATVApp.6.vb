@@ -15,7 +15,7 @@ Imports ATVRecapProfile
 Imports ATVBEXStructure
 
 Partial Public Class ATVApp
-    Inherits ATVINTERFACESLib.ATVPersistence
+    Implements ATVINTERFACESLib.ATVPersistence
     Implements IATVApp
     Implements INotifyPropertyChanged
 

@@ -12,7 +12,7 @@ Imports ATVInterfacesVB
 Imports ATVService2VB.ATV.ExcelUtilities
 
 Partial Public Class ATVApp
-    Inherits ATVINTERFACESLib.ATVPersistence
+    Implements ATVINTERFACESLib.ATVPersistence
     Implements IATVApp
     Implements INotifyPropertyChanged
 

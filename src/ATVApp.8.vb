@@ -10,7 +10,7 @@ Imports ATVINTERFACESLib
 Imports ATVInterfacesVB
 
 Partial Public Class ATVApp
-    Inherits ATVPersistence
+    Implements ATVPersistence
     Implements IATVApp
     Implements INotifyPropertyChanged
 

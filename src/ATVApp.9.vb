@@ -3,9 +3,9 @@ Imports System.Reflection
 Imports System.Runtime.CompilerServices
 Imports System.Runtime.InteropServices
 Imports System.Windows
-Imports AspenTech.EDR
-Imports AspenTech.EDR.Resources
-Imports AspenTech.HtmlHelp
+Imports BelneLia.EDR
+Imports BelneLia.EDR.Resources
+Imports BelneLia.HtmlHelp
 Imports VB = Microsoft.VisualBasic
 Imports AtVmessage
 Imports ATVInterfacesVB
@@ -14,12 +14,11 @@ Imports DataModelManagement
 
 
 Partial Public Class ATVApp
-    Inherits ATVINTERFACESLib.ATVPersistence
+    Implements ATVINTERFACESLib.ATVPersistence
 
 #Region "Class Members"
 
 
-    Friend Event RunFinished As ATVInterfacesVB.IATVApp.RunFinishedEventHandler Implements ATVInterfacesVB.IATVApp.RunFinished
 
 #End Region
 
@@ -150,7 +149,7 @@ Partial Public Class ATVApp
             For Each kvp As KeyValuePair(Of String, ATVInterfacesVB.IATVObjectVB) In Objects.ObjectDictionary
                 If kvp.Key.Contains("COMThermoInfo") Then
                     Try
-                        CType(kvp.Value.Value, AspenTech.EDR.ATVThermoInfo.ATVInfoContainer).CleanUp()
+                        CType(kvp.Value.Value, BelneLia.EDR.ATVThermoInfo.ATVInfoContainer).CleanUp()
                     Catch ex As Exception
                         'ignore errors
                     End Try

@@ -18,9 +18,9 @@ Imports ATVUnitConversion
 Imports ATVVBCommon
 Imports CASEUTILITYLib
 Imports BJDFile_NET
-Imports AspenTech.EDR.Components.Configuration
+Imports BelneLia.EDR.Components.Configuration
 
-Imports AspenTech.EDR.Resources
+Imports BelneLia.EDR.Resources
 
 Imports UnitConversion
 
@@ -29,7 +29,7 @@ Imports UnitConversion
  ClassInterface(ClassInterfaceType.None),
  ComDefaultInterface(GetType(ATVInterfacesVB.IATVApp))>
 Partial Public Class ATVApp
-    Inherits ATVINTERFACESLib.ATVPersistence
+    Implements ATVINTERFACESLib.ATVPersistence
 
     Implements ATVInterfacesVB.IATVApp
     Implements INotifyPropertyChanged
@@ -485,7 +485,7 @@ Partial Public Class ATVApp
         End Set
     End Property
 
-    Public Property IsMatch() As Boolean
+    Public Property IsMatch() As Boolean Implements IATVApp.IsMatch
         Get
             Return mIsMatch
         End Get
@@ -505,7 +505,7 @@ Partial Public Class ATVApp
         End Set
     End Property
 
-    Public Property ATVService() As Object
+    Public Property ATVService() As Object Implements IATVApp.ATVService
         Get
             Return mService
         End Get

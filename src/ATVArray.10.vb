@@ -13,7 +13,7 @@ Imports System.Linq
 Imports System.Xml
 
 Partial Public Class ATVArray
-    Inherits ATVPersistence
+    Implements ATVPersistence
     Implements ATVInterfacesVB.IATVArray
 
 

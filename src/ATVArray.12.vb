@@ -8,7 +8,7 @@ Imports AtvVCRuntimes.VCEdit
 
 
 Partial Public Class ATVArray
-    Inherits ATVINTERFACESLib.ATVPersistence
+    Implements ATVINTERFACESLib.ATVPersistence
 
 
 #Region " VC Members "

@@ -6,70 +6,13 @@ Imports AtvVCDll.Enumerations
 Imports VB = Microsoft.VisualBasic
 
 Partial Public Class ATVArray
-    Inherits ATVINTERFACESLib.ATVPersistence
+    Implements ATVINTERFACESLib.ATVPersistence
     Implements ATVInterfacesVB.IATVArray
 
     'Stores a '; delimited lists if VType was such a list.  Set in set_VType.
     'Filled only if a value is inserted into VType with the delimiter in it.
 
 
-    ''' <summary>
-    ''' Get/Set the value given the index
-    ''' </summary>
-    ''' <param name="Index"></param>
-    ''' <value>The string value</value>
-    ''' <remarks></remarks>
-    Public WriteOnly Property szValues(Optional ByVal Index As Short = 0) As String
-        Set(ByVal Value As String)
-            Dim bDirty As Boolean
-            Dim ATVService As IATVService = mApp.ATVService
-            Dim atvUom As ATVUOMCls
-            Index = GetAbsIndex(Index, bDirty)
-
-            ' Grow the array first so the source, input and conversion writes below stay in range.
-            If Index > mSize Then
-                SetSize(Index, "", False)
-            End If
-
-            If Index > 0 Then
-                ' And binds tighter than Or, so this reads as (list value reset to its initial
-                ' value) or (non-list value cleared); anything else always counts as a user entry.
-                If Value = m_InitialValue(Index - 1) And mCategory = AtvDataType.adList Or _
-                Value = "" And mCategory <> AtvDataType.adList Then
-                    ' For the named applications a reset or cleared entry is marked optional
-                    ' rather than user; every other application still marks it user.
-                    Select Case mApp.Name
-                        Case "Tasc", "Acol", "Aple", "Fire", "PlateFin", "CoilWound"
-                            ' PPR 2833, no need to send back in source
-                            Me.Source(Index) = ATVDataSource.atvOptional
-                        Case Else
-                            Me.Source(Index) = ATVDataSource.atvUser
-                    End Select
-                Else
-                    Me.Source(Index) = ATVDataSource.atvUser
-                End If
-            End If
-
-            ' The display value must be stored before converting, because the conversion reads it
-            ' back through Inputs(Index).
-            szInputs(Index) = Value
-            atvUom = CType(ATVService.GetUOM(mVType), ATVUOMCls)
-            ' An empty value or a type with no unit set is copied to the SI side unchanged;
-            ' CDouble is only reached for a non-empty value with a unit set.
-            If atvUom Is Nothing Or Value = "" Then
-                szInputsPureSI(Index) = Value
-                ResetGetAbsIndex(bDirty)
-            Else
-                With atvUom
-                    ' Converts from the array's current unit index to the SI default of the same
-                    ' unit set.
-                    InputsPureSI(Index) = _
-                            .ConvertUnit(CDouble(Me.Inputs(Index)), .GetUOMIndex(mUom), .DefaultUOM(atvUOMRow.atvUOMSI))
-                End With
-                ResetGetAbsIndex(bDirty)
-            End If
-        End Set
-    End Property
 
     ''' <summary>
     ''' Get/Set the value given the index
@@ -184,7 +127,7 @@ Partial Public Class ATVArray
         End Set
     End Property
     '''<exclude/>
-    Public Property Text(Optional ByVal Index As Short = 0) As String
+    Public Property Text(Optional ByVal Index As Short = 0) As String Implements IATVArray.Text
         Get
             Dim bDirty As Boolean
             Dim ATVList As ATVList
@@ -349,7 +292,7 @@ Partial Public Class ATVArray
         End Set
     End Property
     ''Used to get the Name -- Name as compared to ElementName
-    Public ReadOnly Property Name() As String
+    Public ReadOnly Property Name() As String Implements IATVArray.Name
         Get
             Name = mVName
         End Get
@@ -378,7 +321,7 @@ Partial Public Class ATVArray
         End Set
     End Property
     '''<exclude/>
-    Public WriteOnly Property Uom0() As String
+    Public WriteOnly Property Uom0() As String Implements IATVArray.Uom0
         Set(ByVal Value As String)
             ' Stores the unit with no conversion, dirty flag or refresh, unlike Uom.
             mUom = Value
@@ -388,7 +331,7 @@ Partial Public Class ATVArray
         End Set
     End Property
     '''<exclude/>
-    Public Property Uom() As String
+    Public Property Uom() As String Implements IATVArray.Uom
         Get
             Uom = mUom
         End Get
@@ -451,7 +394,7 @@ Partial Public Class ATVArray
     End Property
 
     ''' <exclude/>
-    Public Property szValuesPureSI(Optional ByVal Index As Short = 0) As String
+    Public Property szValuesPureSI(Optional ByVal Index As Short = 0) As String Implements IATVArray.szValuesPureSI
         Get
             Dim bDirty As Boolean
             Index = GetAbsIndex(Index, bDirty)
@@ -528,7 +471,7 @@ Partial Public Class ATVArray
     End Property
 
     'Used for cases in which Index and Dataset are 1 Based
-    Public Overridable Property szValues2PureSI(Optional ByVal Index As Short = 1, Optional ByVal DataSet As Short = 0) As String
+    Public Overridable Property szValues2PureSI(Optional ByVal Index As Short = 1, Optional ByVal DataSet As Short = 0) As String Implements IATVArray.szValues2PureSI
         Get
             Dim bDirty As Boolean
             Dim IDX As Integer = GetAbsIndex(Index, bDirty)

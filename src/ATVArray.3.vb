@@ -7,7 +7,7 @@ Imports ATVInterfacesVB
 Imports VB = Microsoft.VisualBasic
 
 Partial Public Class ATVArray
-    Inherits ATVINTERFACESLib.ATVPersistence
+    Implements ATVINTERFACESLib.ATVPersistence
 
     Implements ATVInterfacesVB.IATVArray
     'local variable(s) to hold property value(s)
@@ -358,7 +358,7 @@ Partial Public Class ATVArray
         End Set
     End Property
 
-    Property EnabledElement(ByVal iElement As Short) As Boolean
+    Property EnabledElement(ByVal iElement As Short) As Boolean Implements IATVArray.EnabledElement
         Get
 
             Dim OldGA As Boolean
@@ -440,7 +440,7 @@ Partial Public Class ATVArray
             End If
         End Set
     End Property
-    Public Property EnabledStream(ByVal iStream As Short) As Boolean
+    Public Property EnabledStream(ByVal iStream As Short) As Boolean Implements IATVArray.EnabledStream
         Get
             ' Reading an unknown stream grows the array and returns False.
             If iStream - 1 > UBound(m_EnabledStream) Then

@@ -5,7 +5,7 @@ Imports ATVDataServer.modCommon
 Imports VB = Microsoft.VisualBasic
 
 Partial Public Class ATVArray
-    Inherits ATVINTERFACESLib.ATVPersistence
+    Implements ATVINTERFACESLib.ATVPersistence
     Implements ATVInterfacesVB.IATVArray
 
 #Region "Members Declaration"

@@ -130,7 +130,7 @@ Partial Class ATVArray
                                         isKnownUom = CheckTeamsUOM(VName, sUom)
                                     End If
                                     If Not isKnownUom Then
-                                        mApp.AddLoadWarning(String.Format(AspenTech.EDR.Resources.Localization.ATVDataServer.UOMMissing, sUom, mVType, mVName))
+                                        mApp.AddLoadWarning(String.Format(BelneLia.EDR.Resources.Localization.ATVDataServer.UOMMissing, sUom, mVType, mVName))
                                     End If
                                 End If
                                 ' Stored values are converted to the file's unit only for an
@@ -386,7 +386,7 @@ Partial Class ATVArray
         Class_Initialize_Renamed()
     End Sub
 
-    Public Overloads Function GetElement(ByVal Element As Short) As ATVInterfacesVB.IATVScalar
+    Public Overloads Function GetElement(ByVal Element As Short) As ATVInterfacesVB.IATVScalar Implements ATVInterfacesVB.IATVArray.GetElement
         GetElement = Nothing
         Dim oLeakBag As New ATVScalar
         With oLeakBag
@@ -596,7 +596,7 @@ Partial Class ATVArray
         End If
     End Function
 
-    Public Function GetNonEmptySize() As Short
+    Public Function GetNonEmptySize() As Short Implements ATVInterfacesVB.IATVArray.GetNonEmptySize
         Dim X As Short
         ' Returns the 1-based position of the last non-empty input, so empty slots before it are
         ' counted. For example, "1", "", "3", "" gives 3.

@@ -4,7 +4,7 @@ Imports System.Math
 Imports ATVPropertiesHelper
 
 Partial Public Class ATVArray
-    Inherits ATVINTERFACESLib.ATVPersistence
+    Implements ATVINTERFACESLib.ATVPersistence
     Implements ATVInterfacesVB.IATVArray
 
 
@@ -80,7 +80,7 @@ Partial Public Class ATVArray
         mExcelCells = New clsExcelCells
     End Sub
 
-    Sub RefreshExcel(Optional ByRef nIndex As Short = 0)
+    Sub RefreshExcel(Optional ByRef nIndex As Short = 0) Implements ATVInterfacesVB.IATVArray.RefreshExcel
         Dim obj As clsExcelCell
         If mApp Is Nothing Then Exit Sub
         If (Not mApp.EnableExcel) Then Exit Sub
@@ -100,7 +100,7 @@ Partial Public Class ATVArray
         End If
     End Sub
 
-    Sub RefreshExcelGear(Optional ByRef nIndex As Short = 0)
+    Sub RefreshExcelGear(Optional ByRef nIndex As Short = 0) Implements ATVInterfacesVB.IATVArray.RefreshExcelGear
         Dim obj As clsExcelCell
         If mApp Is Nothing Then Exit Sub
         If (mExcelGearCells.Count = 0) Then Exit Sub

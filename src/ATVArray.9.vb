@@ -2,7 +2,7 @@ Imports ATVINTERFACESLib
 Imports ATVInterfacesVB
 
 Partial Public Class ATVArray
-	Inherits ATVPersistence
+	Implements ATVPersistence
 
 #Region " MIXED: ATVArray INTERFACE IMPLEMENTATION "
 	'----------------------------------------------------------------------

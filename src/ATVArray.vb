@@ -12,7 +12,7 @@ Imports System.Runtime.InteropServices
 <ClassInterface(ClassInterfaceType.None)>
 <ComDefaultInterface(GetType(IATVArray))>
 Partial Public Class ATVArray
-    Inherits ATVINTERFACESLib.ATVPersistence
+    Implements ATVINTERFACESLib.ATVPersistence
     Implements IATVArray
 
     Dim mVType As String
@@ -84,7 +84,7 @@ Partial Public Class ATVArray
     ''' Enabling aliasing makes later indices relative, so they are mapped through AbsIndex.
     ''' Disabling it makes them absolute as given.
     ''' </summary>
-    Public Sub SetAliasing(ByVal YesOrNo As Boolean, ByVal NoOfAliases As Integer)
+    Public Sub SetAliasing(ByVal YesOrNo As Boolean, ByVal NoOfAliases As Integer) Implements IATVArray.SetAliasing
         If YesOrNo Then
             m_IsAliased = True
             m_IsAbsIndex = False
@@ -117,7 +117,7 @@ Partial Public Class ATVArray
         m_IsAbsIndex = IsAbsIndexOnEntry
     End Sub
 
-    Public Property SizePerSet As Short
+    Public Property SizePerSet As Short Implements IATVArray.SizePerSet
         Get
             ' Falls back to the whole array while no size per set or no current set is defined. It
             ' never returns 0, so callers can divide by it.
@@ -178,7 +178,7 @@ Partial Public Class ATVArray
             Next
         End If
     End Sub
-    Public Overridable Property CurrentSet As Short
+    Public Overridable Property CurrentSet As Short Implements IATVArray.CurrentSet
         Get
             CurrentSet = mCurrentSet
         End Get
@@ -739,7 +739,7 @@ Partial Public Class ATVArray
             End If
         End Set
     End Property
-    Public Overridable Property szValues2(Optional Index As Short = 1, Optional DataSet As Short = 0) As String
+    Public Overridable Property szValues2(Optional Index As Short = 1, Optional DataSet As Short = 0) As String Implements IATVArray.szValues2
         Get
             Dim ret As Boolean
             Dim ind As Integer
@@ -763,7 +763,13 @@ Partial Public Class ATVArray
             ResetGetAbsIndex(ret)
         End Set
     End Property
-    Public ReadOnly Property szValues(Optional ByVal Index As Short = 0) As String Implements IATVArray.szValues
+    ''' <summary>
+    ''' Get/Set the value given the index
+    ''' </summary>
+    ''' <param name="Index"></param>
+    ''' <value>The string value</value>
+    ''' <remarks></remarks>
+    Public Property szValues(Optional ByVal Index As Short = 0) As String Implements IATVArray.szValues
         Get
             Dim ret As Boolean
 
@@ -771,6 +777,55 @@ Partial Public Class ATVArray
             szValues = szInputs(Index)
             ResetGetAbsIndex(ret)
         End Get
+        Set(ByVal Value As String)
+            Dim bDirty As Boolean
+            Dim ATVService As IATVService = mApp.ATVService
+            Dim atvUom As ATVUOMCls
+            Index = GetAbsIndex(Index, bDirty)
+
+            ' Grow the array first so the source, input and conversion writes below stay in range.
+            If Index > mSize Then
+                SetSize(Index, "", False)
+            End If
+
+            If Index > 0 Then
+                ' And binds tighter than Or, so this reads as (list value reset to its initial
+                ' value) or (non-list value cleared); anything else always counts as a user entry.
+                If Value = m_InitialValue(Index - 1) And mCategory = AtvDataType.adList Or _
+                Value = "" And mCategory <> AtvDataType.adList Then
+                    ' For the named applications a reset or cleared entry is marked optional
+                    ' rather than user; every other application still marks it user.
+                    Select Case mApp.Name
+                        Case "Tasc", "Acol", "Aple", "Fire", "PlateFin", "CoilWound"
+                            ' PPR 2833, no need to send back in source
+                            Me.Source(Index) = ATVDataSource.atvOptional
+                        Case Else
+                            Me.Source(Index) = ATVDataSource.atvUser
+                    End Select
+                Else
+                    Me.Source(Index) = ATVDataSource.atvUser
+                End If
+            End If
+
+            ' The display value must be stored before converting, because the conversion reads it
+            ' back through Inputs(Index).
+            szInputs(Index) = Value
+            atvUom = CType(ATVService.GetUOM(mVType), ATVUOMCls)
+            ' An empty value or a type with no unit set is copied to the SI side unchanged;
+            ' CDouble is only reached for a non-empty value with a unit set.
+            If atvUom Is Nothing Or Value = "" Then
+                szInputsPureSI(Index) = Value
+                ResetGetAbsIndex(bDirty)
+            Else
+                With atvUom
+                    ' Converts from the array's current unit index to the SI default of the same
+                    ' unit set.
+                    InputsPureSI(Index) = _
+                            .ConvertUnit(CDouble(Me.Inputs(Index)), .GetUOMIndex(mUom), .DefaultUOM(atvUOMRow.atvUOMSI))
+                End With
+                ResetGetAbsIndex(bDirty)
+            End If
+        End Set
     End Property
 
 End Class

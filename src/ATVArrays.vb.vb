@@ -5,7 +5,7 @@ Imports ATVInterfacesVB
 
 <ProgId("ATVDataServer.ATVArrays"), Guid("EE916350-94F2-11D2-89F9-00E029078590"), ClassInterface(ClassInterfaceType.None), ComDefaultInterface(GetType(IATVArrays))> _
 Public Class ATVArrays
-    Inherits ATVINTERFACESLib.ATVPersistence
+    Implements ATVINTERFACESLib.ATVPersistence
     Implements IATVArrays
 
     'local variable(s) to hold property value(s)

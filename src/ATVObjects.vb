@@ -24,7 +24,7 @@ Public Class ATVObjects
     Private m_Type As String
     'local variable to hold collection
     Public Finalized As Boolean = False '9/26/03
-    Public ReadOnly Property ObjectDictionary() As Dictionary(Of String, IATVObjectVB) 'to be used in C#
+    Public ReadOnly Property ObjectDictionary() As Dictionary(Of String, IATVObjectVB) Implements IATVObjectsVB.ObjectDictionary 'to be used in C#
         Get
             ObjectDictionary = mCol
         End Get
@@ -35,7 +35,7 @@ Public Class ATVObjects
     ''' </summary>
     Public Function Add(ByVal pApp As IATVApp, ByRef szValue As ATVINTERFACESLib.ATVObject, ByVal VName As String, ByVal VType As String, _
                         Optional ByVal Required As Boolean = False, _
-                        Optional ByVal HelpID As Short = 0) As IATVObjectVB '#4999 (VbScript)
+                        Optional ByVal HelpID As Short = 0) As IATVObjectVB Implements IATVObjectsVB.Add '#4999 (VbScript)
         'create a new object
         Dim objNewMember As ATVObject
         objNewMember = New ATVObject
@@ -68,7 +68,7 @@ Public Class ATVObjects
     ''' An unknown key returns Nothing instead of throwing. LoadFromXMLString relies on this to find
     ''' values that are not yet in the collection.
     ''' </summary>
-    Public ReadOnly Property Item(ByVal vntIndexKey As String) As IATVObjectVB
+    Public ReadOnly Property Item(ByVal vntIndexKey As String) As IATVObjectVB Implements IATVObjectsVB.Item
         'used when referencing an element in the collection
         Get
             If mCol.ContainsKey(vntIndexKey) Then
@@ -106,7 +106,7 @@ Public Class ATVObjects
     ''' <summary>
     ''' Removing a key that is not present does nothing.
     ''' </summary>
-    Public Sub Remove(ByVal vntIndexKey As String)
+    Public Sub Remove(ByVal vntIndexKey As String) Implements IATVObjectsVB.Remove
         'used when removing an element from the collection
         'Syntax: x.Remove(xyz)
         mCol.Remove(vntIndexKey)

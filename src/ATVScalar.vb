@@ -16,7 +16,7 @@ Imports DatabaseManager
     Guid("EE91634C-94F2-11D2-89F9-00E029078590"), _
     ComDefaultInterface(GetType(ATVInterfacesVB.IATVScalar)), ClassInterface(ClassInterfaceType.None)> _
 Public Class ATVScalar
-    Inherits ATVINTERFACESLib.ATVPersistence
+    Implements ATVINTERFACESLib.ATVPersistence
     Implements ATVInterfacesVB.IATVScalar
 
 
@@ -148,7 +148,7 @@ Public Class ATVScalar
         End Set
     End Property
 
-    Public Property NodeIndex() As Short
+    Public Property NodeIndex() As Short Implements IATVScalar.NodeIndex
         Get
             Return mNodeIndex
         End Get
@@ -338,14 +338,14 @@ Public Class ATVScalar
 
 
     'Name of the Variable as defined in the Datasheet Control Files
-    Public ReadOnly Property Name() As String
+    Public ReadOnly Property Name() As String Implements IATVScalar.Name
         Get
             Name = Me.VName
         End Get
     End Property
 
 
-    Public Property Enabled() As Boolean
+    Public Property Enabled() As Boolean Implements IATVScalar.Enabled
         Get
             If Not mArray Is Nothing And mElement > 0 Then
                 Enabled = mArray.EnabledElement(mElement)
@@ -394,7 +394,7 @@ Public Class ATVScalar
         End Set
     End Property
 
-    Public Property InitialValue() As String
+    Public Property InitialValue() As String Implements IATVScalar.InitialValue
         Get
             Return m_InitialValue
         End Get
@@ -642,9 +642,9 @@ Public Class ATVScalar
         ' one is used if that throws.
         If mDataTable Is Nothing Then
             Try
-                mDataTable = atvService.GetBJacDataBaseTable(App.Name & "_RESULT")
+                mDataTable = atvService.GetJaldeVikDataBaseTable(App.Name & "_RESULT")
             Catch ex As Exception
-                mDataTable = atvService.GetBJacDataBaseTable(App.Name)
+                mDataTable = atvService.GetJaldeVikDataBaseTable(App.Name)
             End Try
 
         End If
@@ -952,7 +952,7 @@ Public Class ATVScalar
         End Set
     End Property
 
-    Public Sub Clear()
+    Public Sub Clear() Implements IATVScalar.Clear
         mText = ""
         mInp = ""
         mInpPureSI = ""
@@ -1097,7 +1097,7 @@ Public Class ATVScalar
         Return validUom
     End Function
 
-    Public Sub SetField(ByVal vData As String)
+    Public Sub SetField(ByVal vData As String) Implements IATVScalar.SetField
         SetInternalValue(vData)
         Dim oldSource As ATVInterfacesVB.ATVDataSource
         ' This uses the same rule as the szValue setter. Without an application, the source is
@@ -1300,7 +1300,7 @@ Public Class ATVScalar
     End Sub
 
     'Function to tell whether the data member mInp is empty
-    Public Function IsEmpty() As Boolean
+    Public Function IsEmpty() As Boolean Implements IATVScalar.IsEmpty
         ' Only mInp is checked, never an attached array's element.
         If Len(mInp) = 0 Then IsEmpty = True Else IsEmpty = False
     End Function

@@ -71,7 +71,7 @@ Imports System.Runtime.InteropServices
     Public Function GetEnumerator() As Collections.IEnumerator Implements IATVScalars.GetEnumerator
         Return mCol.Values.GetEnumerator
     End Function
-    Public Property ScalarType() As String Implements ATVINTERFACESLib.IATVPersistence.ScalarType
+    Public Property ScalarType() As String Implements ATVInterfacesVB.IATVScalars.ScalarType
         Get
             Return m_Type
         End Get
@@ -84,7 +84,7 @@ Imports System.Runtime.InteropServices
         mCol.Remove(vntIndexKey)
     End Sub
 
-    Public Function Contains(ByVal key As String) As Boolean
+    Public Function Contains(ByVal key As String) As Boolean Implements IATVScalars.Contains
         Return mCol.ContainsKey(key)
     End Function
 

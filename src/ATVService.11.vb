@@ -177,7 +177,7 @@ Partial Public Class ATVService
         ' The unit table is read from the database once and then served from mBjacUOM.
         If (Not (mBjacUOM Is Nothing)) Then Return mBjacUOM
 
-        Dim customizedFolder As String = AspenTech.EDR.Components.Configuration.ConfigHelper.GetConfigHeper().SettingsSection.Settings.CustomizedDatabaseFolder
+        Dim customizedFolder As String = BelneLia.EDR.Components.Configuration.ConfigHelper.GetConfigHeper().SettingsSection.Settings.CustomizedDatabaseFolder
         Dim sUOMFilePath As String
         If (customizedFolder <> "") Then
             sUOMFilePath = IO.Path.Combine(customizedFolder, "UOM.MDF")
@@ -228,7 +228,7 @@ Partial Public Class ATVService
         Dim dbProp As ATVScalar
         Dim TdbName As Object
         Dim dt As DataTable
-        dt = GetBJacDataBaseTable(pApp.Name)
+        dt = GetJaldeVikDataBaseTable(pApp.Name)
         'add found items
         Dim _short As Short
         Dim conv As New colFileConv()

@@ -67,7 +67,7 @@ Partial Public Class ATVService
         End If
 
         'Create a new Input table and fill it up with data found in the UOM_Conv.db2 file
-        dt = GetBJacDataBaseTable(db2Tbl)
+        dt = GetJaldeVikDataBaseTable(db2Tbl)
         v = New colFileConv
 
         'Add property inputs if App is TASC, APLE, FIRE, PlateFin, Coilwound, Hetran-FIN, Hetran-Cond
@@ -84,7 +84,7 @@ Partial Public Class ATVService
 
         If ((mApp.Name = "Tasc") Or (mApp.Name = "Aple")) Or ((mApp.Name = "Acol") Or (mApp.Name = "Fire") Or (mApp.Name = "PlateFin") Or (mApp.Name = "CoilWound")) Then
             'Add the Input variables from the Properties table to the Col 3 of the variables file
-            dt = GetBJacDataBaseTable("Properties")
+            dt = GetJaldeVikDataBaseTable("Properties")
 
             dr = Nothing
             For Each dr In dt.Rows

@@ -64,7 +64,7 @@ Partial Public Class ATVService
         BJACEngineUOMS = GetBJACUOM()
         ' Only saves with nSaveFunc above 0 clear the dirty flag.
         If nSaveFunc > 0 Then mApp.IsDirty = False
-        dtTemp = GetBJacDataBaseTable(mApp.Name)
+        dtTemp = GetJaldeVikDataBaseTable(mApp.Name)
         Dim neuConv As New colFileConv
         Dim fmc As clsFileConv
         Dim drTemp As DataRow = Nothing
@@ -264,7 +264,7 @@ ResArrays1:
     ''' character. For example, a"b"c becomes a'b'c. The argument itself is left unchanged because
     ''' the work is done on a copy.
     ''' </summary>
-    Public Function StripChr34(ByRef szIn As String) As String
+    Public Function StripChr34(ByRef szIn As String) As String Implements IATVService.StripChr34
 
         Dim Quote As Integer, szTemp As String, pos As Integer
         szTemp = szIn
@@ -340,8 +340,8 @@ ResArrays1:
    ByVal Arrays As ATVArrays, Optional ByRef bAlwaysSave As Boolean = True)
         Dim j As Short
         Dim jTotal As Integer
-        Dim vScalar As ATVInterfacesVB.ATVScalar
-        Dim vArray As ATVInterfacesVB.ATVArray
+        Dim vScalar As ATVScalar
+        Dim vArray As ATVArray
         Dim myScalarData() As modCommon.ScalarData
         Dim myArrayHeads() As modCommon.ArrayHead
         Dim jArray As Short
@@ -449,7 +449,7 @@ NextPArray11:
 #Region "Run Apps"
     Public Function RunAppDirect(ByVal Filename As Object, ByVal AppName As Object, ByVal hWndMsg As Integer, ByVal RunOpt As String) As Object
         Dim mApp As ATVApp
-        Dim mEngineDll As RunApp
+        Dim mEngineDll As Global.ATVDataServer.RunApp
         Dim bJiFileName As String
         Dim EngineFileName As String
         Dim FileLen As Integer = Len(Filename)
@@ -488,7 +488,7 @@ NextPArray11:
                 nIsEquation = 0
         End Select
 
-        mEngineDll = New RunApp
+        mEngineDll = New Global.ATVDataServer.RunApp
         ' The engine is chosen by the upper-case application name.
         mEngineDll.LoadAppDll(AppName.ToString.ToUpperInvariant(), hWndMsg, mPathName, EngineFileName, RunOpt, nIsEquation)
 

@@ -33,7 +33,7 @@ Partial Public Class ATVService
         ' code, so for these apps the table Name must equal the code.
         Select Case mApp.Name
             Case "Hetran", "Aerotran", "Qchex", "Tasc", "Acol", "Aple", "Fire", "PlateFin"
-                db = GetBJacDataBaseTable("Hetran_TEMP")
+                db = GetJaldeVikDataBaseTable("Hetran_TEMP")
                 For Each rstTemp In db.Rows
 
                     Select Case rstTemp("DataType")
@@ -67,7 +67,7 @@ Partial Public Class ATVService
                 Next
 
         End Select
-        db = GetBJacDataBaseTable(mApp.Name)
+        db = GetJaldeVikDataBaseTable(mApp.Name)
 
         For Each rstTemp In db.Rows
             str2 = TrimNull(rstTemp("GvalName"))

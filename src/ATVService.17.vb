@@ -25,7 +25,7 @@ Partial Public Class ATVService
 
 		Dim sfname As String = mTempPath & "HTRI2JALDEVIK.TXT"
         ' Stops unless the conversion returns 0 and the temp file exists.
-        If HTRI2JALDEVIK(Filename, sfname, 0) <> 0 OrElse MyDir(sfname) = "" Then
+        If HTRI2BJAC(Filename, sfname, 0) <> 0 OrElse MyDir(sfname) = "" Then
             Exit Function
         End If
 

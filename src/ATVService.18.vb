@@ -10,11 +10,11 @@ Imports System.Reflection
 Imports ATVThermoInfo
 Imports ATVPropertiesHelper
 Imports ATVDataServer.Model
-Imports AspenTech.EDR.Components.Configuration
+Imports BelneLia.EDR.Components.Configuration
 Imports System.Windows.Forms
 Imports ATVDB2Exchanger
 Imports System.ComponentModel
-Imports AspenTech.EDR.Resources
+Imports BelneLia.EDR.Resources
 Imports ATVInterfacesVB
 Imports ATVINTERFACESLib
 Imports ATVDBSys2Lib

@@ -3,7 +3,7 @@ Imports System.Text
 Imports System.Windows.Forms
 Imports System.Globalization
 Imports DatabaseManager
-Imports AspenTech.EDR.Components.Configuration
+Imports BelneLia.EDR.Components.Configuration
 
 
 Partial Public Class ATVService
@@ -803,7 +803,7 @@ MapRecapItemExitSub:
     ' RETURNS     The name for the material
     '
     '----------------------------------------------------------------
-    Public Function GetMaterialName(ByVal JALDEVIKNo As String, ByVal nType As Short) As String
+    Public Function GetMaterialName(ByVal JALDEVIKNo As String, ByVal nType As Short) As String Implements ATVInterfacesVB.IATVService.GetMaterialName
         Dim sValue As String
         Dim BFound As Boolean = False
 

@@ -5,7 +5,7 @@ Imports System.IO
 Imports System.Reflection
 Imports ATVPropertiesHelper
 Imports ATVInterfacesVB
-Imports AspenTech.EDR.Components.Configuration
+Imports BelneLia.EDR.Components.Configuration
 
 '''''The ATVService object contains a collection of ATVApp objects
 '''''It also stores the following information related to 'app'

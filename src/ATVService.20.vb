@@ -373,7 +373,7 @@ Partial Public Class ATVService
 
                 ResultCheckLicense = False
                 tmpApp.EnableRun = False
-            Catch threadEx As Threading.ThreadAbortException
+            Catch threadEx As System.Threading.ThreadAbortException
                 ' ResetAbort cancels the pending abort so the thread keeps running. The function
                 ' then returns whatever result was set before the abort, which is False unless a
                 ' branch had already succeeded.

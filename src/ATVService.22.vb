@@ -505,7 +505,7 @@ Partial Public Class ATVService
 	' Parameters:	sPQType - A string for the PQtype
 	'				vUomKey - A U_ enumeration for the uom
 	' *****************************************************************************
-	Function GetUomString(PQType As String, UomKey As Object) As String
+	Function GetUomString(PQType As String, UomKey As Object) As String Implements IATVService.GetUomString
 		' Any failure in the lookup is swallowed, and the function then returns Nothing.
 		Try
 			GetUomString = GetUom(PQType).GetUomString(UomKey)

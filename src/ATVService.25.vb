@@ -10,7 +10,7 @@ Partial Public Class ATVService
     '********************************************************************
     '********************************************************************
     Public Sub SwitchStreams(ByVal objApp As ATVInterfacesVB.IATVApp, ByVal Stream1 As Integer, ByVal Stream2 As Integer)
-        Dim arlayer, arSpecLayer As ATVInterfacesVB.ATVArray
+        Dim arlayer, arSpecLayer As ATVArray
         Dim obj, objStream1, objStream2 As Object
         objStream1 = Nothing
         objStream2 = Nothing
@@ -24,7 +24,7 @@ Partial Public Class ATVService
         Dim str1 As String
         Dim tb As DataTable
         Dim dr As DataRow
-        Dim objItem As ATVInterfacesVB.ATVObject
+        Dim objItem As ATVObject
 
         For Each objItem In objApp.Objects
             With objItem
@@ -68,7 +68,7 @@ Partial Public Class ATVService
             arlayer = objApp.Arrays("TemperatureLow")
             arlayer.SwitchStreams(Stream1, Stream2, 1)
         End If
-        tb = GetBJacDataBaseTable("Properties")
+        tb = GetJaldeVikDataBaseTable("Properties")
         For Each dr In tb.Rows
             ' Only rows typed "Array", "Array2" or "Array3" are switched, and the third argument
             ' follows that type; scalars are left as they are.
@@ -166,7 +166,7 @@ Partial Public Class ATVService
             ' -------------------------------------------------------------------------------------
             ' Populate based on the beta version "BJAC2.mdb" database
             Try
-                tb = GetBJacDataBaseTable(TableName)
+                tb = GetJaldeVikDataBaseTable(TableName)
                 For Each dr In tb.Rows
 
                     ' Special treatment for Hetran -> Contran
@@ -254,7 +254,7 @@ Partial Public Class ATVService
             ' mIsResult stays True only while result tables are copied and is cleared after.
             mIsResult = True
 
-            tb = GetBJacDataBaseTable(TableName)
+            tb = GetJaldeVikDataBaseTable(TableName)
             For Each dr In tb.Rows
 
                 ' Special treatment for Hetran -> Contran

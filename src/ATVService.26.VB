@@ -1,4 +1,4 @@
-Imports AspenTech.EDR.Components.Configuration
+Imports BelneLia.EDR.Components.Configuration
 Imports System.IO
 Imports System.Xml
 Imports System.Text
@@ -332,14 +332,14 @@ Partial Public Class ATVService
 						siStreamNum = CType(objApp.Objects("COMThermoInfo" & tsType1), ATVINTERFACESLib.ATVPersistence).SaveToXMLString
 						objApp.Objects.Remove("COMThermoInfo" & tsType1)
 					End If
-					objApp.Objects.Add(objApp, New AspenTech.EDR.ATVThermoInfo.ATVInfoContainer, "COMThermoInfo" & tsType1, "ATVThermoInfo.ATVInfoContainer", False)
+					objApp.Objects.Add(objApp, New BelneLia.EDR.ATVThermoInfo.ATVInfoContainer, "COMThermoInfo" & tsType1, "ATVThermoInfo.ATVInfoContainer", False)
 					CType(objApp.Objects("COMThermoInfo" & tsType1), ATVINTERFACESLib.ATVPersistence).LoadFromXMLString(siStreamNum)
 					If tsType2 <> "" Then
 						If Not (objApp.Objects("COMThermoInfo" & tsType2) Is Nothing) Then
 							siTempThermoInfo = CType(objApp.Objects("COMThermoInfo" & tsType2), ATVINTERFACESLib.ATVPersistence).SaveToXMLString
 							objApp.Objects.Remove("COMThermoInfo" & tsType2)
 						End If
-						objApp.Objects.Add(objApp, New AspenTech.EDR.ATVThermoInfo.ATVInfoContainer, "COMThermoInfo" & tsType2, "ATVThermoInfo.ATVInfoContainer", False)
+						objApp.Objects.Add(objApp, New BelneLia.EDR.ATVThermoInfo.ATVInfoContainer, "COMThermoInfo" & tsType2, "ATVThermoInfo.ATVInfoContainer", False)
 						CType(objApp.Objects("COMThermoInfo" & tsType2), ATVINTERFACESLib.ATVPersistence).LoadFromXMLString(siTempThermoInfo)
 
 					End If
@@ -351,7 +351,7 @@ Partial Public Class ATVService
 							siThermoInfo = CType(objApp.Objects("COMThermoInfo" & siStreamNum), ATVINTERFACESLib.ATVPersistence).SaveToXMLString
 							objApp.Objects.Remove("COMThermoInfo" & siStreamNum)
 						End If
-						objApp.Objects.Add(objApp, New AspenTech.EDR.ATVThermoInfo.ATVInfoContainer, "COMThermoInfo" & siStreamNum, "ATVThermoInfo.ATVInfoContainer", False)
+						objApp.Objects.Add(objApp, New BelneLia.EDR.ATVThermoInfo.ATVInfoContainer, "COMThermoInfo" & siStreamNum, "ATVThermoInfo.ATVInfoContainer", False)
 						CType(objApp.Objects("COMThermoInfo" & siStreamNum), ATVINTERFACESLib.ATVPersistence).LoadFromXMLString(siThermoInfo)
 					Next
 			End Select
@@ -413,7 +413,7 @@ Partial Public Class ATVService
             strApp = objApp.Name & "_RESULT"
         End If
 
-        tDatabase = GetBJacDataBaseTable(strApp)
+        tDatabase = GetJaldeVikDataBaseTable(strApp)
 
         If Not IsResult Then
             If objApp.Scalars(VarName) Is Nothing Then Exit Function

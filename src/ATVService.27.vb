@@ -10,12 +10,12 @@ Imports System.Windows.Forms
 Imports System.Linq
 Imports System.Data.SqlClient
 Imports ATVPropertiesHelper
-Imports AspenTech.EDR.Components.Configuration
+Imports BelneLia.EDR.Components.Configuration
 Imports System.Resources
-Imports AspenTech.EDR.Resources
+Imports BelneLia.EDR.Resources
 Imports System.Reflection
 Imports HTFSpsfGenerator.NET
-Imports AspenTech.HtmlHelp.HelpIntegration
+Imports BelneLia.HtmlHelp.HelpIntegration
 Imports System.Data
 Imports System.Data.SqlTypes
 

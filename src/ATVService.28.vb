@@ -49,7 +49,7 @@ Partial Public Class ATVService
         ToApp1 = mcolApp.Item(ToApp)
 
         '-- Collect the database from the Tool file
-        DBTable = GetBJacDataBaseTable("Properties")
+        DBTable = GetJaldeVikDataBaseTable("Properties")
 
         '-- Loop through the database
         For Each rcd In DBTable.Rows
@@ -564,7 +564,7 @@ NextRecord:
         End If
 
         'Find variables affected
-        DBTable = GetBJacDataBaseTable(SQLStmt)
+        DBTable = GetJaldeVikDataBaseTable(SQLStmt)
 
         For Each DTRow In DBTable.Rows
             Select Case DTRow("DataType")

@@ -92,7 +92,7 @@ Partial Public Class ATVService
         End Select
     End Sub
 
-    Public Function GetJaldeVikDataBaseTable(ByVal tableName As String) As DataTable
+    Public Function GetJaldeVikDataBaseTable(ByVal tableName As String) As DataTable Implements IATVService.GetJaldeVikDataBaseTable
 
         If mJaldeVikDataSet Is Nothing Then
             mJaldeVikDataSet = New DataSet("Jaldevik")

@@ -33,7 +33,7 @@ Partial Public Class ATVService
             RecapPar = VName
         End If
 
-        dbTab = GetBJacDataBaseTable(appNameResult)
+        dbTab = GetJaldeVikDataBaseTable(appNameResult)
         Dim row As DataRow = Nothing
 
         For Each row In dbTab.Rows
@@ -91,14 +91,14 @@ Partial Public Class ATVService
 
     ' The following Sub returns the bounds values and the UOM
     Public Sub GetBound(ByRef AppName As String, ByRef VName As String, ByRef HiBound As Single, ByRef LoBound As Single, ByRef UomBound As String)
-        Dim DBT As DataTable = GetBJacDataBaseTable(AppName)
+        Dim DBT As DataTable = GetJaldeVikDataBaseTable(AppName)
         ' Doubling single quotes stops a name with an apostrophe from breaking the Select filter.
         Dim Rows() As DataRow = DBT.Select("Name = '" & Replace(VName, "'", "''") & "'")
 
         ' And binds tighter than Or, so Acol's PressureReference always reads from Properties,
         ' even when the application table has it.
         If Rows.Length = 0 Or AppName = "Acol" And VName = "PressureReference" Then
-            DBT = GetBJacDataBaseTable("Properties")
+            DBT = GetJaldeVikDataBaseTable("Properties")
             Rows = DBT.Select("Name = '" & Replace(VName, "'", "''") & "'")
         End If
 

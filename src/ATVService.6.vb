@@ -2,7 +2,7 @@ Option Strict Off
 Option Explicit On
 Imports ATVInterfacesVB
 Imports System.Text.RegularExpressions
-Imports AspenTech.EDR.Components.Configuration
+Imports BelneLia.EDR.Components.Configuration
 
 Partial Public Class ATVService
     Implements IATVService

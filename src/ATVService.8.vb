@@ -9,7 +9,7 @@ Imports System.Data.OleDb
 Imports System.Text
 Imports System.Xml.Linq
 Imports System.Windows.Forms
-Imports AspenTech.EDR.Components.Configuration
+Imports BelneLia.EDR.Components.Configuration
 
 Partial Public Class ATVService
     Implements IATVService

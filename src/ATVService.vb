@@ -320,7 +320,7 @@ Partial Public Class ATVService
         End Set
     End Property
 
-    Public Property ConvertPQValue() As Boolean
+    Public Property ConvertPQValue() As Boolean Implements ATVInterfacesVB.IATVService.ConvertPQValue
         Get
             ConvertPQValue = mConvertPQValue
         End Get
@@ -533,7 +533,7 @@ Partial Public Class ATVService
     Private mBjacUOM As Object
 
     ' Define object for access to help
-    ' To connect with HHPro double-click on the AspenTech.HtmlHelp.HelpIntegration project node, 
+    ' To connect with HHPro double-click on the BelneLia.HtmlHelp.HelpIntegration project node, 
     ' select Build, and then press the Compute Code button on the “Integration with Html Help Pro Tool” panel.
     Private mJIsDataSet As DataSet
     Private mENDataSet As DataSet

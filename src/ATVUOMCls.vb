@@ -11,7 +11,7 @@ Option Explicit On
     ''' <summary>
     ''' An indx outside 0 to 9 reads and writes slot 0, so a bad index overwrites the first default.
     ''' </summary>
-    Public Property DefaultUOM(Optional ByVal indx As Short = 0) As Short
+    Public Property DefaultUOM(Optional ByVal indx As Short = 0) As Short Implements ATVInterfacesVB.IATVUOMCls.DefaultUOM
         Get
             If indx < 0 Or indx > 9 Then
                 DefaultUOM = mDefault(0)
@@ -46,7 +46,7 @@ Option Explicit On
         End Set
     End Property
 
-    Public Function ConvertUnit(ByVal Dat As Double, ByVal oldunit As Short, ByVal newunit As Short) As Double
+    Public Function ConvertUnit(ByVal Dat As Double, ByVal oldunit As Short, ByVal newunit As Short) As Double Implements ATVInterfacesVB.IATVUOMCls.ConvertUnit
         'format from PDB = Dat = (coefm*c+coefb-coefd)/coefc
         Dim coefa As Object
         Dim coefb As Double
@@ -88,11 +88,11 @@ Option Explicit On
         End If
     End Function
 
-    Public Function GetUom(ByVal indx As Short) As String
+    Public Function GetUom(ByVal indx As Short) As String Implements ATVInterfacesVB.IATVUOMCls.GetUom
         GetUom = DirectCast(mvarCoef(1, indx), String)
     End Function
 
-    Public Function GetUomString(ByVal Key As Object) As String
+    Public Function GetUomString(ByVal Key As Object) As String Implements ATVInterfacesVB.IATVUOMCls.GetUomString
         Dim str2 As String
         Dim indx As Short
         Try
@@ -114,7 +114,7 @@ Option Explicit On
         End Try
     End Function
 
-    Public Function GetUOMIndex(ByVal szUom As String) As Short
+    Public Function GetUOMIndex(ByVal szUom As String) As Short Implements ATVInterfacesVB.IATVUOMCls.GetUOMIndex
         Dim indx As Short
         Dim str1 As String
         For indx = 0 To mvarCount - 1

@@ -13,7 +13,7 @@ Imports ATVInterfacesVB
 #End Region
 
 Partial Public Class ATVArray
-    Inherits ATVPersistence
+    Implements ATVPersistence
     Implements ATVInterfacesVB.IATVArray
 
 #Region "Member variables"

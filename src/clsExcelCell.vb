@@ -155,6 +155,11 @@ Friend Class clsExcelCell
     End Property
 
     '''<summary>
+    ''' Legend colour of a drawing placed in this cell.
+    ''' </summary>
+    Public Property DrawingColor As Integer
+
+    '''<summary>
     ''' Comment to read or write from CompositeUint
     ''' </summary>
     Public Property CompositeUnitComment As String

@@ -19,7 +19,7 @@ Public Class clsPrintNodes
     ''' Arguments are ByRef only for COM signature shape; none are written back. Node, Repeat and
     ''' Visible are left unset.
     ''' </summary>
-    Public Function Add(ByRef Category As String, ByRef Page As Integer, ByRef Section As Integer, ByRef Title As String, ByRef Heading As Boolean, ByRef Form As String, ByRef Container As String, ByRef fScale As Single, ByRef LeftMargin As Integer, ByRef TopMargin As Integer, Optional ByRef sKey As String = "") As IclsPrintNode
+    Public Function Add(ByRef Category As String, ByRef Page As Integer, ByRef Section As Integer, ByRef Title As String, ByRef Heading As Boolean, ByRef Form As String, ByRef Container As String, ByRef fScale As Single, ByRef LeftMargin As Integer, ByRef TopMargin As Integer, Optional ByRef sKey As String = "") As IclsPrintNode Implements IclsPrintNodes.Add
         'create a new object
         Dim obj As IclsPrintNode
         obj = New clsPrintNode

@@ -584,6 +584,17 @@ Module modCommon
         adBool
         adVocab
         adMessage
+        ' Further names used for the same categories: numeric kinds, text kinds, and the field
+        ' kinds of the engine's result files (REAL with a unit, STR and CHAR as text).
+        adDouble = adNumeric
+        adSingle = adNumeric
+        adInteger = adNumeric
+        adBoolean = adBool
+        adCode = adVocab
+        adHiddenValue = adMessage
+        REAL = adPQ
+        [CHAR] = adList
+        STR = adString
     End Enum
 
     Public Structure ArrayHead

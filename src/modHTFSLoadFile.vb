@@ -60,7 +60,7 @@ Module modHTFSLoadFile
         Dim sExchanger As String
 
         Dim sAcolKeywordDB, sAcolQuantityDB As String
-        Dim iq As ATVObject
+        Dim iq As ATVINTERFACESLib.ATVObject
         Dim inputString As String
 
         ' Only the last three characters are compared, in upper case, so "case.tai" and "CASE.TAI"
@@ -186,14 +186,14 @@ Module modHTFSLoadFile
             Dim PFFilePath As String
             PFFilePath = myService.GetFullFileName() 'Method to return the path+filename of the loaded .mui file
             ' These paths must be in PFFileName before ImportTAI runs.
-            myApp.Arrays("PFFileName").set_szValues(2, PFFilePath)
-            myApp.Arrays("PFFileName").set_szValues(1, myService.GetPath() & "XEQ\Findata.txt")
+            myApp.Arrays("PFFileName").szValues(2) = PFFilePath
+            myApp.Arrays("PFFileName").szValues(1) = myService.GetPath() & "XEQ\Findata.txt"
             ' Len - 4 removes a four-character extension such as ".mui". For example,
             ' "C:\Cases\hx1.mui" gives "C:\Cases\hx1.psf" and "C:\Cases\hx1.mui". An empty path
             ' leaves slots 3 and 4 unchanged.
             If Len(PFFilePath) > 0 Then
-                myApp.Arrays("PFFileName").set_szValues(3, Left$(PFFilePath, Len(PFFilePath) - 4) & ".psf")
-                myApp.Arrays("PFFileName").set_szValues(4, Left$(PFFilePath, Len(PFFilePath) - 4) & ".mui")
+                myApp.Arrays("PFFileName").szValues(3) = Left$(PFFilePath, Len(PFFilePath) - 4) & ".psf"
+                myApp.Arrays("PFFileName").szValues(4) = Left$(PFFilePath, Len(PFFilePath) - 4) & ".mui"
             End If
         End If
 
@@ -338,41 +338,41 @@ Module modHTFSLoadFile
                         ' Tasc and Acol have database keys only for sides 1 and 2, so higher sets
                         ' change nothing here.
                         If iDBCase = 1 Then
-                            myApp.Scalars(sAcolKeywordDB).set_Value("", 1)
+                            myApp.Scalars(sAcolKeywordDB).Value("") = 1
                         ElseIf iDBCase = 2 Then
-                            myApp.Scalars(sAcolQuantityDB).set_Value("", 1)
+                            myApp.Scalars(sAcolQuantityDB).Value("") = 1
                         End If
                     Else
-                        myApp.Arrays(sNEL40ArrayKeywords).set_Values(iDBCase, "", 1)
+                        myApp.Arrays(sNEL40ArrayKeywords).Values(iDBCase, "") = 1
                     End If
 
-                    ' CurrentSet selects the stream before set_szValues2 writes to it, so these
+                    ' CurrentSet selects the stream before szValues2 writes to it, so these
                     ' two lines must stay in this order.
                     myApp.Arrays(sBJACSymbolDBKey).CurrentSet = iDBCase
-                    myApp.Arrays(sBJACSymbolDBKey).set_szValues2(1, 0, "Water")
+                    myApp.Arrays(sBJACSymbolDBKey).szValues2(1, 0) = "Water"
 
                 ElseIf sStreamSource = "<Air (NEL40)>" Then
                     If myApp.Name = "Tasc" Or myApp.Name = "Acol" Then
                         If iDBCase = 1 Then
-                            myApp.Scalars(sAcolKeywordDB).set_Value("", 1)
+                            myApp.Scalars(sAcolKeywordDB).Value("") = 1
                         ElseIf iDBCase = 2 Then
-                            myApp.Scalars(sAcolQuantityDB).set_Value("", 1)
+                            myApp.Scalars(sAcolQuantityDB).Value("") = 1
                         End If
                     Else
-                        myApp.Arrays(sNEL40ArrayKeywords).set_Values(iDBCase, "", 1)
+                        myApp.Arrays(sNEL40ArrayKeywords).Values(iDBCase, "") = 1
                     End If
 
                     myApp.Arrays(sBJACSymbolDBKey).CurrentSet = iDBCase
-                    myApp.Arrays(sBJACSymbolDBKey).set_szValues2(1, 0, "Air")
+                    myApp.Arrays(sBJACSymbolDBKey).szValues2(1, 0) = "Air"
                 ElseIf sStreamSource = "<Direct Input>" Or sStreamSource = "Input Directly" Then
                     If myApp.Name = "Tasc" Or myApp.Name = "Acol" Then
                         If iDBCase = 1 Then
-                            myApp.Scalars(sAcolKeywordDB).set_Value("", 4)
+                            myApp.Scalars(sAcolKeywordDB).Value("") = 4
                         ElseIf iDBCase = 2 Then
-                            myApp.Scalars(sAcolQuantityDB).set_Value("", 4)
+                            myApp.Scalars(sAcolQuantityDB).Value("") = 4
                         End If
                     Else
-                        myApp.Arrays(sNEL40ArrayKeywords).set_Values(iDBCase, "", 4)
+                        myApp.Arrays(sNEL40ArrayKeywords).Values(iDBCase, "") = 4
                     End If
 
                 ElseIf sStreamSource = "<Not Set Here>" Then
@@ -381,12 +381,12 @@ Module modHTFSLoadFile
                 Else 'this stream has the mixed option
                     If myApp.Name = "Tasc" Or myApp.Name = "Acol" Then
                         If iDBCase = 1 Then
-                            myApp.Scalars(sAcolKeywordDB).set_Value("", 3)
+                            myApp.Scalars(sAcolKeywordDB).Value("") = 3
                         ElseIf iDBCase = 2 Then
-                            myApp.Scalars(sAcolQuantityDB).set_Value("", 3)
+                            myApp.Scalars(sAcolQuantityDB).Value("") = 3
                         End If
                     Else
-                        myApp.Arrays(sNEL40ArrayKeywords).set_Values(iDBCase, "", 3)
+                        myApp.Arrays(sNEL40ArrayKeywords).Values(iDBCase, "") = 3
                     End If
 
                     Dim componentCollection = _
@@ -413,7 +413,7 @@ Module modHTFSLoadFile
                         ' iDBCase is declared As Object, so it is converted before being used as a
                         ' set number.
                         myApp.Arrays(sTDADBSym).CurrentSet = CShort(iDBCase)
-                        myApp.Arrays(sTDADBSym).set_szValues2(iIndex, 0, sTAICompName)
+                        myApp.Arrays(sTDADBSym).szValues2(iIndex, 0) = sTAICompName
                         myApp.Arrays(sThermoDefArrayName).CurrentSet = CShort(iDBCase)
 
                         Dim compositionElements = _
@@ -422,7 +422,7 @@ Module modHTFSLoadFile
                         Select elem
 
                         sComposition = compositionElements.First().Attributes().First().Value
-                        myApp.Arrays(sThermoDefArrayName).set_szValues2(iIndex, 0, CStr(CIntlSafeConversion.CIntlSafeDbl(sComposition)))
+                        myApp.Arrays(sThermoDefArrayName).szValues2(iIndex, 0) = CStr(CIntlSafeConversion.CIntlSafeDbl(sComposition))
 
                         'Once a component is found we want to look up approriate components IDs and MWs.
                         'Initially, Com Thermo Packages do not have IDs for alternate components.
@@ -433,8 +433,8 @@ Module modHTFSLoadFile
                         If GetZenrevikIDandMW(sTAICompName, thermalElem, sThermoDBID, sThermoDBMW, sStreamSource) Then
                             myApp.Arrays(sThermoDefArrayBasis).CurrentSet = CShort(iDBCase)
                             myApp.Arrays(sThermoDefArrayMW).CurrentSet = CShort(iDBCase)
-                            myApp.Arrays(sThermoDefArrayBasis).set_szValues2(iIndex, 0, sThermoDBID)
-                            myApp.Arrays(sThermoDefArrayMW).set_szValues2(iIndex, 0, CIntlSafeConversion.CIntlSafeDbl(sThermoDBMW).ToString())
+                            myApp.Arrays(sThermoDefArrayBasis).szValues2(iIndex, 0) = sThermoDBID
+                            myApp.Arrays(sThermoDefArrayMW).szValues2(iIndex, 0) = CIntlSafeConversion.CIntlSafeDbl(sThermoDBMW).ToString()
                         End If
                     Next
 
@@ -757,28 +757,28 @@ Module modHTFSLoadFile
                         iChannel += 1
                         If myApp.Name = "Tasc" Or myApp.Name = "Acol" Then
                             If lngI = 1 Then
-                                myApp.Scalars(sAcolKeywordDB).set_Value("", 1)
+                                myApp.Scalars(sAcolKeywordDB).Value("") = 1
                             ElseIf lngI = 2 Then
-                                myApp.Scalars(sAcolQuantityDB).set_Value("", 1)
+                                myApp.Scalars(sAcolQuantityDB).Value("") = 1
                             End If
                         Else
-                            myApp.Arrays(sNEL40ArrayKeywords).set_Values(lngI, "", 1)
+                            myApp.Arrays(sNEL40ArrayKeywords).Values(lngI, "") = 1
                         End If
 
                         myApp.Arrays(sBJACSymbolDBKey).CurrentSet = lngI
-                        myApp.Arrays(sBJACSymbolDBKey).set_szValues2(iChannel, 0, CStr(currentCompName))
+                        myApp.Arrays(sBJACSymbolDBKey).szValues2(iChannel, 0) = CStr(currentCompName)
                     Next
 
                     ' A stream with no recognised component is switched to direct input, code 4.
                     If iChannel = 0 Then
                         If myApp.Name = "Tasc" Or myApp.Name = "Acol" Then
                             If lngI = 1 Then
-                                myApp.Scalars(sAcolKeywordDB).set_Value("", 4)
+                                myApp.Scalars(sAcolKeywordDB).Value("") = 4
                             ElseIf lngI = 2 Then
-                                myApp.Scalars(sAcolQuantityDB).set_Value("", 4)
+                                myApp.Scalars(sAcolQuantityDB).Value("") = 4
                             End If
                         Else
-                            myApp.Arrays(sNEL40ArrayKeywords).set_Values(lngI, "", 4)
+                            myApp.Arrays(sNEL40ArrayKeywords).Values(lngI, "") = 4
                         End If
                     End If
 
@@ -790,7 +790,7 @@ Module modHTFSLoadFile
                     For Each currComposition In colCompositions(lngI)
                         iChannel += 1
                         myApp.Arrays(sBJACCompDBKey).CurrentSet = lngI
-                        myApp.Arrays(sBJACCompDBKey).set_szValues2(iChannel, 0, CStr(currComposition))
+                        myApp.Arrays(sBJACCompDBKey).szValues2(iChannel, 0) = CStr(currComposition)
                         temp1 += CDbl(currComposition)
                     Next
                     If sProgramName = "Acol" Then
@@ -802,18 +802,18 @@ Module modHTFSLoadFile
                             If myApp.Scalars("FlRaTS").szValue = "" Then
                                 Select Case sFlowUnitFromInput(lngI)
                                     Case "S", "M"
-                                        myApp.Scalars("FlRaTS").set_Value("kg/h", temp1)
+                                        myApp.Scalars("FlRaTS").Value("kg/h") = temp1
                                     Case "B"
-                                        myApp.Scalars("FlRaTS").set_Value("lb/h", temp1)
+                                        myApp.Scalars("FlRaTS").Value("lb/h") = temp1
                                 End Select
                             End If
                         Else
                             If myApp.Scalars("FlRaAirSide").szValue = "" Then
                                 Select Case sFlowUnitFromInput(lngI)
                                     Case "S", "M"
-                                        myApp.Scalars("FlRaAirSide").set_Value("kg/h", temp1)
+                                        myApp.Scalars("FlRaAirSide").Value("kg/h") = temp1
                                     Case "B"
-                                        myApp.Scalars("FlRaAirSide").set_Value("lb/h", temp1)
+                                        myApp.Scalars("FlRaAirSide").Value("lb/h") = temp1
                                 End Select
                             End If
                         End If
@@ -823,12 +823,12 @@ Module modHTFSLoadFile
                     ' iMassMoleFlag holds the basis read from the input, 1 for mass and 2 for
                     ' mole, or 0 when the stream had no data record.
                     If myApp.Name = "Aple" Or myApp.Name = "Fire" Or myApp.Name = "PlateFin" Then
-                        myApp.Arrays(sNEL40ArrayCompSpec).set_Values(lngI, "", iMassMoleFlag(lngI))
+                        myApp.Arrays(sNEL40ArrayCompSpec).Values(lngI, "") = iMassMoleFlag(lngI)
                     Else
                         If lngI = 1 Then
-                            myApp.Scalars(sAcolNEL40ArrayKeywords).set_Value("", iMassMoleFlag(lngI))
+                            myApp.Scalars(sAcolNEL40ArrayKeywords).Value("") = iMassMoleFlag(lngI)
                         Else
-                            myApp.Scalars(sAcolCompSpcName).set_Value("", iMassMoleFlag(lngI))
+                            myApp.Scalars(sAcolCompSpcName).Value("") = iMassMoleFlag(lngI)
                         End If
                     End If
                 End If

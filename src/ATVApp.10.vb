@@ -143,9 +143,9 @@ Partial Public Class ATVApp
         ' A failure while notifying the host is only logged, so the browsers below are still
         ' switched to the new unit set.
         Try
-            If ATVService IsNot Nothing AndAlso ATVService.JaldevikApp IsNot Nothing Then
+            If ATVService IsNot Nothing AndAlso ATVService.BjacApp IsNot Nothing Then
                 If Name <> "UTILITIES" Then
-                    ATVService.JaldevikApp.UpdateAppUnitSet(Name, mUomSet)
+                    ATVService.BjacApp.UpdateAppUnitSet(Name, mUomSet)
                 End If
             End If
         Catch ex As Exception

@@ -373,10 +373,9 @@ Partial Public Class ATVApp
     End Function
 
     Public Sub ClearTemp() Implements IATVApp.ClearTemp
-        ' The temporary collections become Nothing, not empty; any code using them afterwards must
-        ' test for Nothing.
-        mTempArrays = Nothing
-        mTempScalars = Nothing
+        ' The temporary collections are emptied, so later unit switches still walk them.
+        mTempArrays = New ATVArrays
+        mTempScalars = New ATVScalars
     End Sub
 
     Private Sub IATVPersistence_LoadFromXMLString(XMLString As String) Implements IATVPersistence.LoadFromXMLString

@@ -402,7 +402,7 @@ Partial Public Class ATVArray
             If Me.szInputsPureSI(Index) <> "" Then ' intuitive idea
                 Select Case mCategory
                     ' Non-numeric categories return the stored text unchanged.
-                    Case AtvDataType.adBoolean, AtvDataType.adCode, AtvDataType.adHiddenValue, AtvDataType.adList
+                    Case AtvDataType.adBoolean, AtvDataType.adCode, AtvDataType.adHiddenValue, AtvDataType.adList, AtvDataType.adString
 
                         szValuesPureSI = Me.szInputsPureSI(Index)
                     Case Else

@@ -125,14 +125,14 @@ Partial Public Class ATVArray
 
             ' Index 0 addresses the whole array and can't be written as one element, so it is
             ' ignored.
-            If Index = 0 Then Return
+            If Index = 0 Then ResetGetAbsIndex(OldGA) : Return
             ' Writing past the end grows the array to Index, so a setter can extend the data.
             If Index > mSize Then
                 SetSize(Index, "", False)
             End If
 
             ' If the value is unchanged, the document is not marked dirty.
-            If mInputsPureSI(Index - 1) = Value Then Return
+            If mInputsPureSI(Index - 1) = Value Then ResetGetAbsIndex(OldGA) : Return
             ' Dirty is only flagged while the application is checking changes.
             If mApp.DoCheck Then mApp.IsDirty = True
             mInputsPureSI(Index - 1) = Value

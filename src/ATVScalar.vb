@@ -484,7 +484,7 @@ Public Class ATVScalar
     Public Property Warning() As Boolean
         Get
             If Not mArray Is Nothing And mElement > 0 Then
-                Return mArray.ErrorElement(mElement)
+                Return mArray.WarningElement(mElement)
             Else
                 Return m_Warning
             End If

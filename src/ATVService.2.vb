@@ -240,7 +240,7 @@ Partial Public Class ATVService
         Get
             Dim reg As New CRegAid
             Dim subver As String = String.Empty
-            If Not mVersion Is Nothing Then
+            If Not Version Is Nothing Then
                 Dim versions As String() = mVersion.Split(New Char() {"."c})
                 Dim shortVersion = String.Join(".", versions(0), versions(1))
                 subver = shortVersion & "\BJACWIN\Settings"
@@ -312,7 +312,7 @@ Partial Public Class ATVService
             Dim shortVersion As String
             Dim versions As String()
 
-            If Not mVersion Is Nothing Then
+            If Not Version Is Nothing Then
                 versions = mVersion.Split(New Char() {"."c})
                 shortVersion = String.Join(".", versions(0), versions(1))
                 subver = shortVersion & "\BJACWIN\Settings"

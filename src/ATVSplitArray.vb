@@ -226,7 +226,7 @@ Public Class ATVSplitArray
         End Set
     End Property
 
-    Public Overridable Property Source2(Optional ByVal Index As Short = 1, Optional ByVal DataSet As Short = 0) As ATVInterfacesVB.ATVDataSource
+    Public Overrides Property Source2(Optional ByVal Index As Short = 1, Optional ByVal DataSet As Short = 0) As ATVInterfacesVB.ATVDataSource
         Get
             If DataSet > MaxSets Then
                 Source2 = ContdArray.Source2(Index, GetSetInContdArray(DataSet))

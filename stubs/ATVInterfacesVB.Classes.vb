@@ -12,26 +12,45 @@ Imports Microsoft.Win32
 Namespace ATVInterfacesVB
 
     ' Registry access for the program settings. Subkeys passed to ReadValue, WriteValue and
-    ' SetBjacString are relative to the program's own registry key.
+    ' SetBjacString are relative to the program's own key under the current user (Mono keeps a
+    ' registry of its own).
     Public Class CRegAid
+
+        Private Const ProgramKey As String = "Software\ATVDataServer\"
+
+        Private Shared Function KeyPath(ByVal subKey As String) As String
+            Return ProgramKey & If(subKey, "").Trim("\"c)
+        End Function
 
         ' Reads a setting; defaultValue when it is missing.
         Public Function ReadValue(ByVal subKey As String, ByVal valueName As String, ByVal defaultValue As String) As String
-            Return defaultValue
+            Using key As RegistryKey = Registry.CurrentUser.OpenSubKey(KeyPath(subKey))
+                If key Is Nothing Then Return defaultValue
+                Return CStr(key.GetValue(valueName, defaultValue))
+            End Using
         End Function
 
         ' Writes a setting.
         Public Sub WriteValue(ByVal subKey As String, ByVal valueName As String, ByVal value As String)
+            Using key As RegistryKey = Registry.CurrentUser.CreateSubKey(KeyPath(subKey))
+                key.SetValue(valueName, If(value, ""))
+            End Using
         End Sub
 
-        ' Writes a setting under the program's current-version key.
+        ' Writes a setting in a section of the program's key.
         Public Sub SetBjacString(ByVal section As String, ByVal valueName As String, ByVal value As String)
+            WriteValue(section, valueName, value)
         End Sub
 
         ' Reads a value from any hive; Nothing when it is missing. An empty value name reads the
         ' key's default value.
         Public Function GetRegistryValue(ByVal hive As RegistryHive, ByVal keyPath As String, ByVal valueName As String) As Object
-            Return Nothing
+            Using root As RegistryKey = RegistryKey.OpenBaseKey(hive, RegistryView.Default)
+                Using key As RegistryKey = root.OpenSubKey(keyPath)
+                    If key Is Nothing Then Return Nothing
+                    Return key.GetValue(If(valueName = "", Nothing, valueName))
+                End Using
+            End Using
         End Function
 
     End Class

@@ -150,13 +150,6 @@ Namespace ATVInterfacesVB
         CT_VALUE = 6
     End Enum
 
-    Public Enum StartUpModes
-        CopyFromOldCase = 0
-        Isolation = 1
-        NewCase = 2
-        SaveAs = 3
-    End Enum
-
     Public Enum atvUOMRow
         atvUOMSI = 9
     End Enum

@@ -761,7 +761,7 @@ MapRecapItemExitSub:
             If File.Exists(d & "\MASTER.PDA") Then
                 ' The year is the part of the folder name after "ASME". A folder whose remaining
                 ' name is not an integer throws FormatException.
-                DirYear = Integer.Parse(d.Replace(MatPath & "ASME", ""))
+                DirYear = Integer.Parse(Path.GetFileName(d).Substring(4))
                 ' As a side effect, mNewestASMEMatYear is left at the highest year found, or 0 if
                 ' there is none.
                 If DirYear > mNewestASMEMatYear Then mNewestASMEMatYear = DirYear

@@ -116,8 +116,8 @@ Partial Public Class ATVService
                         ' even when the file is rejected just below.
                         Input(intFileNum, strObjType)
                         mFileVersion = strObjType
-                        If Left(strObjType, 13) <> Left("BelneLia/EDR", 13) Then
-                            If Left(strObjType, 15) <> "BelneLia/B-JAC" Then
+                        If Left(strObjType, 12) <> "BelneLia/EDR" Then
+                            If Left(strObjType, 14) <> "BelneLia/B-JAC" Then
                                 mExecErrorNum = 1200
                                 a = False
                                 Try
@@ -490,13 +490,13 @@ LoadDone:
 
             objApp = Nothing
             Try
-                ' UTILITIES is fetched before Clear so it survives. If it is absent, Nothing is
-                ' stored under its key, which is why later loops test for Nothing.
+                ' UTILITIES is fetched before Clear so it survives; when it is absent nothing is
+                ' kept.
                 objApp = CType(mcolApp.Item("UTILITIES"), ATVApp)
             Catch
             End Try
             mcolApp.Clear()
-            mcolApp.Add("UTILITIES", objApp)
+            If objApp IsNot Nothing Then mcolApp.Add("UTILITIES", objApp)
             objApp = Nothing
 
         Else

@@ -111,12 +111,12 @@ Partial Public Class ATVService
                                         .SetField((CStr(Val(str))), CShort(i))
                                         ' For BJT files each loaded input element is marked as
                                         ' input.
-                                        If UCase(Right(Filename, 3)) = "BJT" Then
+                                        If UCase(Right(mFullFileName, 3)) = "BJT" Then
                                             .Source(CShort(i)) = ATVDataSource.atvInput
                                         End If
                                     Case Else
                                         .SetField((CStr(str)), CShort(i))
-                                        If UCase(Right(Filename, 3)) = "BJT" Then
+                                        If UCase(Right(mFullFileName, 3)) = "BJT" Then
                                             .Source(CShort(i)) = ATVDataSource.atvInput
                                         End If
                                 End Select

@@ -125,13 +125,10 @@ Partial Public Class ATVService
             With o
                 If (.Source = ATVDataSource.ATVEmpty) And Not SaveDefaults Then GoTo NextO
 
-                ' Only variables listed in the conversion table are saved. A failed lookup is
-                ' treated as "not listed" and the scalar is skipped.
-                Try
-                    x = v(.VName)
-                Catch
-                    GoTo NextO
-                End Try
+                ' Only variables listed in the conversion table are saved. The lookup gives
+                ' Nothing for a name not listed, and the scalar is skipped.
+                x = v(.VName)
+                If x Is Nothing Then GoTo NextO
                 Select Case .Category
                     Case ATVVariableType.VTDropList
                         ' BEXFilename is never written to the file.
@@ -172,11 +169,8 @@ NextO:
             n = s.GetNonEmptySize
             If n = 0 Then GoTo NextA
             With s
-                Try
-                    x = v(.VName)
-                Catch
-                    GoTo NextA
-                End Try
+                x = v(.VName)
+                If x Is Nothing Then GoTo NextA
 
                 ' The array header carries the entry count n, so n data rows must follow it.
                 If Not x Is Nothing Then WriteLine(fn, .VName, "", .Uom, "", x.GvalNumber, n)

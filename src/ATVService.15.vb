@@ -95,9 +95,7 @@ Implements IATVService
             Exit Sub
         End If
 
-        Do While mcolApp.Count > 0
-            mcolApp.Remove(1)
-        Loop
+        mcolApp.Clear()
 
         For i = 1 To collapp.Count
 

@@ -68,19 +68,24 @@ Partial Public Class ATVService
 		LoadResults(FHnum, vApp, vApp.Arrays, vApp.Scalars, 0)
 		FileClose(FHnum)
 
+		If AppName <> "Tasc" Then
 		vApp = DirectCast(LoadNewApp("Tasc", mLanguage, intenguom), ATVApp)
 		vApp.EngineUom = intenguom
 		FHnum = FreeFile
 		FileOpen(FHnum, sfname, OpenMode.Input)
 		LoadResults(FHnum, vApp, vApp.Arrays, vApp.Scalars, 0)
 		FileClose(FHnum)
+		End If
 
+		If AppName <> "Acol" Then
 		vApp = DirectCast(LoadNewApp("Acol", mLanguage, intenguom), ATVApp)
 		vApp.EngineUom = intenguom
 		FHnum = FreeFile
 		FileOpen(FHnum, sfname, OpenMode.Input)
 		LoadResults(FHnum, vApp, vApp.Arrays, vApp.Scalars, 0)
 		FileClose(FHnum)
+		End If
+		flag = True
 
 Fin:
 
@@ -143,6 +148,7 @@ Fin:
 		FileOpen(FHnum, sfname, OpenMode.Input)
 		LoadResults(FHnum, vApp, vApp.Arrays, vApp.Scalars, 0)
 		FileClose(FHnum)
+		flag = True
 
 Fin:
 

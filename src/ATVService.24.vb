@@ -170,6 +170,7 @@ Partial Public Class ATVService
             End Try
         End If
 
+        If Doc Is Nothing Then Return -1
         rootNode = Doc.Root
 
         ' A missing attribute gives Nothing, which compares equal to "", so GotDesc is set only
@@ -287,6 +288,7 @@ Partial Public Class ATVService
                 End If
             End If
         Next
+        Return 0
     End Function
 
 

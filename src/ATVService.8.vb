@@ -286,9 +286,9 @@ Partial Public Class ATVService
         ' The last three characters pick the format: edr and edt are written as XML, and any other
         ' extension uses the tagged text format below.
         If LCase(Mid(FileNameIn, Len(FileNameIn) - 2, Len(FileNameIn))) = "edr" Then
-            SaveXML(FileNameIn, sBFDFileName)
+            If SaveXML(FileNameIn, sBFDFileName) = CStr(False) Then GoTo ErrSave
         ElseIf LCase(Mid(FileNameIn, Len(FileNameIn) - 2, Len(FileNameIn))) = "edt" Then
-            SaveXML(FileNameIn, sBFDFileName)
+            If SaveXML(FileNameIn, sBFDFileName) = CStr(False) Then GoTo ErrSave
         Else
             sFileName = FileNameIn
             If MyDir(sFileName, vbNormal) <> "" Then File.Delete(sFileName)
@@ -305,7 +305,7 @@ Partial Public Class ATVService
 
             Try
                 WriteLine(iFile, "DO NOT MODIFY THE FILE!!!!!!")
-                WriteLine(iFile, "AspenTech/JALDEVIK " & VersionPub & " (" & Version & ") " & Today & " " & TimeOfDay)
+                WriteLine(iFile, "BelneLia/EDR " & VersionPub & " (" & Version & ") " & Today & " " & TimeOfDay)
                 If mFileDescription <> "" Then WriteLine(iFile, "[FileDescription]", mFileDescription, "", "", 0, 0)
                 For Each mApp In mcolApp.Values
                     With mApp

@@ -12,7 +12,7 @@ Friend Class RunApp
         Try
             Dim loader As UtilityDomain = CType(domain.CreateInstanceAndUnwrap(GetType(UtilityDomain).Assembly.FullName, GetType(UtilityDomain).FullName), UtilityDomain)
             loader.LoadAssembly(ProgPath & "XEQ\UnmanagedEngineWrapper.DLL")
-            Return CInt(loader.ExecuteMethod(AppName, Nothing, New Object() {hWnd, ProgPath, FileName, RunOpt, nIsEquation}))
+            Return CInt(loader.ExecuteMethod(AppName, Nothing, New Object() {hWnd, ProgPath, FileName, RunOpt, nIsEquation, Nothing}))
         Finally
             AppDomain.Unload(domain)
         End Try

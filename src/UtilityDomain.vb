@@ -24,11 +24,11 @@ Friend Class UtilityDomain
 
     Public Function ExecuteMethod(ByVal memberToInvoke As String, ByVal monitor As Object, ByVal methodArgs As Object()) As Object
 
-        ' For member "Run" this builds RunWrapper with the monitor as its only constructor
-        ' argument, then invokes its method Run.
-        _type = _assembly.GetType(memberToInvoke & "Wrapper")
+        ' For member "Run" this builds UnmanagedEngineWrapper.RunWrapper, as LoadAppVB does, then
+        ' invokes its method Run; the monitor goes with the method's arguments.
+        _type = _assembly.GetType("UnmanagedEngineWrapper." & memberToInvoke & "Wrapper")
         _instance = _assembly.CreateInstance(_type.FullName, False, _
-                                         System.Reflection.BindingFlags.CreateInstance, Nothing, New Object() {monitor}, _
+                                         System.Reflection.BindingFlags.CreateInstance, Nothing, Nothing, _
                                          Nothing, Nothing)
 
 

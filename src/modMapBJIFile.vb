@@ -148,11 +148,11 @@ Module modMapBJIFile
             buArr(1) = .Arrays("NozNum")
             If (qexch.Value("") = 5) Then
                 If (lnoz.Value("") = 1) Then
-                    If buArr(1).Values(1) = 2 & buArr(1).Values(2) = 1 Then
+                    If buArr(1).Values(1) = 2 And buArr(1).Values(2) = 1 Then
                         qexch.Value("") = 9
                     End If
                 ElseIf (lnoz.Value("") = 2) Then
-                    If buArr(1).Values(4) = 2 & buArr(1).Values(5) = 1 Then
+                    If buArr(1).Values(4) = 2 And buArr(1).Values(5) = 1 Then
                         qexch.Value("") = 9
                     End If
                 End If
@@ -554,7 +554,7 @@ Module modMapBJIFile
                     qHSflow = .Scalars("FlRaHS")
                     qHSflow.szValue = ""
                     If (.Scalars("FlRaVapInHS").IsEmpty = False) Then
-                        qHSflow.Value("") = .Scalars("FlRaVapInHS")
+                        qHSflow.Value("") = .Scalars("FlRaVapInHS").Value("")
                     End If
                     If (.Scalars("FlRaLiqInHS").IsEmpty = False) Then
                         qHSflow.Value("") = qHSflow.Value("") + .Scalars("FlRaLiqInHS").Value("")
@@ -717,7 +717,7 @@ Module modMapBJIFile
                         qHSflow = .Scalars("FlRaHS")
                         qHSflow.szValue = ""
                         If (.Scalars("FlRaVapInHS").IsEmpty = False) Then
-                            qHSflow.Value("") = .Scalars("FlRaVapInHS")
+                            qHSflow.Value("") = .Scalars("FlRaVapInHS").Value("")
                         End If
                         If (.Scalars("FlRaLiqInHS").IsEmpty = False) Then
                             qHSflow.Value("") = qHSflow.Value("") + .Scalars("FlRaLiqInHS").Value("")
@@ -815,7 +815,7 @@ Module modMapBJIFile
                     qHSflow = .Scalars("FlRaCS")
                     qHSflow.szValue = ""
                     If (.Scalars("FlRaVapInCS").IsEmpty = False) Then
-                        qHSflow.Value("") = .Scalars("FlRaVapInCS")
+                        qHSflow.Value("") = .Scalars("FlRaVapInCS").Value("")
                     End If
                     If (.Scalars("FlRaLiqInCS").IsEmpty = False) Then
                         qHSflow.Value("") = qHSflow.Value("") + .Scalars("FlRaLiqInCS").Value("")
@@ -946,7 +946,7 @@ Module modMapBJIFile
                         qHSflow = .Scalars("FlRaCS")
                         qHSflow.szValue = ""
                         If (.Scalars("FlRaVapInCS").IsEmpty = False) Then
-                            qHSflow.Value("") = .Scalars("FlRaVapInCS")
+                            qHSflow.Value("") = .Scalars("FlRaVapInCS").Value("")
                         End If
                         If (.Scalars("FlRaLiqInCS").IsEmpty = False) Then
                             qHSflow.Value("") = qHSflow.Value("") + .Scalars("FlRaLiqInCS").Value("")

@@ -132,11 +132,11 @@ Namespace ATVInterfacesVB
     End Enum
 
     Public Enum ATVVariableType
-        VTBoolean = 0
+        VTNumeric = 0
         VTDropList = 1
         VTLongInteger = 2
-        VTNumeric = 3
-        VTSingleLine = 4
+        VTSingleLine = 3
+        VTBoolean = 4
         VTText = 5
     End Enum
 

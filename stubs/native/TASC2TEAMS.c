@@ -9,16 +9,20 @@
 #include <string.h>
 
 /* VBByRefStr arguments arrive as char* buffers; strip trailing blanks/padding a caller may
- * have left in a fixed-length VB string. */
+ * have left in a fixed-length VB string, and turn the Windows separators the caller writes
+ * (e.g. the temp folder's "BJACTEMP\") into '/'. */
 static void standin_trim(char *out, size_t outsz, const char *in)
 {
-    size_t n = strlen(in);
+    size_t i, n = strlen(in);
     while (n > 0 && (in[n - 1] == ' ' || in[n - 1] == '\t' || in[n - 1] == '\r' || in[n - 1] == '\n'))
         n--;
     if (n >= outsz)
         n = outsz - 1;
     memcpy(out, in, n);
     out[n] = '\0';
+    for (i = 0; i < n; i++)
+        if (out[i] == '\\')
+            out[i] = '/';
 }
 
 static int standin_copy_file(const char *src_arg, const char *dst_arg)

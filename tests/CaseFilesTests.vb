@@ -1,0 +1,95 @@
+Imports System.IO
+Imports ATVDataServer
+Imports ATVInterfacesVB
+
+' Jobs J7 and J8: a case saved by ATVService.SaveApp and opened again by LoadApp in a new
+' service keeps its input values, their units and its results, in each file format.
+Public Class CaseFilesTests
+    Implements IDisposable
+
+    Private ReadOnly mFolder As String = Path.Combine(Path.GetTempPath(), "casefiles" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New()
+        Directory.CreateDirectory(mFolder)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(mFolder, True)
+    End Sub
+
+    Private Shared Function NewService() As ATVService
+        Dim service As New ATVService()
+        service.Language = 1
+        Return service
+    End Function
+
+    <Theory>
+    <InlineData("case.edr")>
+    <InlineData("case.edt")>
+    <InlineData("case.dat")>
+    Public Sub SavedCaseReopensWithItsValuesUnitsAndResults(ByVal name As String)
+        Dim file As String = Path.Combine(mFolder, name)
+        Dim service As ATVService = NewService()
+        Dim app As IATVApp = service.LoadNewApp("Props")
+        app.Scalars("TempIn").szValue = "150"
+        app.Scalars("PresOperIn").Uom = "kPa"
+        app.Scalars("PresOperIn").szValue = "620"
+        app.ResultScalars("HeatLoad").szValue = "12.5"
+        Assert.True(service.SaveApp(file))
+
+        Dim service2 As ATVService = NewService()
+        Assert.True(service2.LoadApp(file, 1))
+        Dim app2 As IATVApp = service2.GetAppByName("Props")
+        Assert.Equal("150", app2.Scalars("TempIn").szValue)
+        Assert.Equal("F", app2.Scalars("TempIn").Uom)
+        Assert.Equal("620", app2.Scalars("PresOperIn").szValue)
+        Assert.Equal("kPa", app2.Scalars("PresOperIn").Uom)
+        Assert.Equal("12.5", app2.ResultScalars("HeatLoad").szValue)
+        Assert.Equal(app.ResultScalars("HeatLoad").Uom, app2.ResultScalars("HeatLoad").Uom)
+    End Sub
+
+    ' The XMLApp getter gives the case as XML, and its setter loads that XML into another service.
+    <Fact>
+    Public Sub XmlAppCarriesTheCaseToAnotherService()
+        Dim service As ATVService = NewService()
+        service.LoadNewApp("Props").Scalars("TempIn").szValue = "150"
+
+        Dim service2 As ATVService = NewService()
+        service2.XMLApp = service.XMLApp
+        Assert.Equal("150", service2.GetAppByName("Props").Scalars("TempIn").szValue)
+    End Sub
+
+    ' The drawings document of a case is saved beside the case file and opened with it.
+    <Fact>
+    Public Sub DrawingsDocumentIsSavedAndOpenedWithTheCase()
+        Dim bfd As String = Path.Combine(mFolder, "drawings.BFD")
+        IO.File.WriteAllLines(bfd, New String() {"BFD 1", "[Drawing] PROPS_Plan", "LINE 0 0 10 5"})
+        Dim doc As New BJDFile_NET.BJDFile
+        Assert.True(doc.OpenDocumentEx(bfd, "Props"))
+        Dim service As ATVService = NewService()
+        Dim app As ATVApp = CType(service.LoadNewApp("Props"), ATVApp)
+        app.BFDDoc = doc
+        Dim file As String = Path.Combine(mFolder, "case.dat")
+        Assert.True(service.SaveApp(file))
+        Assert.True(IO.File.Exists(Path.Combine(mFolder, "case.BFD")))
+
+        Dim service2 As ATVService = NewService()
+        Assert.True(service2.LoadApp(file, 1))
+        Dim doc2 As BJDFile_NET.BJDFile = CType(service2.GetAppByName("Props"), ATVApp).BFDDoc
+        Assert.Equal(1, doc2.GetSize())
+        Assert.Equal("PROPS_Plan", doc2.GetName(0))
+    End Sub
+
+    <Fact>
+    Public Sub OpeningAMissingOrForeignFileFails()
+        Dim service As ATVService = NewService()
+        Assert.False(service.LoadApp(Path.Combine(mFolder, "none.dat"), 1))
+        Assert.Equal(1205, service.GetExecErrorNum)
+
+        Dim file As String = Path.Combine(mFolder, "foreign.dat")
+        IO.File.WriteAllLines(file, New String() {"""first line""", """SomeOtherProgram 1.0"""})
+        Assert.False(service.LoadApp(file, 1))
+        Assert.Equal(1200, service.GetExecErrorNum)
+    End Sub
+
+End Class

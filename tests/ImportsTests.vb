@@ -1,0 +1,91 @@
+Imports System.IO
+Imports ATVDataServer
+Imports ATVInterfacesVB
+
+' Job J9: input files of other formats are read into cases.
+Public Class ImportsTests
+    Implements IDisposable
+
+    Private ReadOnly mFolder As String = Path.Combine(Path.GetTempPath(), "imports" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New()
+        Directory.CreateDirectory(mFolder)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(mFolder, True)
+    End Sub
+
+    Private Shared Function NewService() As ATVService
+        Dim service As New ATVService()
+        service.Language = 1
+        Return service
+    End Function
+
+    ' A coded input file: program flags, the unit set, then one "CODE     value" line a field.
+    Private Function WriteBji() As String
+        Dim file As String = Path.Combine(mFolder, "case.BJI")
+        IO.File.WriteAllLines(file, New String() {"TEAMSEXX=1", "XMEASURE=2", "TUBELNGX 6096", "TUBEPATX 30"})
+        Return file
+    End Function
+
+    ' The BJI import replaces the loaded programs by those the file names, in its unit set,
+    ' and maps its values (TeamsMapBJI copies the pattern and the tube length).
+    <Fact>
+    Public Sub BjiFileLoadsTheProgramsItNamesWithItsValues()
+        Dim service As ATVService = NewService()
+        service.LoadNewApp("Props")
+        service.LoadAppFromBjiFile(WriteBji(), 1)
+
+        Assert.Null(service.GetAppByName("Props"))
+        Dim app As IATVApp = service.GetAppByName("Teams")
+        Assert.Equal(2, app.UomSet)
+        Assert.Equal("6096", app.Scalars("TubeLng").szValue)
+        Assert.Equal("mm", app.Scalars("TubeLng").Uom)
+        Assert.Equal("30", app.Scalars("TubePattern").szValue)
+        Assert.Equal("6096", app.Scalars("TubeLenInches").szValue)
+    End Sub
+
+    ' RunAppDirect turns a BJI file into the engine's .BJT input of the named program before
+    ' the engine runs (the run itself belongs to the engine's stand-in).
+    <Fact>
+    Public Sub RunAppDirectWritesTheEngineInputFromABjiFile()
+        Dim service As ATVService = NewService()
+        Dim bji As String = WriteBji()
+        Record.Exception(Sub() service.RunAppDirect(bji, "Teams", 0, ""))
+
+        Dim lines As String() = IO.File.ReadAllLines(Path.ChangeExtension(bji, "BJT"))
+        Assert.Contains(lines, Function(l) l.StartsWith("""[BeginApplication]"",""Teams"",#FALSE#,100,2,"))
+        Assert.Contains(lines, Function(l) l.StartsWith("""TubeLng"",""6096"",""mm"""))
+        Assert.Empty(service.Apps)
+    End Sub
+
+    ' The TASC and HTRI converters hand on a file already in the result layout the loader reads.
+    <Fact>
+    Public Sub TascFileLoadsIntoTheNamedProgram()
+        Dim file As String = Path.Combine(mFolder, "case.tsc")
+        IO.File.WriteAllLines(file, New String() {"""TempInSS"",150,0", """HTRIUOM"",2,0"})
+        Dim service As ATVService = NewService()
+        Assert.True(service.LoadAppFromTASCFile(file, "Teams"))
+        Assert.Equal(150.0, CDbl(service.GetAppByName("Teams").Scalars("TempInSS").Value("C")), 3)
+    End Sub
+
+    <Fact>
+    Public Sub HtriFileLoadsTheProgramAndTheThermalPrograms()
+        Dim file As String = Path.Combine(mFolder, "case.DBO")
+        IO.File.WriteAllLines(file, New String() {"""TempInHS"",150,0", """TempInSS"",120,0", """HTRIUOM"",2,0"})
+        Dim service As ATVService = NewService()
+        Assert.True(service.LoadAppFromHTRIFile(file, "Tasc"))
+        Assert.Equal(150.0, CDbl(service.GetAppByName("Tasc").Scalars("TempInHS").Value("C")), 3)
+        Assert.NotNull(service.GetAppByName("Acol"))
+    End Sub
+
+    <Fact>
+    Public Sub ImportOfAMissingFileLoadsNothing()
+        Dim service As ATVService = NewService()
+        Assert.False(service.LoadAppFromHTRIFile(Path.Combine(mFolder, "none.DBO"), "Tasc"))
+        Assert.False(service.LoadAppFromTASCFile(Path.Combine(mFolder, "none.tsc"), "Teams"))
+        Assert.Empty(service.Apps)
+    End Sub
+
+End Class

@@ -1,9 +1,10 @@
 /*
- * Stand-in for HTRI2BJAC.dll (HTRI2BJAC, declared in src/modCommon.vb). The real converter's
- * source format is not available, so this hands the input on unchanged: it copies the file
- * named by the first argument to the temp file named by the second and returns 0, the success
- * value the caller (ATVService.17.vb, LoadAppFromHTRIFile) expects; nonzero if the copy fails.
- * Both strings arrive as VBByRefStr (char* buffers); prog is ignored.
+ * Stand-in for the converters HTRI2BJAC.dll and TASC2TEAMS.dll (declared in src/modCommon.vb),
+ * built once for each with CONVERTER set to its entry name. The real converters' source formats
+ * are not available, so this hands the input on unchanged: it copies the file named by the first
+ * argument to the temp file named by the second and returns 0, the success value the callers
+ * (ATVService.17.vb, LoadAppFromHTRIFile and LoadAppFromTASCFile) expect; nonzero if the copy
+ * fails. Both strings arrive as VBByRefStr (char* buffers); prog is ignored.
  */
 #include <stdio.h>
 #include <string.h>
@@ -58,8 +59,8 @@ static int standin_copy_file(const char *src_arg, const char *dst_arg)
     return rc;
 }
 
-int HTRI2BJAC(char *htriName, char *tempFile, int prog)
+int CONVERTER(char *sourceName, char *tempFile, int prog)
 {
     (void)prog;
-    return standin_copy_file(htriName, tempFile);
+    return standin_copy_file(sourceName, tempFile);
 }

@@ -291,10 +291,10 @@ Partial Public Class ATVApp
         End If
     End Sub
     Friend Sub AddDrawingName(ByVal DrawingName As String, ByVal ID As Integer)
-        ' The ID is padded to three digits in front of the name, so ID 7 with "Plan" gives the key
-        ' "007Plan" with value "D7". The same name can then be stored under different IDs, but
-        ' Dictionary.Add throws on a repeated key.
-        mDrawingNames.Add(Format(ID, "000") + DrawingName, "D" + CStr(ID)) 'keep duplicate viewname in order
+        ' The ID is padded to three digits in front of the name, so ID 7 with "Plan" gives the value
+        ' "007Plan" under the key "D7". The same name can then be stored under different IDs, but
+        ' Dictionary.Add throws on a repeated ID.
+        mDrawingNames.Add("D" + CStr(ID), Format(ID, "000") + DrawingName) 'keep duplicate viewname in order
     End Sub
 
     Friend Sub RaiseRunFinished() Implements IATVApp.RaiseRunFinished

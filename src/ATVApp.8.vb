@@ -59,7 +59,7 @@ Partial Public Class ATVApp
     Public Sub DisplayDrawing(ByVal hWnd As Integer, ByVal DrawingID As Integer) Implements IATVApp.DisplayDrawing
         ' The key is "D" followed by the ID. The dictionary indexer throws for an unknown ID, and
         ' that happens before the Try. The first three characters of the stored name are dropped.
-        ' For example, application "Tasc" with value "D01Pic" gives "TASC_Pic".
+        ' For example, application "Tasc" with value "001Pic" gives "TASC_Pic".
         Dim ShName As String = mDrawingNames($"D{DrawingID}")
         ShName = UCase(mName) & "_" & Mid(ShName, 4)
         ' Any drawing failure is swallowed, so the window simply shows nothing.
@@ -116,9 +116,9 @@ Partial Public Class ATVApp
             ShName = UCase(mName) & "_"
             If DrawingID <> 0 Then
 
-                ' Picks any key containing "0" followed by the ID. For example, ID 1 searches for
-                ' "01". If several keys match, the last one enumerated wins.
-                For Each draw As String In mDrawingNames.Keys
+                ' Picks any stored name containing "0" followed by the ID. For example, ID 1
+                ' searches for "01". If several names match, the last one enumerated wins.
+                For Each draw As String In mDrawingNames.Values
                     If draw.Contains("0" & DrawingID) Then
                         InpName = draw
                     End If
@@ -126,7 +126,7 @@ Partial Public Class ATVApp
                 If InpName <> "" Then
                     ' ShName already ends with "_", so the file gets a double underscore while the
                     ' sheet name gets a single one. For example, base "job", application "Tasc"
-                    ' and key "D01Pic" give "job-TASC__Pic.DXF" and sheet "TASC_Pic".
+                    ' and name "001Pic" give "job-TASC__Pic.DXF" and sheet "TASC_Pic".
                     NewName = NewName & "-" & ShName & "_" & VB.Mid(InpName, 4) & ".DXF"
                     ' Delete the DXF file if it already
                     ' exists.
@@ -140,7 +140,7 @@ Partial Public Class ATVApp
             Else
                 ' Export all drawings to DXF.
                 If mDrawingNames.Count > 0 Then
-                    For Each key In mDrawingNames.Keys
+                    For Each key In mDrawingNames.Values
                         InpName = NewName & "-" & ShName & "_" & VB.Mid(key, 4) & ".DXF"
                         ' Delete the DXF file if it already
                         ' exists.

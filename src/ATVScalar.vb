@@ -893,8 +893,8 @@ Public Class ATVScalar
                 If Not mControl Is Nothing Then
                     ' Controls are updated on the WPF dispatcher thread. When called from another
                     ' thread, BeginInvoke queues the update, so it can run after this setter has
-                    ' returned.
-                    If System.Windows.Application.Current.Dispatcher.CheckAccess() Then
+                    ' returned. With no WPF application in the host they are updated here.
+                    If System.Windows.Application.Current Is Nothing OrElse System.Windows.Application.Current.Dispatcher.CheckAccess() Then
                         ' The dispatcher thread is the current thread
                         mControl.SetData("", 0)
                     Else
@@ -1075,7 +1075,7 @@ Public Class ATVScalar
             End If
             mUom = NewUom
             If Not mControl Is Nothing Then
-                If System.Windows.Application.Current.Dispatcher.CheckAccess() Then
+                If System.Windows.Application.Current Is Nothing OrElse System.Windows.Application.Current.Dispatcher.CheckAccess() Then
                     mControl.SetData("", 0)
                 Else
                     System.Windows.Application.Current.Dispatcher.BeginInvoke(Sub() mControl.SetData("", 0))
@@ -1137,7 +1137,7 @@ Public Class ATVScalar
         If Not mArray Is Nothing Then mArray.SetValue(vData, mElement)
         CheckStatus()
         If Not mControl Is Nothing Then
-            If System.Windows.Application.Current.Dispatcher.CheckAccess() Then
+            If System.Windows.Application.Current Is Nothing OrElse System.Windows.Application.Current.Dispatcher.CheckAccess() Then
                 mControl.SetData("", 0)
             Else
                 System.Windows.Application.Current.Dispatcher.BeginInvoke(Sub() mControl.SetData("", 0))

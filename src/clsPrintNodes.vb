@@ -54,7 +54,7 @@ Public Class clsPrintNodes
     ''' A missing key throws KeyNotFoundException, unlike the other collections here, which return
     ''' Nothing.
     ''' </summary>
-    Public ReadOnly Property Item(ByVal vntIndexKey As Object) As IclsPrintNode Implements IclsPrintNodes.Item
+    Default Public ReadOnly Property Item(ByVal vntIndexKey As Object) As IclsPrintNode Implements IclsPrintNodes.Item
         Get
             'used when referencing an element in the collection by its key
             Item = mCol(vntIndexKey)
@@ -73,10 +73,10 @@ Public Class clsPrintNodes
 
 
     ''' <summary>
-    ''' Enumeration yields KeyValuePair(Of String, IclsPrintNode), so loops must read .Value.
+    ''' Enumeration yields the nodes, in the order they were added.
     ''' </summary>
     Public Function GetEnumerator() As IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
-        GetEnumerator = mCol.GetEnumerator
+        GetEnumerator = mCol.Values.GetEnumerator
     End Function
 
     ''' <summary>

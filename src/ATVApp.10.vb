@@ -543,7 +543,7 @@ Partial Public Class ATVApp
                     uom1 = temp1.Uom
                     For i = 1 To .Sets
                         j = 1
-                        For i1 = 2 To limit
+                        For i1 = 2 To .SizePerSet
                             If IsNumeric(.szValues2(i1, i)) = True Then
                                 ' The increment is the difference of consecutive numeric
                                 ' cumulative rows, so cumulative 0, 100000 and 250000 give

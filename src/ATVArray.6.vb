@@ -431,10 +431,10 @@ Partial Class ATVArray
         Dim bError As Boolean
         Dim bWarning As Boolean
 
-        ' Indices here address the arrays directly from 0. Both must lie in 1 to mSize - 1, or
+        ' Indices here address the arrays directly from 0. Both must lie in 0 to mSize - 1, or
         ' nothing is swapped.
-        If Element1 < 1 Or Element1 >= (mSize) Then Exit Sub
-        If Element2 < 1 Or Element2 >= (mSize) Then Exit Sub
+        If Element1 < 0 Or Element1 >= (mSize) Then Exit Sub
+        If Element2 < 0 Or Element2 >= (mSize) Then Exit Sub
 
         ' The parallel per-element arrays are swapped together, so the flags stay with their
         ' values.

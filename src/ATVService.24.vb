@@ -536,10 +536,10 @@ NextThermoInfoDel:
                 For Each obj In objApp.Objects
                     If obj.VType = "ATVThermoInfo.ATVInfoContainer" Then
                         Dim tag As String = obj.Name
-                        ' Container names are "COMThermoInfo" plus the stream number, so Mid from
-                        ' 14 reads the number after that 13-character prefix. For example,
-                        ' "COMThermoInfo4" gives 4 and is removed when NumberOfStreams is 2.
-                        If (Val(Mid(tag, 14)) > NumberOfStreams) Then
+                        ' The stream number follows the "COMThermoInfo" prefix (ThermoInfoStream).
+                        ' For example, "COMThermoInfo4" gives 4 and is removed when
+                        ' NumberOfStreams is 2.
+                        If (ThermoInfoStream(tag) > NumberOfStreams) Then
                             objApp.Objects(obj.Name).Clear()
                             objApp.Objects.Remove(tag)
                             ' The collection has just changed, so enumeration stops here. The

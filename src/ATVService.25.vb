@@ -30,14 +30,13 @@ Partial Public Class ATVService
             With objItem
                 If objItem.Name.Contains("COMThermo") Then
                     str1 = objItem.Name
-                    ' "COMThermoInfo" is 13 characters, so the stream number starts at 14:
-                    ' "COMThermoInfo3" gives 3. Val returns 0 for a name with no number there.
-                    If Val(Mid(str1, 14)) = Stream1 Then
+                    ' "COMThermoInfo3" gives stream 3; see ThermoInfoStream for lettered names.
+                    If ThermoInfoStream(str1) = Stream1 Then
                         objStream1 = objItem
                         VarIndex = i
                         Stream1Exist = True
                     End If
-                    If Val(Mid(str1, 14)) = Stream2 Then
+                    If ThermoInfoStream(str1) = Stream2 Then
                         objStream2 = objItem
                         VarIndex2 = i
                         Stream2Exist = True
@@ -48,11 +47,11 @@ Partial Public Class ATVService
         Next objItem
         If Stream1Exist And Stream2Exist Then
             ' Both are removed before either is re-added, so neither new name collides with an old
-            ' one. Each value comes back under the other stream's number.
+            ' one. Each value comes back under the other stream's container name.
             objApp.Objects.Remove(objStream1.Name)
             objApp.Objects.Remove(objStream2.Name)
-            objApp.Objects.Add(objApp, objStream1.Value, "COMThermoInfo" & CStr(Stream2), "ATVThermoInfo.ATVInfoContainer", False, 0)
-            objApp.Objects.Add(objApp, objStream2.Value, "COMThermoInfo" & CStr(Stream1), "ATVThermoInfo.ATVInfoContainer", False, 0)
+            objApp.Objects.Add(objApp, objStream1.Value, objStream2.Name, "ATVThermoInfo.ATVInfoContainer", False, 0)
+            objApp.Objects.Add(objApp, objStream2.Value, objStream1.Name, "ATVThermoInfo.ATVInfoContainer", False, 0)
         End If
         ' Array swapping below runs even when a stream container was not found.
         If objApp.Name = "Fire" Then
@@ -85,6 +84,17 @@ Partial Public Class ATVService
             End Select
         Next dr
     End Sub
+    '********************************************************************
+    ' Stream number of a thermo container: "COMThermoInfo" is 13 characters, so "COMThermoInfo3"
+    ' gives 3. Tasc and Acol containers are lettered (InitializeThermoInfo) and follow their
+    ' property aliases: HS and TS are stream 1, CS and OT stream 2.
+    Private Function ThermoInfoStream(ByVal Name As String) As Integer
+        Select Case Mid(Name, 14)
+            Case "HS", "TS" : Return 1
+            Case "CS", "OT" : Return 2
+        End Select
+        Return Val(Mid(Name, 14))
+    End Function
     '********************************************************************
     Function CloseMessageWindow() As Integer
         Dim obj As System.Windows.Forms.Form
@@ -131,6 +141,8 @@ Partial Public Class ATVService
         SetSourceToUser = True
 
         ' Check the flow direction for tube and plate sides
+        ' Both programs must be loaded; otherwise there is nothing to transfer.
+        If Not mcolApp.ContainsKey(FromApp) OrElse Not mcolApp.ContainsKey(ToApp) Then Exit Sub
         Apps(0) = mcolApp.Item(FromApp)
         Apps(1) = mcolApp.Item(ToApp)
         ' Acol inputs cross sides only toward Aple or Tasc, and only when TempInTS is below

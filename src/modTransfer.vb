@@ -1446,8 +1446,8 @@ Module modTransfer
                 pApp.Scalars("TypeBundle").Value("") = enumThTubeBund.tbnInLine
         End Select
         ' The scalar object itself is assigned here, not its Value.
-        If sapp.Scalars("NozNumIn").Value("") > 0 Then pApp.Arrays("NozNumTS").Values(1, "") = sapp.Scalars("NozNumIn") 'consider number of inlets with additonal boolean
-        If sapp.Scalars("NozNumOut").Value("") > 0 Then pApp.Arrays("NozNumTS").Values(2, "") = sapp.Scalars("NozNumOut")
+        If sapp.Scalars("NozNumIn").Value("") > 0 Then pApp.Arrays("NozNumTS").Values(1, "") = sapp.Scalars("NozNumIn").Value("") 'consider number of inlets with additonal boolean
+        If sapp.Scalars("NozNumOut").Value("") > 0 Then pApp.Arrays("NozNumTS").Values(2, "") = sapp.Scalars("NozNumOut").Value("")
 
         With sapp.Scalars("TubeFinMtl")
             pApp.Arrays("arTubeFinMtl").szValues(1) = .szValue
@@ -1585,7 +1585,7 @@ Module modTransfer
         If DoCheck Then pApp.CheckData(False)
     End Function
     ''' <summary>
-    ''' Messages always appear in a box. They are also written to a log only when DoCheck is False.
+    ''' Messages appear in a box when DoCheck is True and are written to a log when it is False.
     ''' logFile is ByRef, so the file number opened on the first message returns to the caller and
     ''' later messages reuse it.
     ''' </summary>
@@ -1594,14 +1594,16 @@ Module modTransfer
             If logFile = -1 Then
                 logFile = FreeFile()
                 ' Replaces the last three characters of the case file name with "log", for example
-                ' "case.abc" becomes "case.log". This assumes a three-character extension.
-                Dim fileLogName As String = Left(gService.Filename, Len(gService.Filename) - 3) & "log"
+                ' "case.abc" becomes "case.log". This assumes a three-character extension. Without a
+                ' case file name the log is "Transfer.log" in the temp folder.
+                Dim fileLogName As String = If(gService.Filename = "", gService.GetTempPath() & "Transfer.", Left(gService.Filename, Len(gService.Filename) - 3)) & "log"
                 ' OpenMode.Output truncates any existing log, so only this run's messages remain.
                 FileOpen(logFile, fileLogName, OpenMode.Output)
             End If
             PrintLine(logFile, Msg)
+        Else
+            MsgBox(Msg, , "EDR")
         End If
-        MsgBox(Msg, , "EDR")
 
     End Function
 

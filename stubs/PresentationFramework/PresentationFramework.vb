@@ -31,3 +31,33 @@ Namespace System.Windows
     End Class
 
 End Namespace
+
+Namespace System.Windows.Threading
+
+    ' Stand-in for WPF's dispatcher (Mono's WindowsBase lacks the Action overloads the code is
+    ' compiled against, so methods naming them could not be compiled at run time). There is one
+    ' thread of work: access is always granted and work runs at once.
+    Public Class Dispatcher
+        Private Shared ReadOnly mCurrent As New Dispatcher
+
+        Public Shared ReadOnly Property CurrentDispatcher As Dispatcher
+            Get
+                Return mCurrent
+            End Get
+        End Property
+
+        Public Function CheckAccess() As Boolean
+            Return True
+        End Function
+
+        Public Sub Invoke(ByVal method As Action)
+            method()
+        End Sub
+
+        Public Function BeginInvoke(ByVal method As Action, ByVal ParamArray args() As Object) As Object
+            method()
+            Return Nothing
+        End Function
+    End Class
+
+End Namespace

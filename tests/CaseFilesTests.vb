@@ -63,7 +63,7 @@ Public Class CaseFilesTests
     <Fact>
     Public Sub DrawingsDocumentIsSavedAndOpenedWithTheCase()
         Dim bfd As String = Path.Combine(mFolder, "drawings.BFD")
-        IO.File.WriteAllLines(bfd, New String() {"BFD 1", "[Drawing] PROPS_Plan", "LINE 0 0 10 5"})
+        IO.File.WriteAllLines(bfd, New String() {"DRAWING PROPS_Plan", "LINE 0 0 10 5", "END", "DRAWING TEAMS_Plan", "END"})
         Dim doc As New BJDFile_NET.BJDFile
         Assert.True(doc.OpenDocumentEx(bfd, "Props"))
         Dim service As ATVService = NewService()

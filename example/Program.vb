@@ -3,8 +3,8 @@ Imports ATVInterfacesVB
 
 ' A short host: starts the data server, makes a case of the program named on the command line,
 ' sets the input values given as name=value, prints them in the case's unit set and in another
-' one, and ends the server.
-'   mono bin/XEQ/Example.exe Tasc TempInHS=150 TempOutHS=90
+' one, checks and runs the case and prints the run's messages and results, and ends the server.
+'   mono bin/XEQ/Example.exe Tasc TempInHS=150 TempOutHS=90 TempInCS=20 FlRaHS=2 FlRaCS=3
 Module Program
 
     Function Main(ByVal args As String()) As Integer
@@ -15,6 +15,7 @@ Module Program
 
         Dim service As New ATVService()
         service.Language = 1
+        service.MainForm = New HostMainForm()
         Dim app As IATVApp = service.LoadNewApp(args(0))
 
         Dim names As New List(Of String)
@@ -33,6 +34,20 @@ Module Program
         app.UomSet = If(app.UomSet = 1, 2, 1)
         PrintValues(app, names)
 
+        ' Check the input and run the case.
+        app.CheckData()
+        Console.WriteLine("status " & app.Status & ", can run " & app.CanRun)
+        Dim errorNum As Integer = app.Run()
+        Console.WriteLine("run error " & errorNum & If(errorNum > 0, ": " & service.GetExecError(errorNum, "", 1), ""))
+        For Each result As IATVArray In app.ResultArrays
+            For i As Short = 1 To result.GetNonEmptySize()
+                Console.WriteLine("  " & result.VName & "(" & i & ") = " & result.szValues(i) & " " & result.Uom)
+            Next
+        Next
+        For Each result As IATVScalar In app.ResultScalars
+            If Not result.IsEmpty() Then Console.WriteLine("  " & result.VName & " = " & result.szValue & " " & result.Uom)
+        Next
+
         service.CleanUp()
         Return 0
     End Function
@@ -46,3 +61,19 @@ Module Program
     End Sub
 
 End Module
+
+' The host's main form as the service calls it during a run (late bound): its status bar and run
+' menu. A console host has neither, so the status goes to the console.
+Public Class HostMainForm
+    Public Property UserCustomDBFilesLocation As String = ""
+
+    Public Sub SetStatusBarMsg(ByVal msg As String, ByVal icon As Integer)
+        Console.WriteLine("[" & msg & "]")
+    End Sub
+
+    Public Sub SaveFile()
+    End Sub
+
+    Public Sub EnableRunMenu(ByVal appName As String, ByVal enabled As Boolean)
+    End Sub
+End Class

@@ -38,17 +38,18 @@ Partial Public Class ATVApp
                 End If
 
             Else
-                ' Only a pending recall flag makes the background task run CheckData, and the flag
-                ' is read once when the task starts. Any later call that arrives while the task
-                ' runs just sets the flag again.
+                ' The background task checks once, and again for each call that arrived while it
+                ' ran (those only set the recall flag).
                 _AsyncCheckIsRunning = True
                 Task.Factory.StartNew(Sub()
                                           Dim bSuppressEvent As Boolean
-                                          If _RecallAsyncCheckData Then
+                                          AsyncCheckThread = Thread.CurrentThread
+                                          Do
+                                              _RecallAsyncCheckData = False
                                               bSuppressEvent = SuppressEvents
                                               CheckData(SuppressEvents:=bSuppressEvent)
-                                              _RecallAsyncCheckData = False
-                                          End If
+                                          Loop While _RecallAsyncCheckData
+                                          AsyncCheckThread = Nothing
                                           _AsyncCheckIsRunning = False
                                       End Sub)
 
@@ -59,11 +60,9 @@ Partial Public Class ATVApp
     End Function
 
     Public Function CheckData(Optional ByVal SuppressEvents As Boolean = False) As Integer Implements ATVInterfacesVB.IATVApp.CheckData
-        If _AsyncCheckIsRunning Then
-            CheckDataBarrier = New Barrier(2)
-            CheckDataBarrier.SignalAndWait()
-            CheckDataBarrier.Dispose()
-            CheckDataBarrier = Nothing
+        ' Another caller waits until the background check has ended.
+        If _AsyncCheckIsRunning AndAlso Thread.CurrentThread IsNot AsyncCheckThread Then
+            SpinWait.SpinUntil(Function() Not _AsyncCheckIsRunning)
         End If
 
         Dim bStatus As Boolean

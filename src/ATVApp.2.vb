@@ -95,12 +95,12 @@ Partial Public Class ATVApp
     Public Property Engine As IEDREngine Implements ATVInterfacesVB.IATVApp.Engine
         Get
             If m_Engine Is Nothing Then
-                ' Teams and Teamsc share one engine. If the partner app is already loaded, its
-                ' engine is reused and no new instance is created.
-                If Name = "Teams" AndAlso mService.GetAppByName("Teamsc") IsNot Nothing Then
+                ' Teams and Teamsc share one engine. If the partner app is already loaded with an
+                ' engine, that engine is reused and no new instance is created.
+                If Name = "Teams" AndAlso mService.GetAppByName("Teamsc") IsNot Nothing AndAlso CType(mService.GetAppByName("Teamsc"), ATVApp).m_Engine IsNot Nothing Then
                     m_Engine = mService.GetAppByName("Teamsc").Engine
                     Return m_Engine
-                ElseIf Name = "Teamsc" AndAlso mService.GetAppByName("Teams") IsNot Nothing Then
+                ElseIf Name = "Teamsc" AndAlso mService.GetAppByName("Teams") IsNot Nothing AndAlso CType(mService.GetAppByName("Teams"), ATVApp).m_Engine IsNot Nothing Then
                     m_Engine = mService.GetAppByName("Teams").Engine
                     Return m_Engine
                 End If

@@ -319,14 +319,14 @@ Partial Public Class ATVApp
 
     ' Type of Process (1-SIM 2-EXEC 3-SIZE 4-EVAL 5-MTA 6-PLOT)
     Public Function Run2(Optional ByVal RunType As Integer = 1) As Integer Implements IATVApp.Run2
-        ' Excel change handling stays off for the whole run. The early returns for -2 and a
-        ' licence failure leave it off.
+        ' Excel change handling stays off for the whole run.
         mEnableExcelChange = False
         Dim ProcessType As Integer
         Dim oldShow As Boolean
 
         If Not mService.DoesAppExist(mName) Then
             Run2 = -2
+            mEnableExcelChange = True
             Exit Function
         End If
 
@@ -352,6 +352,7 @@ Partial Public Class ATVApp
             ' Without a licence, the service error number is returned before anything runs,
             ' and SecurityLogout is not reached.
             If Not .CheckOutAppLicense(Me) Then
+                mEnableExcelChange = True
                 Return .GetExecErrorNum
             End If
             ' The status window is hidden during the run, and the earlier setting is put back

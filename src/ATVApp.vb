@@ -640,10 +640,9 @@ Partial Public Class ATVApp
 #Region " Variables to support asynchronous data checking "
 
     ''' <summary>
-    ''' Barrier object to synchronise the background 
-    ''' worker monitor loop with the background worker threads
+    ''' The thread of the running background check; other callers of CheckData wait for it
     ''' </summary>
-    Private CheckDataBarrier As Threading.Barrier
+    Private AsyncCheckThread As Threading.Thread
 
 #End Region
 

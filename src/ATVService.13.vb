@@ -125,13 +125,14 @@ Partial Public Class ATVService
             With o
                 If (.Source = ATVDataSource.ATVEmpty) And Not SaveDefaults Then GoTo NextO
 
-                ' Only variables listed in the conversion table are saved. A failed lookup is
-                ' treated as "not listed" and the scalar is skipped.
+                ' Only variables listed in the conversion table are saved; an unlisted one gives
+                ' Nothing and the scalar is skipped.
                 Try
                     x = v(.VName)
                 Catch
                     GoTo NextO
                 End Try
+                If x Is Nothing Then GoTo NextO
                 Select Case .Category
                     Case ATVVariableType.VTDropList
                         ' BEXFilename is never written to the file.
@@ -177,6 +178,7 @@ NextO:
                 Catch
                     GoTo NextA
                 End Try
+                If x Is Nothing Then GoTo NextA
 
                 ' The array header carries the entry count n, so n data rows must follow it.
                 If Not x Is Nothing Then WriteLine(fn, .VName, "", .Uom, "", x.GvalNumber, n)

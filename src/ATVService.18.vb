@@ -554,6 +554,7 @@ Partial Public Class ATVService : Implements ATVInterfacesVB.IATVService
 
                 RunID = GetUniqueName("AC")
                 theApp.RunID = RunID
+                EngFile = EngFile & RunID
                 If iOptPathItemNum > 0 Then
                     iOptPathOffset = theApp.Scalars.Item("OptPathOffset").Value("")
                 Else
@@ -595,8 +596,6 @@ Partial Public Class ATVService : Implements ATVInterfacesVB.IATVService
                 End If
                 oMon = Nothing
                 If retVal = 0 Then
-                    ' EngFile here is still just mTempPath, because this branch never appends the
-                    ' RunID.
                     LoadResultsFromFile(EngFile & ".BOU", theApp, iOptPathItemNum)
 
                     If theApp.ResultArrays.Item("arTotPrice").GetSize() = 0 Then

@@ -320,7 +320,7 @@ Partial Public Class ATVService
 
                 'If no licensing security is in place then
                 'the KeyType is an empty string.
-                If keyInfo IsNot String.Empty Then
+                If keyInfo <> String.Empty Then
                     ' Keys containing "TR_PML_" skip the error dialog and carry on to the
                     ' ModLicense test.
                     If keyInfo.Contains("TR_PML_") = False Then

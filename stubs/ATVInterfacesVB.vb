@@ -131,12 +131,14 @@ Namespace ATVInterfacesVB
         ATVVariableCategoryInput = 0
     End Enum
 
+    ' A variable's kind as the file writers compare it with a variable's Category, whose codes
+    ' follow modCommon.AtvDataType (PQ, list, numeric, string, boolean, vocabulary).
     Public Enum ATVVariableType
-        VTBoolean = 0
+        VTNumeric = 0
         VTDropList = 1
         VTLongInteger = 2
-        VTNumeric = 3
-        VTSingleLine = 4
+        VTSingleLine = 3
+        VTBoolean = 4
         VTText = 5
     End Enum
 
@@ -163,10 +165,12 @@ Namespace ATVInterfacesVB
         STRINGCONSTANT = 5
     End Enum
 
+    ' Engine unit sets, numbered as the unit table BJACUOM's columns after the category (the
+    ' .BJT writers read column set + 1): 1 for Hetran-type engines, 2 for Tasc-type engines.
     Public Enum eUOMS
-        English = 0
-        Metric = 1
-        SI = 2
+        SI = 1
+        Metric = 2
+        English = 3
     End Enum
 
     Public Interface IATVApp

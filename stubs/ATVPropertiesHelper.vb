@@ -76,8 +76,16 @@ Namespace ATVPropertiesHelper
         End Property
 
         ' Fetches the properties for the application; stream 0 means every stream. True on success.
+        ' The stand-in has no property databank: the curves are the ones the case holds (given by
+        ' the user), so it checks that each named temperature and property curve is in the case.
         Public Function GetProperties(ByVal app As ATVInterfacesVB.IATVApp, ByVal stream As Integer) As Boolean
-            Return False
+            For index As Integer = If(stream = 0, 1, stream) To If(stream = 0, MaxIndex, stream)
+                If String.IsNullOrEmpty(mTemperature(index)) Then Continue For
+                For Each name As String In (mTemperature(index) & "," & mVariables(index)).Split(","c)
+                    If name <> "" AndAlso app.Arrays(name) Is Nothing Then Return False
+                Next
+            Next
+            Return True
         End Function
 
         ' Reads the component list of an Aspen Properties file into the application.

@@ -10,11 +10,28 @@ Namespace System.Windows
             End Get
         End Property
 
-        Public ReadOnly Property Dispatcher As System.Windows.Threading.Dispatcher
+        ' Mono's WindowsBase dispatcher lacks Invoke(Action), which the callers name; the
+        ' application's dispatcher runs the work on the calling thread.
+        Public ReadOnly Property Dispatcher As ApplicationDispatcher
             Get
-                Return System.Windows.Threading.Dispatcher.CurrentDispatcher
+                Return New ApplicationDispatcher
             End Get
         End Property
+    End Class
+
+    ' The dispatcher of the (never running) WPF application: runs the work at once.
+    Public Class ApplicationDispatcher
+        Public Function CheckAccess() As Boolean
+            Return True
+        End Function
+
+        Public Sub Invoke(ByVal method As Action)
+            method()
+        End Sub
+
+        Public Sub BeginInvoke(ByVal method As [Delegate], ByVal ParamArray args As Object())
+            method.DynamicInvoke(args)
+        End Sub
     End Class
 
     Public NotInheritable Class Clipboard

@@ -1,5 +1,468 @@
-' Stand-in for UnmanagedEngineWrapper.dll, the wrapper of the native calculation engines. ATVApp
-' loads this assembly from its own folder when the type is first used; the engine types come with
-' the run's stand-in.
-Public Module EngineWrapper
-End Module
+' Stand-in for UnmanagedEngineWrapper.dll, the wrapper of the native calculation engines; written
+' from this project's callers. ATVApp loads this assembly from its own folder and creates one of the
+' Aspen<Kind>EngineWrapper types below for a case (src/ATVApp.2.vb); ATVService.LoadAppVB creates a
+' <NAME>Wrapper type and calls its <NAME> method for a batch run (src/ATVService.9.vb).
+' The engines are not rebuilt: an engine keeps the inputs it is handed, checks that the ones it needs
+' are there, reports through the monitor, and works out a few results from its inputs with plain
+' formulas (heat load from flow, heat capacity and temperature change; area from heat load, an
+' assumed overall coefficient and the mean temperature difference; price from area).
+' The licence check of the engine (ThermoInit) answers like a licence server that refuses.
+
+Imports ATVInterfacesVB
+
+' The tube layout the engine works on; the service hands it the case's layout group.
+Public Class EngineTubeLayout
+    Implements IEDRTubeLayout
+
+    Public Property FirstRun() As Boolean = True Implements IEDRTubeLayout.FirstRun
+    Public Property RootGroup() As Object Implements IEDRTubeLayout.RootGroup
+
+End Class
+
+' What every engine of a case does: keep the inputs, check them, run, hand back the results.
+Public MustInherit Class EngineBase
+    Implements IEDREngine, IDisposable
+
+    Public Const NoErrorDescription As String = "No Error Descriptions available"
+
+    Protected mScalars As IATVScalars
+    Protected mArrays As IATVArrays
+    Protected ReadOnly mResults As New Dictionary(Of String, Double)
+    Protected ReadOnly mMessages As New List(Of String)
+    Private mErrorDescription As String = String.Empty
+    Private mErrorSource As String = NoErrorDescription
+    Private mFileName As String = String.Empty
+    Private ReadOnly mTubeLayout As New EngineTubeLayout
+
+    ' Program name used in messages.
+    Protected MustOverride ReadOnly Property ProgramName() As String
+
+    ' Inputs the calculation cannot do without (scalar names of the case).
+    Protected MustOverride ReadOnly Property NeededInputs() As String()
+
+    ' Works out mResults and mMessages from the kept inputs; False when it cannot.
+    Protected MustOverride Function Calculate() As Boolean
+
+    ' Writes mResults into the case's result variables.
+    Protected MustOverride Sub WriteResults(ByVal Scalars As IATVScalars, ByVal Arrays As IATVArrays)
+
+    Public Function TransferData(ByVal Scalars As IATVScalars, ByVal Arrays As IATVArrays) As Integer Implements IEDREngine.TransferData
+        mScalars = Scalars
+        mArrays = Arrays
+        Return 1
+    End Function
+
+    ' Marks each needed input that is empty with status 2 (incomplete); 1 when all are there.
+    Public Function CheckData(ByVal Scalars As IATVScalars, ByVal Arrays As IATVArrays) As Integer Implements IEDREngine.CheckData
+        mScalars = Scalars
+        mArrays = Arrays
+        Dim missing As New List(Of String)
+        For Each name As String In NeededInputs
+            Dim scalar As IATVScalar = Scalars(name)
+            If scalar Is Nothing OrElse scalar.IsEmpty() Then
+                missing.Add(name)
+                If scalar IsNot Nothing Then CType(scalar, Object).Status = 2
+            End If
+        Next
+        If missing.Count = 0 Then
+            SetError(String.Empty, NoErrorDescription)
+            Return 1
+        End If
+        SetError("Input missing: " & String.Join(", ", missing), ProgramName)
+        Return 0
+    End Function
+
+    Public Sub Execute(ByVal Monitor As IEDRMonitor) Implements IEDREngine.Execute
+        mResults.Clear()
+        mMessages.Clear()
+        Monitor.WinMon("RUN", ProgramName & ": calculation started")
+        If mScalars Is Nothing OrElse CheckData(mScalars, mArrays) = 0 Then
+            mMessages.Add(mErrorDescription)
+        ElseIf Calculate() Then
+            mMessages.Add(ProgramName & ": calculation finished")
+        End If
+        For Each msg As String In mMessages
+            Monitor.WinMon("MSG", msg)
+        Next
+    End Sub
+
+    Public Function TransferResults(ByVal Scalars As IATVScalars, ByVal Arrays As IATVArrays) As Integer Implements IEDREngine.TransferResults
+        Dim msgArray As IATVArray = Arrays(ProgramName & "Msg")
+        If msgArray IsNot Nothing Then
+            ' Each message goes in at the top, so the last one goes in first.
+            For i As Integer = mMessages.Count - 1 To 0 Step -1
+                msgArray.Insert(mMessages(i), 0)
+            Next
+        End If
+        If mResults.Count = 0 Then Return 0
+        WriteResults(Scalars, Arrays)
+        Return 1
+    End Function
+
+    Public Sub GetErrorMsg(ByRef Description As String, ByRef Source As String) Implements IEDREngine.GetErrorMsg
+        Description = mErrorDescription
+        Source = mErrorSource
+    End Sub
+
+    ' The licence server of the engines refuses every request: the key information it hands back
+    ' names the failed request, and GetErrorMsg then describes the refusal.
+    Public Sub ThermoInit(ByRef KeyInfo As String) Implements IEDREngine.ThermoInit
+        KeyInfo = "LICENSE_SERVER:" & ProgramName
+        SetError("The licence server refused a licence for " & ProgramName & ".", "Licence server")
+    End Sub
+
+    Public Sub SetFileName(ByVal FileName As String) Implements IEDREngine.SetFileName
+        mFileName = FileName
+    End Sub
+
+    Public ReadOnly Property FileName() As String
+        Get
+            Return mFileName
+        End Get
+    End Property
+
+    ' The stand-in reads no engine-specific import files: the inputs are kept and the monitor told.
+    Public Sub ImportTAI(ByVal FileName As String, ByVal Monitor As IEDRMonitor, ByVal Scalars As IATVScalars, ByVal Arrays As IATVArrays) Implements IEDREngine.ImportTAI
+        TransferData(Scalars, Arrays)
+        Monitor.WinMon("IMPORT", ProgramName & ": this engine stand-in reads no import file (" & FileName & ")")
+    End Sub
+
+    Public ReadOnly Property TubeLayout() As IEDRTubeLayout Implements IEDREngine.TubeLayout
+        Get
+            Return mTubeLayout
+        End Get
+    End Property
+
+    Public Sub Shutdown() Implements IEDREngine.Shutdown
+        mScalars = Nothing
+        mArrays = Nothing
+    End Sub
+
+    Public Sub Dispose() Implements IEDREngine.Dispose, IDisposable.Dispose
+        Shutdown()
+        mResults.Clear()
+        mMessages.Clear()
+    End Sub
+
+    Protected Sub SetError(ByVal description As String, ByVal source As String)
+        mErrorDescription = description
+        mErrorSource = source
+    End Sub
+
+    ' Value of a kept scalar in SI base units, or Nothing when it is empty or missing.
+    Protected Function InputSI(ByVal name As String) As Double?
+        Dim scalar As IATVScalar = mScalars(name)
+        If scalar Is Nothing OrElse scalar.IsEmpty() OrElse Not IsNumeric(scalar.ValuePureSI) Then Return Nothing
+        Return CDbl(scalar.ValuePureSI)
+    End Function
+
+    ' Mean of the given points of a kept array in SI base units, or the fallback when none is given.
+    Protected Function ArrayMeanSI(ByVal name As String, ByVal fallback As Double) As Double
+        Dim arr As IATVArray = If(mArrays Is Nothing, Nothing, mArrays(name))
+        If arr Is Nothing Then Return fallback
+        Dim sum As Double, n As Integer
+        For i As Short = 1 To arr.GetNonEmptySize()
+            If IsNumeric(arr.ValuesPureSI(i)) Then
+                sum += CDbl(arr.ValuesPureSI(i))
+                n += 1
+            End If
+        Next
+        Return If(n = 0, fallback, sum / n)
+    End Function
+
+End Class
+
+' A two-stream exchanger: hot stream in/out, cold stream in/out, both flows. The heat load comes
+' from the hot side (or the cold side when the hot outlet is not given), the missing outlet from the
+' energy balance, the area from Q = U A LMTD (counter-current) and the price from the area.
+Public MustInherit Class TwoStreamEngine
+    Inherits EngineBase
+
+    ' Assumed overall heat-transfer coefficient, W/(m2*K).
+    Protected MustOverride ReadOnly Property AssumedU() As Double
+    ' Stream suffixes of the case's variables, e.g. "HS" and "CS".
+    Protected MustOverride ReadOnly Property HotSide() As String
+    Protected MustOverride ReadOnly Property ColdSide() As String
+    ' Names of the result variables.
+    Protected Overridable ReadOnly Property PriceArray() As String
+        Get
+            Return "arTotalPrice"
+        End Get
+    End Property
+
+    ' Heat capacity used when the case gives none (water), J/(kg*K).
+    Public Const DefaultHeatCapacity As Double = 4187.0
+
+    Protected Overrides ReadOnly Property NeededInputs() As String()
+        Get
+            Return New String() {"TempIn" & HotSide, "TempIn" & ColdSide, "FlRa" & HotSide, "FlRa" & ColdSide}
+        End Get
+    End Property
+
+    Protected Overrides Function Calculate() As Boolean
+        Dim tHotIn As Double = InputSI("TempIn" & HotSide).Value
+        Dim tColdIn As Double = InputSI("TempIn" & ColdSide).Value
+        Dim flowHot As Double = InputSI("FlRa" & HotSide).Value
+        Dim flowCold As Double = InputSI("FlRa" & ColdSide).Value
+        Dim tHotOut As Double? = InputSI("TempOut" & HotSide)
+        Dim tColdOut As Double? = InputSI("TempOut" & ColdSide)
+        Dim cpHot As Double = ArrayMeanSI("SpHtLiq" & HotSide, DefaultHeatCapacity)
+        Dim cpCold As Double = ArrayMeanSI("SpHtLiq" & ColdSide, DefaultHeatCapacity)
+        Dim q As Double
+
+        If tHotOut.HasValue Then
+            q = flowHot * cpHot * (tHotIn - tHotOut.Value)
+            tColdOut = tColdIn + q / (flowCold * cpCold)
+        ElseIf tColdOut.HasValue Then
+            q = flowCold * cpCold * (tColdOut.Value - tColdIn)
+            tHotOut = tHotIn - q / (flowHot * cpHot)
+        Else
+            mMessages.Add(ProgramName & ": give an outlet temperature of one stream")
+            Return False
+        End If
+
+        Dim dt1 As Double = tHotIn - tColdOut.Value
+        Dim dt2 As Double = tHotOut.Value - tColdIn
+        If q <= 0 OrElse dt1 <= 0 OrElse dt2 <= 0 Then
+            mMessages.Add(ProgramName & ": no heat can pass with these temperatures (temperature cross)")
+            Return False
+        End If
+        Dim lmtd As Double = If(Math.Abs(dt1 - dt2) < 0.000001, dt1, (dt1 - dt2) / Math.Log(dt1 / dt2))
+        Dim area As Double = q / (AssumedU * lmtd)
+
+        mResults("HeatLoad") = q
+        mResults("Area") = area
+        mResults("LMTD") = lmtd
+        mResults("TempOut" & HotSide) = tHotOut.Value
+        mResults("TempOut" & ColdSide) = tColdOut.Value
+        mResults("Price") = 20000.0 + 1500.0 * area
+        mMessages.Add(String.Format(Globalization.CultureInfo.InvariantCulture,
+                      "{0}: heat load {1:0.###} kW, LMTD {2:0.##} K, assumed U {3:0} W/(m2*K), area {4:0.###} m2",
+                      ProgramName, q / 1000.0, lmtd, AssumedU, area))
+        Return True
+    End Function
+
+    Protected Overrides Sub WriteResults(ByVal Scalars As IATVScalars, ByVal Arrays As IATVArrays)
+        SetResultSI(Scalars, "HeatLoad", mResults("HeatLoad"))
+        SetResultSI(Scalars, "AreaActual", mResults("Area"))
+        SetResultSI(Scalars, "OptPathOffset", 0)
+        Dim price As IATVArray = Arrays(PriceArray)
+        If price IsNot Nothing Then price.SetField(CStr(Math.Round(mResults("Price"), 2)), 1)
+    End Sub
+
+    Protected Shared Sub SetResultSI(ByVal Scalars As IATVScalars, ByVal name As String, ByVal value As Double)
+        Dim scalar As IATVScalar = Scalars(name)
+        If scalar IsNot Nothing Then scalar.ValuePureSI = value
+    End Sub
+
+End Class
+
+' Shell and tube thermal program (Tasc).
+Public Class AspenShellTubeEngineWrapper
+    Inherits TwoStreamEngine
+
+    Protected Overrides ReadOnly Property ProgramName() As String
+        Get
+            Return "Tasc"
+        End Get
+    End Property
+    Protected Overrides ReadOnly Property AssumedU() As Double
+        Get
+            Return 500.0
+        End Get
+    End Property
+    Protected Overrides ReadOnly Property HotSide() As String
+        Get
+            Return "HS"
+        End Get
+    End Property
+    Protected Overrides ReadOnly Property ColdSide() As String
+        Get
+            Return "CS"
+        End Get
+    End Property
+
+End Class
+
+' Air cooler (Acol): tube side cooled by the outside air.
+Public Class AspenAircooledEngineWrapper
+    Inherits TwoStreamEngine
+
+    Protected Overrides ReadOnly Property ProgramName() As String
+        Get
+            Return "Acol"
+        End Get
+    End Property
+    Protected Overrides ReadOnly Property AssumedU() As Double
+        Get
+            Return 50.0
+        End Get
+    End Property
+    Protected Overrides ReadOnly Property HotSide() As String
+        Get
+            Return "TS"
+        End Get
+    End Property
+    Protected Overrides ReadOnly Property ColdSide() As String
+        Get
+            Return "OT"
+        End Get
+    End Property
+    Protected Overrides ReadOnly Property PriceArray() As String
+        Get
+            Return "arTotPrice"
+        End Get
+    End Property
+
+End Class
+
+' Plate exchanger (Aple).
+Public Class AspenPlateEngineWrapper
+    Inherits TwoStreamEngine
+
+    Protected Overrides ReadOnly Property ProgramName() As String
+        Get
+            Return "Aple"
+        End Get
+    End Property
+    Protected Overrides ReadOnly Property AssumedU() As Double
+        Get
+            Return 2500.0
+        End Get
+    End Property
+    Protected Overrides ReadOnly Property HotSide() As String
+        Get
+            Return "HS"
+        End Get
+    End Property
+    Protected Overrides ReadOnly Property ColdSide() As String
+        Get
+            Return "CS"
+        End Get
+    End Property
+
+End Class
+
+' Plate-fin exchanger (PlateFin).
+Public Class AspenPlateFinEngineWrapper
+    Inherits TwoStreamEngine
+
+    Protected Overrides ReadOnly Property ProgramName() As String
+        Get
+            Return "PlateFin"
+        End Get
+    End Property
+    Protected Overrides ReadOnly Property AssumedU() As Double
+        Get
+            Return 300.0
+        End Get
+    End Property
+    Protected Overrides ReadOnly Property HotSide() As String
+        Get
+            Return "HS"
+        End Get
+    End Property
+    Protected Overrides ReadOnly Property ColdSide() As String
+        Get
+            Return "CS"
+        End Get
+    End Property
+
+End Class
+
+' Coil-wound exchanger (CoilWound).
+Public Class AspenCoilWoundEngineWrapper
+    Inherits TwoStreamEngine
+
+    Protected Overrides ReadOnly Property ProgramName() As String
+        Get
+            Return "CoilWound"
+        End Get
+    End Property
+    Protected Overrides ReadOnly Property AssumedU() As Double
+        Get
+            Return 800.0
+        End Get
+    End Property
+    Protected Overrides ReadOnly Property HotSide() As String
+        Get
+            Return "HS"
+        End Get
+    End Property
+    Protected Overrides ReadOnly Property ColdSide() As String
+        Get
+            Return "CS"
+        End Get
+    End Property
+
+End Class
+
+' Fired heater (Fire): the process stream is heated by the flue gas; the heat load is the duty
+' taken up by the process stream, the area the radiant and convection surface it needs.
+Public Class AspenFiredHeaterEngineWrapper
+    Inherits TwoStreamEngine
+
+    Protected Overrides ReadOnly Property ProgramName() As String
+        Get
+            Return "Fire"
+        End Get
+    End Property
+    Protected Overrides ReadOnly Property AssumedU() As Double
+        Get
+            Return 40.0
+        End Get
+    End Property
+    Protected Overrides ReadOnly Property HotSide() As String
+        Get
+            Return "FG"
+        End Get
+    End Property
+    Protected Overrides ReadOnly Property ColdSide() As String
+        Get
+            Return "PS"
+        End Get
+    End Property
+
+End Class
+
+' Shell and tube mechanical program (Teams, Teamsc): wall thicknesses of the shell from the design
+' pressures by the thin-wall formula t = P D / (2 S E - 1.2 P), with an assumed allowable stress.
+Public Class AspenSTMechEngineWrapper
+    Inherits EngineBase
+
+    ' Assumed allowable stress (Pa) and joint efficiency.
+    Public Const AllowableStress As Double = 138000000.0
+    Public Const JointEfficiency As Double = 0.85
+
+    Protected Overrides ReadOnly Property ProgramName() As String
+        Get
+            Return "Teams"
+        End Get
+    End Property
+
+    Protected Overrides ReadOnly Property NeededInputs() As String()
+        Get
+            Return New String() {"DesPressSS", "ShlCylID"}
+        End Get
+    End Property
+
+    Protected Overrides Function Calculate() As Boolean
+        Dim p As Double = InputSI("DesPressSS").Value
+        Dim d As Double = InputSI("ShlCylID").Value
+        Dim t As Double = p * d / (2 * AllowableStress * JointEfficiency - 1.2 * p)
+        If t <= 0 Then
+            mMessages.Add(ProgramName & ": the shell cannot hold this design pressure")
+            Return False
+        End If
+        mResults("ShellThickness") = t
+        mMessages.Add(String.Format(Globalization.CultureInfo.InvariantCulture,
+                      "{0}: shell thickness {1:0.##} mm for {2:0.#} kPa", ProgramName, t * 1000.0, p / 1000.0))
+        Return True
+    End Function
+
+    Protected Overrides Sub WriteResults(ByVal Scalars As IATVScalars, ByVal Arrays As IATVArrays)
+        Dim thickness As IATVScalar = Scalars("ShlCylThk")
+        If thickness IsNot Nothing Then thickness.ValuePureSI = mResults("ShellThickness")
+    End Sub
+
+End Class

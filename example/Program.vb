@@ -4,7 +4,7 @@ Imports ATVInterfacesVB
 ' A short host: starts the data server, makes a case of the program named on the command line,
 ' sets the input values given as name=value, prints them in the case's unit set and in another
 ' one, checks and runs the case and prints the run's messages and results, and ends the server.
-'   mono bin/XEQ/Example.exe Tasc TempInHS=150 TempOutHS=90 TempInCS=20 FlRaHS=2 FlRaCS=3
+'   mono bin/XEQ/Example.exe Tasc TempInHS=300 TempOutHS=200 TempInCS=70 FlRaHS=20000 FlRaCS=30000
 Module Program
 
     Function Main(ByVal args As String()) As Integer

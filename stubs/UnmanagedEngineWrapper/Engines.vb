@@ -89,9 +89,8 @@ Public MustInherit Class EngineBase
     Public Function TransferResults(ByVal Scalars As IATVScalars, ByVal Arrays As IATVArrays) As Integer Implements IEDREngine.TransferResults
         Dim msgArray As IATVArray = Arrays(ProgramName & "Msg")
         If msgArray IsNot Nothing Then
-            ' Each message goes in at the top, so the last one goes in first.
-            For i As Integer = mMessages.Count - 1 To 0 Step -1
-                msgArray.Insert(mMessages(i), 0)
+            For Each msg As String In mMessages
+                msgArray.Insert(msg, 0)
             Next
         End If
         If mResults.Count = 0 Then Return 0

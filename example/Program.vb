@@ -3,10 +3,10 @@ Imports ATVInterfacesVB
 
 ' A short host: starts the data server, makes a case of the program named on the command line,
 ' sets the input values given as name=value, prints them in the case's unit set and in another
-' one, and ends the server. With --save=<file> it saves the case to that file (.edr/.edt as XML,
-' another extension as text) and opens it again in a new service, printing the values read back.
-'   mono bin/XEQ/Example.exe Tasc TempInHS=150 TempOutHS=90
-'   mono bin/XEQ/Example.exe Props TempIn=150 --save=case.edr
+' one, checks and runs the case and prints the run's messages and results, and ends the server.
+' With --save=<file> it saves the case to that file (.edr/.edt as XML, another extension as text)
+' and opens it again in a new service, printing the values read back.
+'   mono bin/XEQ/Example.exe Tasc TempInHS=300 TempOutHS=200 TempInCS=70 FlRaHS=20000 FlRaCS=30000 --save=case.edr
 Module Program
 
     Function Main(ByVal args As String()) As Integer
@@ -17,6 +17,7 @@ Module Program
 
         Dim service As New ATVService()
         service.Language = 1
+        service.MainForm = New HostMainForm()
         Dim app As IATVApp = service.LoadNewApp(args(0))
 
         Dim names As New List(Of String)
@@ -39,6 +40,20 @@ Module Program
         PrintValues(app, names)
         app.UomSet = If(app.UomSet = 1, 2, 1)
         PrintValues(app, names)
+
+        ' Check the input and run the case.
+        app.CheckData()
+        Console.WriteLine("status " & app.Status & ", can run " & app.CanRun)
+        Dim errorNum As Integer = app.Run()
+        Console.WriteLine("run error " & errorNum & If(errorNum > 0, ": " & service.GetExecError(errorNum, "", 1), ""))
+        For Each result As IATVArray In app.ResultArrays
+            For i As Short = 1 To result.GetNonEmptySize()
+                Console.WriteLine("  " & result.VName & "(" & i & ") = " & result.szValues(i) & " " & result.Uom)
+            Next
+        Next
+        For Each result As IATVScalar In app.ResultScalars
+            If Not result.IsEmpty() Then Console.WriteLine("  " & result.VName & " = " & result.szValue & " " & result.Uom)
+        Next
 
         If saveFile IsNot Nothing Then
             If Not service.SaveApp(saveFile) Then
@@ -69,3 +84,23 @@ Module Program
     End Sub
 
 End Module
+
+' The host's main form as the service calls it during a run (late bound): its status bar and run
+' menu. A console host has neither, so the status goes to the console.
+Public Class HostMainForm
+    Public Property UserCustomDBFilesLocation As String = ""
+
+    Public Sub SetStatusBarMsg(ByVal msg As String, ByVal icon As Integer)
+        Console.WriteLine("[" & msg & "]")
+    End Sub
+
+    Public Sub SaveFile()
+    End Sub
+
+    Public Function GetVersionLong() As String
+        Return "example host 1.0"
+    End Function
+
+    Public Sub EnableRunMenu(ByVal appName As String, ByVal enabled As Boolean)
+    End Sub
+End Class

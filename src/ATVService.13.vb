@@ -125,9 +125,13 @@ Partial Public Class ATVService
             With o
                 If (.Source = ATVDataSource.ATVEmpty) And Not SaveDefaults Then GoTo NextO
 
-                ' Only variables listed in the conversion table are saved. The lookup gives
-                ' Nothing for a name not listed, and the scalar is skipped.
-                x = v(.VName)
+                ' Only variables listed in the conversion table are saved; an unlisted one gives
+                ' Nothing and the scalar is skipped.
+                Try
+                    x = v(.VName)
+                Catch
+                    GoTo NextO
+                End Try
                 If x Is Nothing Then GoTo NextO
                 Select Case .Category
                     Case ATVVariableType.VTDropList
@@ -169,7 +173,11 @@ NextO:
             n = s.GetNonEmptySize
             If n = 0 Then GoTo NextA
             With s
-                x = v(.VName)
+                Try
+                    x = v(.VName)
+                Catch
+                    GoTo NextA
+                End Try
                 If x Is Nothing Then GoTo NextA
 
                 ' The array header carries the entry count n, so n data rows must follow it.

@@ -31,14 +31,16 @@ Namespace ATVInterfacesVB
         aGroupGC = 0
     End Enum
 
+    ' Sources fall in four kinds, as saved files name them: Default (0), User (1), Calculated (2)
+    ' and Simulator (3); the other names are spellings of these.
     Public Enum ATVDataSource
         adCalculated = 2
         adDefault = 0
         adDefaultTor = 0
-        adImportedTor = 4
+        adImportedTor = 3
         adInputTor = 1
         adOutputTor = 2
-        adsClear = 5
+        adsClear = 0
         ADSDefault = 0
         adSimulator = 3
         adsMethodAssigned = 2
@@ -47,20 +49,20 @@ Namespace ATVInterfacesVB
         ATVConstructor = 0
         ATVDataSource_fromInside = 2
         ATVDataSource_fromOutside = 1
-        atvDataSourceBlank = 5
+        atvDataSourceBlank = 0
         atvDataSourceUser = 1
         atvDefault = 0
         ATVDS_DEFAULT = 0
         atvDSInput = 1
-        atvDSNotSet = 5
-        ATVEmpty = 5
+        atvDSNotSet = 0
+        ATVEmpty = 0
         atvInput = 1
         atvModel = 2
-        atvOptional = 6
+        atvOptional = 0
         ATVPropertyDefault = 0
         atvSourceComputed = 2
         atvSourceDefault = 0
-        ATVSourceNone = 5
+        ATVSourceNone = 0
         atvUser = 1
         atvUserDefined = 1
         ATVUserInput = 1
@@ -131,6 +133,8 @@ Namespace ATVInterfacesVB
         ATVVariableCategoryInput = 0
     End Enum
 
+    ' A variable's kind as the file writers compare it with a variable's Category, whose codes
+    ' follow modCommon.AtvDataType (PQ, list, numeric, string, boolean, vocabulary).
     Public Enum ATVVariableType
         VTNumeric = 0
         VTDropList = 1
@@ -163,10 +167,12 @@ Namespace ATVInterfacesVB
         STRINGCONSTANT = 5
     End Enum
 
+    ' Engine unit sets, numbered as the unit table BJACUOM's columns after the category (the
+    ' .BJT writers read column set + 1): 1 for Hetran-type engines, 2 for Tasc-type engines.
     Public Enum eUOMS
-        English = 0
-        Metric = 1
-        SI = 2
+        SI = 1
+        Metric = 2
+        English = 3
     End Enum
 
     Public Interface IATVApp

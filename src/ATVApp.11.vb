@@ -252,7 +252,7 @@ Partial Public Class ATVApp
 #Enable Warning BC42105 ' Function doesn't return a value on all code paths
 
 #Disable Warning BC42105 ' Function doesn't return a value on all code paths
-    Public Function GetCalculationMessageWithGroupname(Index As Integer, groupname As String) As String Implements ATVInterfacesVB.IATVApp.GetCalculationMessageWithGroupname
+    Public Function GetCalculationMessageWithGroupname(Index As Integer, ByRef groupname As String) As String Implements ATVInterfacesVB.IATVApp.GetCalculationMessageWithGroupname
         GetCalculationMessageWithGroupname = ""
         Dim Co As String
         Dim i As Integer

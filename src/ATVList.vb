@@ -34,10 +34,11 @@ Public Class ATVList
         ' CInt rounds fractional text to the nearest integer with halves going to even, so 2.5
         ' gives 2 and 3.5 gives 4.
         TestNum = CInt(TrimNull(Dat, Temp))
+        ' Items are walked by position; the result is the matching item's Key, which is what the
+        ' default Item property looks up.
         For i = 0 To Count - 1
-            ' The default Item property looks up by the text of i as a key, not by position.
-            If Item(i).Key = TestNum Then       ' There is a match
-                GetListIndex = i
+            If items(i).Key = TestNum Then       ' There is a match
+                GetListIndex = items(i).Key
                 Exit Function
             End If
         Next
@@ -51,8 +52,8 @@ Public Class ATVList
         ' Not sure that following code is necessary to return keys but leave it as it is
 
         For i = 0 To Count - 1
-            If Item(i).Item = ReqItem Then
-                GetIndexFromItem = Item(i).Key
+            If items(i).Item = ReqItem Then
+                GetIndexFromItem = items(i).Key
                 Exit Function
             End If
         Next

@@ -154,7 +154,7 @@ Public Class ATVObjects
                                     PlotFromDBNodes = ATVDBSys2CoreclsGlobal_definst.getChildElementsByTagName(PlotFromDBNode, "*", 1)
                                     If PlotFromDBNodes.Length > 0 Then
                                         ao1 = New ATVAspenProperties
-                                        ao = Add(mCol(1).App, ao1, DBNode.GetAttribute("name"), "ATVAspenProps.ATVAspenProperties")
+                                        ao = Add(mCol.Values(0).App, ao1, DBNode.GetAttribute("name"), "ATVAspenProps.ATVAspenProperties")
                                         ao.LoadFromXMLString((DBNode.OuterXml))
                                     End If
                                 End If
@@ -176,7 +176,7 @@ Public Class ATVObjects
                                     ' category is appended only if it is not already found in it.
                                     ' For example, "" then "A" gives "A", and then "B" gives
                                     ' "A;B".
-                                    If mCol(1).App.DefaultPlotCategories = "" Then mCol(1).App.DefaultPlotCategories = ChartObj.Category Else If InStr(mCol(1).App.DefaultPlotCategories, ChartObj.Category) = 0 Then mCol(1).App.DefaultPlotCategories = mCol(1).App.DefaultPlotCategories & ";" & ChartObj.Category
+                                    If mCol.Values(0).App.DefaultPlotCategories = "" Then mCol.Values(0).App.DefaultPlotCategories = ChartObj.Category Else If InStr(mCol.Values(0).App.DefaultPlotCategories, ChartObj.Category) = 0 Then mCol.Values(0).App.DefaultPlotCategories = mCol.Values(0).App.DefaultPlotCategories & ";" & ChartObj.Category
                                 End If
                                 ao1 = ChartObj
                                 ' Default is set before the chart XML is loaded.
@@ -187,21 +187,21 @@ Public Class ATVObjects
                                 End If
                                 If (chartObjNodes.Item(0).Name = "userdefaultplot") = True Then
                                     ChartObj.User = True
-                                    If InStr(mCol(1).App.DefaultPlotCategories, "User default plots") = 0 Then
-                                        If mCol(1).App.DefaultPlotCategories = "" Then mCol(1).App.DefaultPlotCategories = "User default plots" Else mCol(1).App.DefaultPlotCategories = mCol(1).App.DefaultPlotCategories & ";User default plots"
+                                    If InStr(mCol.Values(0).App.DefaultPlotCategories, "User default plots") = 0 Then
+                                        If mCol.Values(0).App.DefaultPlotCategories = "" Then mCol.Values(0).App.DefaultPlotCategories = "User default plots" Else mCol.Values(0).App.DefaultPlotCategories = mCol.Values(0).App.DefaultPlotCategories & ";User default plots"
                                     End If
                                 End If
                                 If (chartObjNodes.Item(0).Name = "plot") = True Then
                                     ChartObj.User = True
-                                    If InStr(mCol(1).App.DefaultPlotCategories, "User saved plots") = 0 Then
-                                        If mCol(1).App.DefaultPlotCategories = "" Then mCol(1).App.DefaultPlotCategories = "User saved plots" Else mCol(1).App.DefaultPlotCategories = mCol(1).App.DefaultPlotCategories & ";User saved plots"
+                                    If InStr(mCol.Values(0).App.DefaultPlotCategories, "User saved plots") = 0 Then
+                                        If mCol.Values(0).App.DefaultPlotCategories = "" Then mCol.Values(0).App.DefaultPlotCategories = "User saved plots" Else mCol.Values(0).App.DefaultPlotCategories = mCol.Values(0).App.DefaultPlotCategories & ";User saved plots"
                                     End If
                                 End If
                                 ao = ChartObj
                                 ' The chart is loaded before it is added, so the key is the
                                 ' ChartTitle read from the XML, not the object's name attribute.
                                 ao.LoadFromXMLString((ChartXMLDBNode.OuterXml)) 'LOAD CHART & DONE
-                                Me.Add(mCol(1).App, ao1, ChartObj.ChartTitle, "ATVPlotObject.ATVPlot")
+                                Me.Add(mCol.Values(0).App, ao1, ChartObj.ChartTitle, "ATVPlotObject.ATVPlot")
                                 ChartObj = Nothing
                             ElseIf chartObjNodes.Item(0).Name = "recap" Then
                                 Dim RecapXMLDBNode As XmlElement = chartObjNodes.Item(0)

@@ -823,11 +823,6 @@ MapRecapItemExitSub:
         Try
             'New list of materials or new list of gaskets - so rebuild
             If (mcolMat Is Nothing Or mAsmeMatYear <> mPreAsmeMatYear) Or mPreASMEMatUnits <> mASMEMatUnits Then
-                ' The year and units are recorded before loading. If loading throws, the partly
-                ' filled lists stay in use until the year or units change or MaterialUpdated is
-                ' called.
-                mPreAsmeMatYear = mAsmeMatYear
-                mPreASMEMatUnits = mASMEMatUnits
                 mcolMat = Nothing
                 mcolGask = Nothing
                 mcolMat = New SortedList(Of String, String)
@@ -857,6 +852,10 @@ MapRecapItemExitSub:
                 AddMatl(dbIndexFilePath, "[USER]")
                 AddJISMat()
                 AddENMat()
+                ' The year and units are recorded only once the lists are loaded, so a load that
+                ' throws is tried again on the next call.
+                mPreAsmeMatYear = mAsmeMatYear
+                mPreASMEMatUnits = mASMEMatUnits
             End If
         Catch e As Exception
             GetMaterialName = ""

@@ -204,9 +204,9 @@ Partial Public Class ATVService
         rsLabel = GetJaldeVikDataBaseTable(appname + "_Message")
         GetMessageGroup = ""
         For Each rtrecord In rsLabel.Rows
-            ' Name is compared as a boxed Integer, so a row matches only when the column holds an
-            ' Int32 of the same value. There is no Exit For, so the last matching row wins.
-            If rtrecord("Name").Equals(msgCode) Then
+            ' Name is compared as text, like GetLabelRecord reads it. There is no Exit For, so the
+            ' last matching row wins.
+            If rtrecord("Name").ToString.Equals(msgCode.ToString) Then
                 msggroupname = CInt(rtrecord("MessageGroup"))
                 ' The language comes from mLanguage, not from the caller.
                 GetMessageGroup = GetString(appname & "_Message", msggroupname.ToString, mLanguage)

@@ -568,9 +568,9 @@ SkipResultSetup:
                 Case "Tasc", "Acol", "Aple", "Fire", "PlateFin", "CoilWound", "Teams"
                     strReturn = mPathName + "dat\xml\defaultplots.xml"
                     Call LoadDefaultPlots(strReturn, NewApp)
-                    strReturn = UserCustomizedFilesPath & "HTFS_User_Plots.xml"
+                    strReturn = UserCustomizedFilesPath & "NORVEMEX_User_Plots.xml"
                     Call LoadDefaultPlots(strReturn, NewApp)
-                    strReturn = UserCustomizedFilesPath & "HTFS_User_Recap.xml"
+                    strReturn = UserCustomizedFilesPath & "NORVEMEX_User_Recap.xml"
                     Call LoadDefaultPlots(strReturn, NewApp)
             End Select
         End If

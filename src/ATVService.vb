@@ -88,8 +88,13 @@ Partial Public Class ATVService
     Private Function GetStaticListDataTable(ByVal tableName As String) As DataTable
         If mStaticListDataSet Is Nothing Then mStaticListDataSet = New DataSet("StaticListDataSet")
         ' Doubling "]" keeps the table name inside the bracketed identifier. Each table is read
-        ' once and then served from the cache, so later database changes are not seen.
-        If Not mStaticListDataSet.Tables.Contains(tableName) Then mStaticListDataSet.Tables.Add(DatabaseManager.DatabaseHelper2.Instance.GetDataTable("Select * FROM [" & Replace(tableName, "]", "]]") & "]", tableName, ""))
+        ' once and then served from the cache, so later database changes are not seen. A table
+        ' that cannot be read gives Nothing.
+        Try
+            If Not mStaticListDataSet.Tables.Contains(tableName) Then mStaticListDataSet.Tables.Add(DatabaseManager.DatabaseHelper2.Instance.GetDataTable("Select * FROM [" & Replace(tableName, "]", "]]") & "]", tableName, ""))
+        Catch
+            Return Nothing
+        End Try
         Return mStaticListDataSet.Tables(tableName)
     End Function
 
@@ -152,11 +157,11 @@ Partial Public Class ATVService
 
     ''' <summary>
     ''' Rewrites the whole file from the open applications plus the stored entries of applications
-    ''' that are not open. Returns False without writing when the name is empty or the file does not
-    ''' exist, so this never creates the file.
+    ''' that are not open. Returns False without writing when the name is empty; a missing file is
+    ''' created.
     ''' </summary>
     Public Function SaveDefaultPlots(ByRef fileName As String) As Boolean
-        If String.IsNullOrEmpty(fileName) Or Not System.IO.File.Exists(fileName) Then
+        If String.IsNullOrEmpty(fileName) Then
             Return False
         End If
         Dim appStr As String = ""

@@ -213,7 +213,7 @@ Namespace ATVInterfacesVB
         Sub FlowrateCalc(ByVal Item As Short, ByVal Side As String)
         Function GetArray(ByVal VarName As String, Optional ByVal IsScalar As Boolean = False) As ATVInterfacesVB.IATVArray
         Function GetCalculationMessage(ByVal Index As Short) As String
-        Function GetCalculationMessageWithGroupname(ByVal Index As Integer, ByVal groupname As String) As String
+        Function GetCalculationMessageWithGroupname(ByVal Index As Integer, ByRef groupname As String) As String
         Function GetCaption(ByVal VarName As String, Optional ByVal bIsResult As Boolean = False) As Object
         Function GetControlEnabled(ByVal formname As String, Optional ByVal ControlName As String = "", Optional ByVal TabIndex As Short = -1) As Boolean
         Function GetDescription(ByVal VarName As String, Optional ByVal bIsResult As Boolean = False) As Object

@@ -6,6 +6,7 @@
 ' ExceptionHelper and SpecialCharacterHelper; written from this project's callers.
 
 Imports System.Xml
+Imports System.Xml.Linq
 
 Namespace ATVDB2Exchanger
 
@@ -126,9 +127,18 @@ End Namespace
 
 Namespace ATVRecapProfile
 
-    ' Recap object (RecapName, RecapVariables).
+    ' Recap object (RecapName, RecapVariables). Its XML is <recap> with one child element per
+    ' property, whose value attribute holds the value: <recapname value="..."/>.
     Public Class ATVRecap
         Inherits ATVINTERFACESLib.ATVObject
+
+        Public Overrides Sub LoadFromXMLString(ByVal XMLString As String)
+            MyBase.LoadFromXMLString(XMLString)
+            For Each child As XElement In XElement.Parse(XMLString).Elements()
+                SetProperty(child.Name.LocalName, CStr(child.Attribute("value")))
+            Next
+        End Sub
+
     End Class
 
 End Namespace

@@ -3,7 +3,9 @@
 '   DRAWING <name>
 '   LINE x1 y1 x2 y2 | CIRCLE x y r | TEXT x y height text
 '   END
-' that OnDraw draws in a window and Export2DXF writes as DXF entities.
+' that OnDraw draws in a window and Export2DXF writes as DXF entities. Drawing names start with
+' the program ("TEAMS_Setting plan"): one file holds the drawings of all programs of a case, each
+' program opens its own and saves them into the file without dropping the others'.
 
 Imports System.Drawing
 Imports System.Globalization
@@ -20,18 +22,35 @@ Namespace BJDFile_NET
             mText = File.ReadAllText(path)
         End Sub
 
-        ' Opens the document at path for the given application; False when it cannot be opened.
+        ' Opens the drawings of the given application ("<APP>_" names) of the document at path;
+        ' False when the file cannot be read or holds none of them.
         Public Function OpenDocumentEx(ByVal path As String, ByVal appName As String) As Boolean
-            Return False
+            mText = ""
+            If Not File.Exists(path) Then Return False
+            For Each block In Blocks(File.ReadAllText(path))
+                If block.Key.StartsWith(appName & "_", StringComparison.OrdinalIgnoreCase) Then mText &= block.Value
+            Next
+            Return mText <> ""
         End Function
 
-        ' Saves the document to path.
+        ' Saves the document to path; drawings of other names already in that file are kept.
         Public Sub SaveDocument(ByVal path As String)
+            Dim text As String = ""
+            Dim own As List(Of KeyValuePair(Of String, String)) = Blocks(mText)
+            If File.Exists(path) Then
+                For Each block In Blocks(File.ReadAllText(path))
+                    If Not own.Exists(Function(b) String.Equals(b.Key, block.Key, StringComparison.OrdinalIgnoreCase)) Then text &= block.Value
+                Next
+            End If
+            For Each block In own
+                text &= block.Value
+            Next
+            File.WriteAllText(path, text)
         End Sub
 
-        ' Size of the document's data; 0 when there is nothing to save.
+        ' Size of the document's data in characters; 0 when there is nothing to save.
         Public Function GetDocumentSize() As Integer
-            Return 0
+            Return mText.Length
         End Function
 
         ' Number of drawings in the document.
@@ -156,6 +175,26 @@ Namespace BJDFile_NET
                         End If
                         If ok Then items.Add(item)
                 End Select
+            Next
+            Return result
+        End Function
+
+        ' The DRAWING ... END blocks of a document text, each its name and its lines.
+        Private Shared Function Blocks(ByVal text As String) As List(Of KeyValuePair(Of String, String))
+            Dim result As New List(Of KeyValuePair(Of String, String))
+            Dim name As String = Nothing, lines As String = ""
+            For Each line As String In text.Split(New Char() {ControlChars.Lf})
+                line = line.TrimEnd(ControlChars.Cr)
+                If UCase(line.Trim()).StartsWith("DRAWING ") Then
+                    name = Mid(line.Trim(), 9).Trim()
+                    lines = ""
+                End If
+                If name Is Nothing Then Continue For
+                lines &= line & vbLf
+                If UCase(line.Trim()) = "END" Then
+                    result.Add(New KeyValuePair(Of String, String)(name, lines))
+                    name = Nothing
+                End If
             Next
             Return result
         End Function

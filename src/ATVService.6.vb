@@ -566,7 +566,7 @@ SkipResultSetup:
         If mStartUpMode = StartUpModes.NewCase Then
             Select Case AppName
                 Case "Tasc", "Acol", "Aple", "Fire", "PlateFin", "CoilWound", "Teams"
-                    strReturn = mPathName + "dat\xml\defaultplots.xml"
+                    strReturn = mPathName + "DAT\XML\defaultplots.xml"
                     Call LoadDefaultPlots(strReturn, NewApp)
                     strReturn = UserCustomizedFilesPath & "NORVEMEX_User_Plots.xml"
                     Call LoadDefaultPlots(strReturn, NewApp)

@@ -14,29 +14,61 @@ Partial Public Class ATVApp
     Friend Property DoReplay As Boolean
 
     ''' <summary>
-    ''' The branch of a linked input cell, from its display type Mod 100 (see GetCellType): an
-    ''' input value cell (11) or an input unit-list cell (12).
+    ''' The branch of a linked cell, from its display type Mod 100 (see GetCellType): a value cell
+    ''' ("V", 11), or the index cell ("I", 13) that a list variable's drag-drop string puts to the
+    ''' right of its value cell.
     ''' </summary>
     Private Enum ExcelVarDisplay
         excelVar = 11
-        ExcelGear = 12
+        ExcelGear = 13
     End Enum
 
     ''' <summary>
-    ''' Registers a spreadsheet-control cell with the variable that its link tag names, in the
-    ''' Gear cell collection; the Gear counterpart of Connect.
+    ''' Registers a spreadsheet-control cell under the tag it carries, in the Gear cell collection;
+    ''' the Gear counterpart of Connect. Caption, drawing and label cells are held as the cell
+    ''' itself; a variable cell is held as its variable, which keeps the cell in its own Gear
+    ''' collection. ConnectGear goes through the Gear routines, ConnectGearEx through the Ex ones
+    ''' with showValue passed on.
     ''' </summary>
     Private Sub ConnectGear(ByVal sheetID As String, ByRef xlCell As Object, ByRef xlType As ExcelVarType, ByVal unitCommentID As Integer, ByVal compositeUnitComment As String)
-        ConnectGearEx(sheetID, xlCell, xlType, unitCommentID, compositeUnitComment, True)
+        ConnectGearEx(sheetID, xlCell, xlType, unitCommentID, compositeUnitComment, True, False)
     End Sub
 
-    Private Sub ConnectGearEx(ByVal sheetID As String, ByRef xlCell As Object, ByRef xlType As ExcelVarType, ByVal unitCommentID As Integer, ByVal compositeUnitComment As String, ByVal showValue As Boolean)
+    Private Sub ConnectGearEx(ByVal sheetID As String, ByRef xlCell As Object, ByRef xlType As ExcelVarType, ByVal unitCommentID As Integer, ByVal compositeUnitComment As String, ByVal showValue As Boolean, Optional ByVal isEx As Boolean = True)
         Dim objVar As Object = Nothing
-        Dim xlTypeCode As Integer = GetCellType(xlType, objVar, Nothing)
-        If objVar Is Nothing Then Exit Sub 'variable not found
+        Dim xlTypeCode As Integer
+        Dim nElem As Integer = xlType.nElem
         Dim sCell As String = sheetID & Format(xlCell.Column, "0000") & Format(xlCell.Row, "0000") & Format(unitCommentID, "0000")
-        AddToExcelCellsGearEx(objVar, xlType.Name, xlTypeCode, xlType.nElem, sCell, compositeUnitComment, showValue)
-        objVar.AddToExcelCellsGearEx(sheetID, xlCell, CShort(xlTypeCode), CShort(xlType.nElem), compositeUnitComment:=compositeUnitComment, showValue:=showValue)
+        Select Case Mid(xlType.Type, 4, 1)
+            Case "D"
+                xlTypeCode = 3
+            Case "H"
+                xlTypeCode = 4
+            Case "C" 'caption cell: 1 input, 2 result
+                xlTypeCode = If(Left(xlType.Type, 1) = "I", 1, 2)
+                nElem = 0
+            Case Else
+                xlTypeCode = GetCellType(xlType, objVar)
+                ' An unknown variable leaves the cell unregistered; a label needs none.
+                If objVar Is Nothing And Mid(xlType.Type, 4, 1) <> "L" Then Exit Sub
+        End Select
+        Dim entry As Object = If(objVar, xlCell)
+        If isEx Then
+            AddToExcelCellsGearEx(entry, xlType.Name, xlTypeCode, nElem, sCell, compositeUnitComment, showValue)
+        Else
+            AddToExcelCellsGear(entry, xlType.Name, xlTypeCode, nElem, sCell, compositeUnitComment)
+        End If
+        If objVar Is Nothing Then Exit Sub
+        Dim arr As ATVArray = TryCast(objVar, ATVArray)
+        If arr IsNot Nothing And isEx Then
+            arr.AddToExcelCellsGearEx(sheetID, xlCell, CShort(xlTypeCode), CShort(nElem), xlType.nElemStart, xlType.nElemEnd, compositeUnitComment, showValue)
+        ElseIf arr IsNot Nothing Then
+            arr.AddToExcelCellsGear(sheetID, xlCell, CShort(xlTypeCode), CShort(nElem), xlType.nElemStart, xlType.nElemEnd, compositeUnitComment)
+        ElseIf isEx Then
+            objVar.AddToExcelCellsGearEx(sheetID, xlCell, CShort(xlTypeCode), CShort(nElem), compositeUnitComment, showValue)
+        Else
+            objVar.AddToExcelCellsGear(sheetID, xlCell, CShort(xlTypeCode), CShort(nElem), compositeUnitComment)
+        End If
     End Sub
 
     ''' <summary>

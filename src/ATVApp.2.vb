@@ -337,10 +337,10 @@ Partial Public Class ATVApp
         ' it also runs when a drop fails or Exit Try leaves early.
         fStatus = mStatus
         mStatus = 200
-        ' Mid is 1-based, so this takes the 16th character of the cell text. "V" lays the linked
-        ' cells down the rows, and anything else lays them across the columns.
-        If xlRange.Text.ToString.Length > 16 Then 'Pick the direction of linked cells from excel cell name.
-            range_name = Mid(xlRange.Text, 16, 1)
+        ' Mid is 1-based, so this takes the 20th character of the cell text, the third of the type.
+        ' "V" lays the linked cells down the rows, and anything else lays them across the columns.
+        If xlRange.Text.ToString.Length > 20 Then 'Pick the direction of linked cells from excel cell name.
+            range_name = Mid(xlRange.Text, 20, 1)
         End If
 
         Try

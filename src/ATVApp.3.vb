@@ -136,9 +136,9 @@ Partial Public Class ATVApp
         If (Not UnitCommentReg.IsMatch(compositeUnitComment)) Then
             If (IsJALDEVIKVar(compositeUnitComment, varType)) Then
                 ConnectGear(sheetID, cell, varType, 0, "")
-                ' Chars is zero-based, so this tests the 17th character. Only a comment with "U"
-                ' there gets a unit list after the single connection.
-                If (compositeUnitComment.Chars(16) <> "U") Then
+                ' Chars is zero-based, so this tests the 21st character, the last of the type. Only
+                ' a comment with "U" there gets a unit list after the single connection.
+                If (compositeUnitComment.Chars(20) <> "U") Then
                     Exit Sub
                 End If
                 strLabelComment = GetUnitType(compositeUnitComment)
@@ -190,7 +190,7 @@ Partial Public Class ATVApp
         If (Not UnitCommentReg.IsMatch(compositeUnitComment)) Then
             If (IsJALDEVIKVar(compositeUnitComment, varType)) Then
                 ConnectGearEx(sheetID, cell, varType, 0, "", showValue)
-                If (compositeUnitComment.Chars(16) <> "U") Then
+                If (compositeUnitComment.Chars(20) <> "U") Then
                     Exit Sub
                 End If
                 strLabelComment = GetUnitType(compositeUnitComment)
@@ -390,7 +390,7 @@ exitGetCellLabelArrayList:
             nlabelList = GetCellLabelArrayListGear(xlCell, nType)
         End If
 
-        cell = mExcelCells.Add(xlCell, Name, nType, nElem, 0, 0, sKey,
+        cell = mExcelGearCells.Add(xlCell, Name, nType, nElem, 0, 0, sKey,
                                compositeUnitComment, nlabelList)
 
         DisplayCellGear(cell)
@@ -423,7 +423,7 @@ exitGetCellLabelArrayList:
             nlabelList = GetCellLabelArrayListGear(xlCell, nType)
         End If
 
-        cell = mExcelCells.Add(xlCell, Name, nType, nElem, 0, 0, sKey,
+        cell = mExcelGearCells.Add(xlCell, Name, nType, nElem, 0, 0, sKey,
                                compositeUnitComment, nlabelList)
 
         DisplayCellGearEx(cell)

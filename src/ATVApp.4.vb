@@ -152,7 +152,7 @@ Partial Public Class ATVApp
         If Not Comment Is Nothing Then
             ' Unit cells are propagated here before EnableExcelChange is checked, so they are
             ' handled even when edits are disabled.
-            If Comment.Length > 17 And Comment.Chars(16) = "U" Then
+            If Comment.Length > 21 And Comment.Chars(20) = "U" Then
                 'con esto evitamos que el mecanismo normal de autoUpdate nos gestione el cambio y gestionaremos el cambio con propagacion
                 'todos los cambios unitarios de la cadena para que no se produzcan errores en la cadena de unidades y convesiones
 
@@ -232,20 +232,20 @@ Partial Public Class ATVApp
     ''' <summary>
     ''' Returns the unit that ends up applied. An empty newUnit takes the first chain variable's
     ''' unit. Each variable already in that unit is skipped. Otherwise it is converted, or only
-    ''' relabelled when comment(13) isn't "R" and ConvertPQValue is off. After a conversion, later
+    ''' relabelled when comment(17) isn't "R" and ConvertPQValue is off. After a conversion, later
     ''' variables are compared against the unit ConvertUom returned. For example, with a chain of A
     ''' in m and B in mm and no newUnit, A is skipped and B is converted to m.
     ''' </summary>
     <System.Runtime.InteropServices.ComVisible(False)> _
     Public Function CheckUnitConsistenceForCell(ByVal comment As String, Optional ByVal newUnit As String = "") As String
-        If comment.Length > 17 And comment.Chars(16) = "U" Then
+        If comment.Length > 21 And comment.Chars(20) = "U" Then
             Dim unitchainvars = GetUnitChainVarsForCell(comment)
             If Not unitchainvars Is Nothing Then
                 For Each unitvar As Object In unitchainvars
                     If String.IsNullOrEmpty(newUnit) Then newUnit = unitvar.Uom
                     If unitvar.Uom = newUnit Then Continue For
-                    ' "R" at index 13 forces a value conversion whatever ConvertPQValue says.
-                    If comment(13) = "R" Then
+                    ' "R" at index 17 forces a value conversion whatever ConvertPQValue says.
+                    If comment(17) = "R" Then
                         newUnit = unitvar.ConvertUom(newUnit)
                     Else
                         If mService.ConvertPQValue Then
@@ -339,7 +339,7 @@ Partial Public Class ATVApp
             atvsCo = varray.ExcelCells
         End If
         If Not excC Is Nothing Then
-            For Each excCell In excC
+            For Each excCell In excC.Values
                 If Not String.IsNullOrEmpty(excCell.CompositeUnitComment) Then
                     cellComment = excCell.CompositeUnitComment
                     'check if is unit type 
@@ -363,7 +363,7 @@ Partial Public Class ATVApp
 
         End If
         If Not atvsCo Is Nothing Then
-            For Each excCell In atvsCo
+            For Each excCell In atvsCo.Values
                 If Not String.IsNullOrEmpty(excCell.CompositeUnitComment) Then
                     cellComment = excCell.CompositeUnitComment
                     'check if is unit type 

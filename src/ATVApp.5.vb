@@ -30,7 +30,7 @@ Partial Public Class ATVApp
             Return Nothing
         End If
         For Each str As String In nResult
-            If Not str.StartsWith("JALDEVIKVariable.") OrElse str.Length < 17 OrElse str(16) <> "U" Then
+            If Not str.StartsWith("JALDEVIKVariable.") OrElse str.Length < 21 OrElse str(20) <> "U" Then
                 Return Nothing
             End If
         Next
@@ -96,7 +96,7 @@ Partial Public Class ATVApp
         If Not code.StartsWith("JALDEVIKVariable.") Then
             Return False
         End If
-        name = code.Substring(18)
+        name = code.Substring(22)
         If name.Contains("@") Then
             Dim pos As Short
             Dim elemSpec As String
@@ -112,7 +112,7 @@ Partial Public Class ATVApp
             End If
             name = name.Substring(0, pos)
         End If
-        xlType.Type = code.Substring(13, 4).ToCharArray()
+        xlType.Type = code.Substring(17, 4).ToCharArray()
         xlType.Name = name
         xlType.nElem = nElem
         Return True
@@ -209,11 +209,14 @@ Partial Public Class ATVApp
         For Each addr As String In comments.Keys
 
             headerString = comments(addr)
+            Dim rng As Object = sheet.Range(addr)
+            Dim cellRef As String = Format(rng.Column, "0000") & Format(rng.Row, "0000")
             If Not UnitCommentReg.IsMatch(headerString) Then
                 If IsJALDEVIKVar(headerString, xlType) Then
-                    ' Gear keys are sheet ID, address and a 4-digit unit index: 0 for a single
-                    ' tag, the 1-based position for each unit-list entry.
-                    xlCell = sheetID + addr + Format(0, "0000")
+                    ' Gear keys are sheet ID, the cell's column and row (4 digits each) and a
+                    ' 4-digit unit index: 0 for a single tag, the 1-based position for each
+                    ' unit-list entry.
+                    xlCell = sheetID + cellRef + Format(0, "0000")
                     ClearCellGear(xlCell, xlType)
                 End If
             Else
@@ -222,7 +225,7 @@ Partial Public Class ATVApp
                     For i As Integer = 0 To unitList.Count - 1
                         singleUnitComment = unitList(i)
                         If IsJALDEVIKVar(singleUnitComment, xlType) Then
-                            xlCell = sheetID + addr + Format(i + 1, "0000")
+                            xlCell = sheetID + cellRef + Format(i + 1, "0000")
                             ClearCellGear(xlCell, xlType)
                         End If
                     Next
@@ -231,7 +234,7 @@ Partial Public Class ATVApp
             End If
         Next
         If mGearSheets.Contains(sheet) Then mGearSheets.Remove(sheet)
-        If mReadOnlyGearSheets.Contains(sheetID) Then mReadOnlyGearSheets.Remove(sheetID)
+        If mReadOnlyGearSheets.Contains(sheet.Name) Then mReadOnlyGearSheets.Remove(sheet.Name)
     End Sub
 
     Private Sub ClearCellGear(cellID As String, ByRef xlType As ExcelVarType)
@@ -420,10 +423,13 @@ Partial Public Class ATVApp
         If mExcelApp Is Nothing Then
             Try
                 ' Attaches to a running Excel instance; when none is running the call throws and
-                ' the catch leaves nothing attached.
-                excelApp = GetObject(, "Excel.Application")
+                ' the catch leaves nothing attached. The path is "", not omitted: the VB runtime
+                ' under Mono has no table of running objects and fails a lookup without a path,
+                ' while with "" it makes the class whose ProgId fits.
+                excelApp = GetObject("", "Excel.Application")
                 ' Runs the workbook macro that loads the program's objects into Excel.
                 excelApp.Run("LoadJaldevikObjects")
+                mExcelApp = excelApp
             Catch
                 excelApp = Nothing
             Finally

@@ -114,10 +114,10 @@ Partial Public Class ATVApp
     ''' </summary>
     Private Shared ReadOnly CommentElemReg As New Regex("(\d+)-(\d+)")
     ''' <summary>
-    ''' Matches a comma, with optional surrounding spaces, followed by "BJACVariable" and any single
+    ''' Matches a comma, with optional surrounding spaces, followed by "JALDEVIKVariable" and any single
     ''' character, because the trailing "." is not escaped.
     ''' </summary>
-    Private Shared ReadOnly UnitCommentReg As New Regex("\s*,\s*BJACVariable.")
+    Private Shared ReadOnly UnitCommentReg As New Regex("\s*,\s*JALDEVIKVariable.")
     Private Shared ReadOnly AUTONUMBERVAR As String = "__AUTO__"
     Private Shared ReadOnly UnitCommentSeparator As String = ","
     ''' <summary>

@@ -395,10 +395,10 @@ e_handler:
 			sPrefix = "I"
 		End If
 		If nElem > 0 Then
-			sNamePref = "BJACVariable." & sPrefix & "AX"
+			sNamePref = "JALDEVIKVariable." & sPrefix & "AX"
 			nElemSuf = "@" & nElem
 		Else
-			sNamePref = "BJACVariable." & sPrefix & "SX"
+			sNamePref = "JALDEVIKVariable." & sPrefix & "SX"
 			nElemSuf = ""
 		End If
 

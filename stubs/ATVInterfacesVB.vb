@@ -140,14 +140,17 @@ Namespace ATVInterfacesVB
         VTText = 5
     End Enum
 
+    ' The display codes ATVApp.Connect gives cells that hold no variable: caption cells 1 (input)
+    ' and 2 (result), drawing cells 3 and 4, label lists 100 (down the rows) and 200 (across the
+    ' columns). CT_NAME_VALUE is given by no caller here; 5 keeps it apart.
     Public Enum ExcelCellTypeENM
-        CT_DRAWING = 0
-        CT_DRAWINGEX = 1
-        CT_LIST_NAME_VALUE = 2
-        CT_LIST_VALUE_INCOLS = 3
-        CT_NAME = 4
+        CT_DRAWING = 3
+        CT_DRAWINGEX = 4
+        CT_LIST_NAME_VALUE = 100
+        CT_LIST_VALUE_INCOLS = 200
+        CT_NAME = 1
         CT_NAME_VALUE = 5
-        CT_VALUE = 6
+        CT_VALUE = 2
     End Enum
 
     Public Enum atvUOMRow

@@ -210,7 +210,7 @@ Partial Public Class ATVApp
 
                                 sSource = CStr(xlRng.value)
                                 iElement = oVar.Element
-                                Call sValue.SetValue(sSource, iElement, True)
+                                Call sValue.SetValue(sSource, iElement)
 
                             Case ExcelVarDisplay.ExcelGear
                                 If sValue.Category <> 1 Then 'UnitData                            
@@ -218,7 +218,7 @@ Partial Public Class ATVApp
                                 End If
                                 sSource = CStr(xlRng.value)
                                 iElement = oVar.Element
-                                Call sValue.SetValue(sSource, iElement, True)
+                                Call sValue.SetValue(sSource, iElement)
                                 sValue.RefreshExcelGear()
                                 '*************** give order to ExcelGear to change its value
 

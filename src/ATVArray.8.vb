@@ -49,13 +49,13 @@ Partial Public Class ATVArray
                 End Select
             Case 13 'Combo Vertical
                 'Only for list type
-                If mCategory <> AtvDataType.adList Then Exit Sub
+                If mCategory <> AtvDataType.adList Then Exit Select
                 myCell.xlCell.Value = szInputs(myCell.Element)
             Case 21 'Horizonal
                 'array case
                 If GetNonEmptySize() = 0 Then 'Default input string is vbNullString
                     myCell.xlCell.Value = ""
-                    Exit Sub
+                    Exit Select
                 End If
                 ' Range mode uses 1-based ElementStart and ElementEnd, with the end clamped to the
                 ' non-empty size. Example: start 3, end 10 and 6 elements writes elements 3 to 6

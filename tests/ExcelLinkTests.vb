@@ -1,46 +1,126 @@
 Imports ATVDataServer
 Imports ATVInterfacesVB
 
-' Job J17: a case's variables linked to worksheet cells through their drag-drop strings.
+' Job J17: a case's variables linked to worksheet cells through their drag-drop strings, with the
+' spreadsheet program's stand-in (stubs/Excel.vb) running.
 Public Class ExcelLinkTests
+    Implements IDisposable
+
+    Private ReadOnly service As New ATVService()
+    Private ReadOnly app As ATVApp
+    Private ReadOnly xl As Excel.Application = Excel.Application.Start()
+    Private ReadOnly sheet As Excel.Worksheet
+
+    Public Sub New()
+        app = service.LoadNewApp("Tasc")
+        sheet = xl.Sheets(1)
+        app.LocateExcelApp()
+        app.EnableExcel = True
+        service.VarDragDropType = 0
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        xl.Quit()
+        service.CleanUp()
+    End Sub
+
+    ' The host pastes the link string at the cell and selects it; the case links what it finds.
+    Private Sub Drop(ByVal address As String, ByVal linkString As String)
+        Dim lines As String() = linkString.Split(New String() {vbCrLf}, StringSplitOptions.None)
+        For i As Integer = 0 To lines.Length - 1
+            sheet.Range(address).Offset(i, 0).Value = lines(i)
+        Next
+        sheet.Range(address).Select()
+        app.ConnectExcelCells()
+    End Sub
 
     <Fact>
     Public Sub DroppedLinkStringsLinkCellsBothWays()
-        Dim service As New ATVService()
-        Dim app As ATVApp = service.LoadNewApp("Tasc")
-        Dim xl As Excel.Application = Excel.Application.Start()
-        Try
-            app.LocateExcelApp()
-            app.EnableExcel = True
-            Assert.True(app.EnableExcel)
-            Dim tempIn As IATVScalar = app.Scalars("TempInHS")
-            Dim tempOut As IATVScalar = app.Scalars("TempOutHS")
-            tempIn.szValue = "150"
-            tempOut.szValue = "90"
-            service.VarDragDropType = 0
-            Dim sheet As Excel.Worksheet = xl.Sheets(1)
-            Dim c1 As Excel.Range = sheet.Range("B2"), c2 As Excel.Range = sheet.Range("B3")
-            For Each pair In {Tuple.Create(c1, tempIn), Tuple.Create(c2, tempOut)}
-                pair.Item1.Value = service.GetDragDropString(pair.Item2, 0)
-                pair.Item1.Select()
-                app.ConnectExcelCells()
-            Next
-            Assert.Equal("150", c1.Text)
-            Assert.Equal("90", c2.Text)
+        Assert.True(app.EnableExcel)
+        Dim tempIn As IATVScalar = app.Scalars("TempInHS")
+        Dim tempOut As IATVScalar = app.Scalars("TempOutHS")
+        tempIn.szValue = "150"
+        tempOut.szValue = "90"
+        Drop("B2", service.GetDragDropString(tempIn, 0))
+        Drop("B3", service.GetDragDropString(tempOut, 0))
+        Assert.Equal("JALDEVIKVariable.ISXV.TempInHS", sheet.Range("B2").Comment.Text)
+        Assert.Equal("150", sheet.Range("B2").Text)
+        Assert.Equal("90", sheet.Range("B3").Text)
 
-            Dim changed As Integer = 0
-            AddHandler app.ExcelSheetChanged, Sub() changed += 1
-            c2.Value = "95"
-            app.ExcelSheetChange(c2)
-            Assert.Equal("95", tempOut.szValue)
-            Assert.Equal(1, changed)
+        Dim changed As Integer = 0
+        AddHandler app.ExcelSheetChanged, Sub() changed += 1
+        sheet.Range("B3").Value = "95"
+        app.ExcelSheetChange(sheet.Range("B3"))
+        Assert.Equal("95", tempOut.szValue)
+        Assert.Equal(1, changed)
 
-            tempIn.szValue = "155"
-            Assert.Equal("155", c1.Text)
-        Finally
-            xl.Quit()
-            service.CleanUp()
-        End Try
+        tempIn.szValue = "155"
+        Assert.Equal("155", sheet.Range("B2").Text)
+    End Sub
+
+    <Fact>
+    Public Sub RefreshWritesResultsIntoLinkedCells()
+        Dim heatLoad As ATVScalar = app.ResultScalars("HeatLoad")
+        Drop("C2", service.GetDragDropString(heatLoad, 0, True))
+        Assert.Equal("JALDEVIKVariable.RSXV.HeatLoad", sheet.Range("C2").Comment.Text)
+        heatLoad.SetField("42")
+        app.RefreshExcel()
+        Assert.Equal("42", sheet.Range("C2").Text)
+    End Sub
+
+    <Fact>
+    Public Sub ArrayLinkStringsLinkEachElementDownTheRows()
+        Dim composition As IATVArray = app.Arrays("CompositionHS")
+        composition.szValues(2) = "0.25"
+        Dim s = service.GetArrayDragDropString(composition, False, 0)
+        Console.Error.WriteLine("DBG [" & s & "] " & service.ExcelDropCount)
+        Drop("B2", s)
+        Console.Error.WriteLine("DBG " & sheet.Range("B2").Text & "|" & sheet.Range("B3").Text & "|" & (sheet.Range("B2").Comment Is Nothing))
+        Assert.Equal("JALDEVIKVariable.IAVV.CompositionHS@2", sheet.Range("B3").Comment.Text)
+        Assert.Equal("0.25", sheet.Range("B3").Text)
+
+        sheet.Range("B4").Value = "0.5"
+        app.ExcelSheetChange(sheet.Range("B4"))
+        Assert.Equal("0.5", composition.szValues(3))
+    End Sub
+
+    <Fact>
+    Public Sub CellWhoseTextIsNotALinkStringIsNotLinked()
+        Dim tempIn As IATVScalar = app.Scalars("TempInHS")
+        tempIn.szValue = "150"
+        service.ExcelDropCount = 1
+        Drop("B2", "TempInHS")
+        Assert.Null(sheet.Range("B2").Comment)
+        tempIn.szValue = "160"
+        Assert.Equal("TempInHS", sheet.Range("B2").Text)
+    End Sub
+
+    <Fact>
+    Public Sub DeletedOrRelabelledCellsNoLongerFollowTheCase()
+        Dim tempIn As IATVScalar = app.Scalars("TempInHS")
+        tempIn.szValue = "150"
+        Drop("B2", service.GetDragDropString(tempIn, 0))
+        app.DeleteField(sheet.Range("B2"))
+        Assert.Null(sheet.Range("B2").Comment)
+        tempIn.szValue = "160"
+        Assert.Equal("150", sheet.Range("B2").Text)
+
+        Drop("B3", service.GetDragDropString(tempIn, 0))
+        app.ConvertCellToLabel(sheet.Range("B3"))
+        Assert.Equal("JALDEVIKVariable.XXXL.160", sheet.Range("B3").Comment.Text)
+        tempIn.szValue = "170"
+        Assert.NotEqual("170", sheet.Range("B3").Text)
+    End Sub
+
+    <Fact>
+    Public Sub WithoutARunningSpreadsheetNothingIsAttached()
+        xl.Quit()
+        Dim otherService As New ATVService()
+        Dim other As ATVApp = otherService.LoadNewApp("Tasc")
+        other.LocateExcelApp()
+        other.EnableExcel = True
+        Assert.False(other.EnableExcel)
+        otherService.CleanUp()
     End Sub
 
 End Class

@@ -1,24 +1,29 @@
 /*
- * Stand-in for HTRI2BJAC.dll (HTRI2BJAC, declared in src/modCommon.vb). The real converter's
- * source format is not available, so this hands the input on unchanged: it copies the file
- * named by the first argument to the temp file named by the second and returns 0, the success
- * value the caller (ATVService.17.vb, LoadAppFromHTRIFile) expects; nonzero if the copy fails.
- * Both strings arrive as VBByRefStr (char* buffers); prog is ignored.
+ * Stand-in for the converters HTRI2BJAC.dll and TASC2TEAMS.dll (declared in src/modCommon.vb),
+ * built once for each with CONVERTER set to its entry name. The real converters' source formats
+ * are not available, so this hands the input on unchanged: it copies the file named by the first
+ * argument to the temp file named by the second and returns 0, the success value the callers
+ * (ATVService.17.vb, LoadAppFromHTRIFile and LoadAppFromTASCFile) expect; nonzero if the copy
+ * fails. Both strings arrive as VBByRefStr (char* buffers); prog is ignored.
  */
 #include <stdio.h>
 #include <string.h>
 
 /* VBByRefStr arguments arrive as char* buffers; strip trailing blanks/padding a caller may
- * have left in a fixed-length VB string. */
+ * have left in a fixed-length VB string, and turn the Windows separators the caller writes
+ * (e.g. the temp folder's "BJACTEMP\") into '/'. */
 static void standin_trim(char *out, size_t outsz, const char *in)
 {
-    size_t n = strlen(in);
+    size_t i, n = strlen(in);
     while (n > 0 && (in[n - 1] == ' ' || in[n - 1] == '\t' || in[n - 1] == '\r' || in[n - 1] == '\n'))
         n--;
     if (n >= outsz)
         n = outsz - 1;
     memcpy(out, in, n);
     out[n] = '\0';
+    for (i = 0; i < n; i++)
+        if (out[i] == '\\')
+            out[i] = '/';
 }
 
 static int standin_copy_file(const char *src_arg, const char *dst_arg)
@@ -58,8 +63,8 @@ static int standin_copy_file(const char *src_arg, const char *dst_arg)
     return rc;
 }
 
-int HTRI2BJAC(char *htriName, char *tempFile, int prog)
+int CONVERTER(char *sourceName, char *tempFile, int prog)
 {
     (void)prog;
-    return standin_copy_file(htriName, tempFile);
+    return standin_copy_file(sourceName, tempFile);
 }

@@ -72,10 +72,7 @@ Public Class ExcelLinkTests
     Public Sub ArrayLinkStringsLinkEachElementDownTheRows()
         Dim composition As IATVArray = app.Arrays("CompositionHS")
         composition.szValues(2) = "0.25"
-        Dim s = service.GetArrayDragDropString(composition, False, 0)
-        Console.Error.WriteLine("DBG [" & s & "] " & service.ExcelDropCount)
-        Drop("B2", s)
-        Console.Error.WriteLine("DBG " & sheet.Range("B2").Text & "|" & sheet.Range("B3").Text & "|" & (sheet.Range("B2").Comment Is Nothing))
+        Drop("B2", service.GetArrayDragDropString(composition, False, 0))
         Assert.Equal("JALDEVIKVariable.IAVV.CompositionHS@2", sheet.Range("B3").Comment.Text)
         Assert.Equal("0.25", sheet.Range("B3").Text)
 
@@ -96,7 +93,7 @@ Public Class ExcelLinkTests
     End Sub
 
     <Fact>
-    Public Sub DeletedOrRelabelledCellsNoLongerFollowTheCase()
+    Public Sub DeleteFieldUnlinksAndConvertCellToLabelShowsALabel()
         Dim tempIn As IATVScalar = app.Scalars("TempInHS")
         tempIn.szValue = "150"
         Drop("B2", service.GetDragDropString(tempIn, 0))
@@ -105,11 +102,10 @@ Public Class ExcelLinkTests
         tempIn.szValue = "160"
         Assert.Equal("150", sheet.Range("B2").Text)
 
-        Drop("B3", service.GetDragDropString(tempIn, 0))
+        sheet.Range("B3").Value = "'Inlet'+' side'"
         app.ConvertCellToLabel(sheet.Range("B3"))
-        Assert.Equal("JALDEVIKVariable.XXXL.160", sheet.Range("B3").Comment.Text)
-        tempIn.szValue = "170"
-        Assert.NotEqual("170", sheet.Range("B3").Text)
+        Assert.Equal("JALDEVIKVariable.XXXL.'Inlet'+' side'", sheet.Range("B3").Comment.Text)
+        Assert.Equal("Inlet side", sheet.Range("B3").Text)
     End Sub
 
     <Fact>

@@ -342,7 +342,7 @@ Partial Public Class ATVArray
 
 			' Pending messages are pumped while EnableExcelChange is still False, so change
 			' events raised by these writes are handled before changes are accepted again.
-			If mApp.MainForm IsNot Nothing Then System.Windows.Forms.Application.DoEvents()
+			System.Windows.Forms.Application.DoEvents()
 			mApp.EnableExcelChange = True
 		End With
 	End Sub

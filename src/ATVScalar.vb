@@ -1825,8 +1825,7 @@ Public Class ATVScalar
 
     Private Sub DisplayExcel(ByRef myCell As clsExcelCell)
         ' EnableExcelChange stays False while the cells are written. DoEvents runs before it is
-        ' set back, so queued messages are handled while the flag is still False; it runs only
-        ' with a host main form, as elsewhere, since without a display it throws.
+        ' set back, so queued messages are handled while the flag is still False.
         mApp.EnableExcelChange = False
         With myCell
             Select Case (.DisplayType Mod 100)
@@ -1877,7 +1876,7 @@ Public Class ATVScalar
 
             End Select
         End With
-        If mApp.MainForm IsNot Nothing Then System.Windows.Forms.Application.DoEvents()
+        System.Windows.Forms.Application.DoEvents()
         mApp.EnableExcelChange = True
     End Sub
     Private Sub DisplayExcelGear(ByRef myCell As clsExcelCell)
@@ -1962,7 +1961,7 @@ Public Class ATVScalar
                     End If
             End Select
         End With
-        If mApp.MainForm IsNot Nothing Then System.Windows.Forms.Application.DoEvents()
+        System.Windows.Forms.Application.DoEvents()
         mApp.EnableExcelChange = True
     End Sub
     Private Sub GetValueFromExcel(ByRef myCell As clsExcelCell)

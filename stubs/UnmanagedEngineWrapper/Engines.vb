@@ -177,15 +177,26 @@ End Class
 Public MustInherit Class TwoStreamEngine
     Inherits EngineBase
 
+    Private ReadOnly mProgramName As String
     ' Assumed overall heat-transfer coefficient, W/(m2*K).
-    Protected MustOverride ReadOnly Property AssumedU() As Double
+    Protected ReadOnly AssumedU As Double
     ' Stream suffixes of the case's variables, e.g. "HS" and "CS".
-    Protected MustOverride ReadOnly Property HotSide() As String
-    Protected MustOverride ReadOnly Property ColdSide() As String
-    ' Names of the result variables.
-    Protected Overridable ReadOnly Property PriceArray() As String
+    Protected ReadOnly HotSide As String
+    Protected ReadOnly ColdSide As String
+    ' Name of the price result array.
+    Protected ReadOnly PriceArray As String
+
+    Protected Sub New(ByVal programName As String, ByVal assumedU As Double, ByVal hotSide As String, ByVal coldSide As String, Optional ByVal priceArray As String = "arTotalPrice")
+        mProgramName = programName
+        Me.AssumedU = assumedU
+        Me.HotSide = hotSide
+        Me.ColdSide = coldSide
+        Me.PriceArray = priceArray
+    End Sub
+
+    Protected Overrides ReadOnly Property ProgramName() As String
         Get
-            Return "arTotalPrice"
+            Return mProgramName
         End Get
     End Property
 
@@ -260,26 +271,9 @@ End Class
 Public Class AspenShellTubeEngineWrapper
     Inherits TwoStreamEngine
 
-    Protected Overrides ReadOnly Property ProgramName() As String
-        Get
-            Return "Tasc"
-        End Get
-    End Property
-    Protected Overrides ReadOnly Property AssumedU() As Double
-        Get
-            Return 500.0
-        End Get
-    End Property
-    Protected Overrides ReadOnly Property HotSide() As String
-        Get
-            Return "HS"
-        End Get
-    End Property
-    Protected Overrides ReadOnly Property ColdSide() As String
-        Get
-            Return "CS"
-        End Get
-    End Property
+    Public Sub New()
+        MyBase.New("Tasc", 500.0, "HS", "CS")
+    End Sub
 
 End Class
 
@@ -287,31 +281,9 @@ End Class
 Public Class AspenAircooledEngineWrapper
     Inherits TwoStreamEngine
 
-    Protected Overrides ReadOnly Property ProgramName() As String
-        Get
-            Return "Acol"
-        End Get
-    End Property
-    Protected Overrides ReadOnly Property AssumedU() As Double
-        Get
-            Return 50.0
-        End Get
-    End Property
-    Protected Overrides ReadOnly Property HotSide() As String
-        Get
-            Return "TS"
-        End Get
-    End Property
-    Protected Overrides ReadOnly Property ColdSide() As String
-        Get
-            Return "OT"
-        End Get
-    End Property
-    Protected Overrides ReadOnly Property PriceArray() As String
-        Get
-            Return "arTotPrice"
-        End Get
-    End Property
+    Public Sub New()
+        MyBase.New("Acol", 50.0, "TS", "OT", "arTotPrice")
+    End Sub
 
 End Class
 
@@ -319,26 +291,9 @@ End Class
 Public Class AspenPlateEngineWrapper
     Inherits TwoStreamEngine
 
-    Protected Overrides ReadOnly Property ProgramName() As String
-        Get
-            Return "Aple"
-        End Get
-    End Property
-    Protected Overrides ReadOnly Property AssumedU() As Double
-        Get
-            Return 2500.0
-        End Get
-    End Property
-    Protected Overrides ReadOnly Property HotSide() As String
-        Get
-            Return "HS"
-        End Get
-    End Property
-    Protected Overrides ReadOnly Property ColdSide() As String
-        Get
-            Return "CS"
-        End Get
-    End Property
+    Public Sub New()
+        MyBase.New("Aple", 2500.0, "HS", "CS")
+    End Sub
 
 End Class
 
@@ -346,26 +301,9 @@ End Class
 Public Class AspenPlateFinEngineWrapper
     Inherits TwoStreamEngine
 
-    Protected Overrides ReadOnly Property ProgramName() As String
-        Get
-            Return "PlateFin"
-        End Get
-    End Property
-    Protected Overrides ReadOnly Property AssumedU() As Double
-        Get
-            Return 300.0
-        End Get
-    End Property
-    Protected Overrides ReadOnly Property HotSide() As String
-        Get
-            Return "HS"
-        End Get
-    End Property
-    Protected Overrides ReadOnly Property ColdSide() As String
-        Get
-            Return "CS"
-        End Get
-    End Property
+    Public Sub New()
+        MyBase.New("PlateFin", 300.0, "HS", "CS")
+    End Sub
 
 End Class
 
@@ -373,26 +311,9 @@ End Class
 Public Class AspenCoilWoundEngineWrapper
     Inherits TwoStreamEngine
 
-    Protected Overrides ReadOnly Property ProgramName() As String
-        Get
-            Return "CoilWound"
-        End Get
-    End Property
-    Protected Overrides ReadOnly Property AssumedU() As Double
-        Get
-            Return 800.0
-        End Get
-    End Property
-    Protected Overrides ReadOnly Property HotSide() As String
-        Get
-            Return "HS"
-        End Get
-    End Property
-    Protected Overrides ReadOnly Property ColdSide() As String
-        Get
-            Return "CS"
-        End Get
-    End Property
+    Public Sub New()
+        MyBase.New("CoilWound", 800.0, "HS", "CS")
+    End Sub
 
 End Class
 
@@ -401,26 +322,9 @@ End Class
 Public Class AspenFiredHeaterEngineWrapper
     Inherits TwoStreamEngine
 
-    Protected Overrides ReadOnly Property ProgramName() As String
-        Get
-            Return "Fire"
-        End Get
-    End Property
-    Protected Overrides ReadOnly Property AssumedU() As Double
-        Get
-            Return 40.0
-        End Get
-    End Property
-    Protected Overrides ReadOnly Property HotSide() As String
-        Get
-            Return "FG"
-        End Get
-    End Property
-    Protected Overrides ReadOnly Property ColdSide() As String
-        Get
-            Return "PS"
-        End Get
-    End Property
+    Public Sub New()
+        MyBase.New("Fire", 40.0, "FG", "PS")
+    End Sub
 
 End Class
 

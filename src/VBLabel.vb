@@ -46,7 +46,7 @@ Partial Public Class VBLabel
                     LangIndex = lst.GetListIndex(mDat.szValue)
                     ' A result of -30000 falls back to the stored Text instead of a list entry.
                     If LangIndex <> -30000 Then
-                        mControl.Text = lst.Item(LangIndex + 1).Item
+                        mControl.Text = lst.Item(LangIndex).Item
                     Else
                         mControl.Text = mDat.Text
                     End If
@@ -79,7 +79,7 @@ Partial Public Class VBLabel
 
                     LangIndex = lst.GetListIndex(mDat.szValue)
                     If LangIndex <> -30000 Then
-                        mControl.Text = lst.Item(LangIndex + 1).Item
+                        mControl.Text = lst.Item(LangIndex).Item
                     Else
                         mControl.Text = mDat.Text
                     End If

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Reflection
 Imports ATVDataServer
 Imports ATVInterfacesVB
 
@@ -52,26 +51,37 @@ Public Class RecapAndPlotsTests
         End Try
     End Sub
 
+    ' Each run of a case adds its results to the recap arrays and keeps the case in a recap file;
+    ' LoadFileForRecap brings a kept case back into the case, which is then checked again.
     <Fact>
-    Public Sub RunResultsLandInTheRecap()
-        Dim service As New ATVService()
-        Dim app As IATVApp = service.LoadNewApp("Tasc")
-        ' No engine in this build: the tube layout object, which asks the engine, is dropped.
-        app.Objects.Remove("TubeLayout")
-        Dim prices As IATVArray = app.ResultArrays("arTotalPrice")
-        prices.SetSize(2)
-        prices.szValues(1) = "1500"
-        prices.szValues(2) = "1700"
-        ' What RunApp does after the engine has given its results.
-        GetType(ATVService).GetMethod("MapResultsToRecap", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(service, {app, CShort(0)})
+    Public Sub RunResultsLandInTheRecapAndACaseLoadsBack()
+        Dim service As ATVService = RunTests.NewService()
+        Dim app As IATVApp = RunTests.NewTascCase(service)
+        CType(app, ATVApp).EnableRun = True
+        service.RunApp("Tasc")
+        Dim firstPrice As String = app.ResultArrays("arTotalPrice").szValues(1)
+        app.Scalars("TempOutHS").szValue = "100"
+        service.RunApp("Tasc")
 
-        Assert.Equal("1700", app.RecapArrays("arTotalPrice").szValues(1))
-        Assert.Equal(1, app.RecapCaseNum)
+        Dim recap As IATVArray = app.RecapArrays("arTotalPrice")
+        Assert.Equal(firstPrice, recap.szValues(1))
+        Assert.Equal(app.ResultArrays("arTotalPrice").szValues(1), recap.szValues(2))
+        Assert.NotEqual(recap.szValues(1), recap.szValues(2))
+        Assert.Equal(2, app.RecapCaseNum)
         Dim isResult As Boolean
         Dim stored As IATVArray = service.LoadDataForRecap(1, app, "arTotalPrice", isResult)
         Assert.True(isResult)
-        Assert.Equal(1700.0, CDbl(stored.szValuesPureSI(2)))
+        Assert.Equal(CDbl(firstPrice), CDbl(stored.szValuesPureSI(1)), 2)
         Assert.Equal("Total price", service.GetRecapDescription("Tasc", "arTotalPrice", 2))
+
+        ' A changed case would ask the user first (a message box).
+        app.IsDirty = False
+        Assert.True(service.LoadFileForRecap(1, app))
+        Assert.Equal(1, app.RecapCaseNum)
+        Assert.Equal(90.0, CDbl(app.Scalars("TempOutHS").Value("C")), 3)
+        Assert.Equal(firstPrice, app.ResultArrays("arTotalPrice").szValues(1))
+        Assert.True(app.Objects.ObjectDictionary.ContainsKey("TubeLayout"))
+        service.CleanUp()
     End Sub
 
 End Class

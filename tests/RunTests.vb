@@ -16,7 +16,7 @@ Public Class RunTests
         End Sub
     End Class
 
-    Private Shared Function NewService() As ATVService
+    Friend Shared Function NewService() As ATVService
         Dim service As New ATVService()
         service.Language = 1
         service.MainForm = New HostMainForm()
@@ -24,7 +24,7 @@ Public Class RunTests
         Return service
     End Function
 
-    Private Shared Function NewTascCase(ByVal service As ATVService) As IATVApp
+    Friend Shared Function NewTascCase(ByVal service As ATVService) As IATVApp
         Dim app As IATVApp = service.LoadNewApp("Tasc")
         app.UomSet = 2
         For Each input As String In {"TempInHS=150", "TempOutHS=90", "TempInCS=20", "FlRaHS=2", "FlRaCS=3", "PresOperInHS=300", "PresOperInCS=300"}

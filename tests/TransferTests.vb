@@ -22,12 +22,15 @@ Public Class TransferTests
         service.InitializeThermoInfo(tasc)
         Container(acol, "COMThermoInfoTS").SetProperty("Fluid", "water")
 
-        service.TransferDataNoChecking("Acol", "Tasc")
+        ' With input checking, as the host transfers: the target's engine checks the copied inputs.
+        service.TransferData("Acol", "Tasc")
 
         ' A heated tube-side stream becomes Tasc's cold stream.
         Assert.Equal(37.78, CDbl(tasc.Scalars("TempInCS").Value("C")), 2)
         Assert.Equal(93.33, CDbl(tasc.Scalars("TempOutCS").Value("C")), 2)
         Assert.Equal("", tasc.Scalars("TempInHS").szValue)
+        ' The check marked the hot inlet temperature, which the engine needs, as missing.
+        Assert.Equal(2, CType(tasc.Scalars("TempInHS"), ATVScalar).Status)
         Assert.Equal(25.4, CDbl(tasc.Scalars("TubeOD").Value("mm")), 3)
         Assert.Equal(1000.0, CDbl(tasc.ResultScalars("HeatLoad").Value("W")), 0)
         Assert.Equal("water", Container(tasc, "COMThermoInfoCS").GetProperty("Fluid"))
@@ -51,7 +54,7 @@ Public Class TransferTests
         hetran.Scalars("PresVacDsgnCS").szValue = "-0.5"
         hetran.ResultScalars("HeatLoad").szValue = "250"
 
-        service.TransferDataNoChecking("Hetran", "Tasc")
+        service.TransferData("Hetran", "Tasc")
 
         Assert.Equal(150.0, CDbl(tasc.Scalars("TempInHS").Value("C")), 3)
         Assert.Equal(3, CInt(tasc.Scalars("FlashOptionHS").Value("")))
@@ -83,14 +86,20 @@ Public Class TransferTests
     <Fact>
     Public Sub UpdateAppMovesResultsIntoInputs()
         Dim service As New ATVService()
-        Dim aero As IATVApp = service.LoadNewApp("Aerotran")
-        aero.UomSet = 2
-        aero.ResultScalars("TubeLengthAct").szValue = "6000"
+        Dim acol As IATVApp = service.LoadNewApp("Acol")
+        acol.UomSet = 2
+        acol.Scalars("AcolProgMode").szValue = "4"
+        acol.Scalars("RowsPerPass").szValue = "3"
+        acol.ResultScalars("TubeLengthAct").szValue = "6000"
+        acol.ResultScalars("FlRaOT").szValue = "12"
 
-        service.UpdateApp(aero)
+        service.UpdateApp(acol)
 
-        Assert.Equal(6000.0, CDbl(aero.Scalars("TubeLength").Value("mm")), 3)
-        Assert.Equal(2, CInt(aero.Scalars("AeroProgMode").Value("")))
+        Assert.Equal(6000.0, CDbl(acol.Scalars("TubeLength").Value("mm")), 3)
+        ' Simulation mode (4) takes the air flow from the results before the mode becomes 2.
+        Assert.Equal(12.0, CDbl(acol.Scalars("FlRaAirSide").Value("kg/s")), 3)
+        Assert.Equal(2, CInt(acol.Scalars("AcolProgMode").Value("")))
+        Assert.Equal("", acol.Scalars("RowsPerPass").szValue)
     End Sub
 
 End Class

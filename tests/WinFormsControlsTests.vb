@@ -33,6 +33,24 @@ Public Class WinFormsControlsTests
         service.CleanUp()
     End Sub
 
+    ' A list variable shows its item's text for the stored code, in the case's language.
+    <Fact>
+    Public Sub VBLabelShowsTheListItemOfTheCode()
+        Dim service As New ATVService()
+        Dim app As IATVApp = service.LoadNewApp("Tasc")
+        app.Scalars("TubeMaterial").szValue = "2"
+        Using label As New Label()
+            Dim vbl As New VBLabel()
+            vbl.SetUp(app, label, "TubeMaterial", "", 0, False)
+            Assert.Equal("Stainless steel", label.Text)
+            app.Language = 2
+            vbl.LoadLanguage()
+            Assert.Equal("Edelstahl", label.Text)
+            vbl.UnloadControl()
+        End Using
+        service.CleanUp()
+    End Sub
+
     <Fact>
     Public Sub ControlSetCarriesAChangeToEachControl()
         Dim controls As New CControls()

@@ -257,10 +257,12 @@ Module modHTFSLoadFile
 
         FailBackToInpFile = False
 
-        ' A file that is not XML makes Load throw. xDoc then stays Nothing and the load falls back
+        ' A file that is not XML makes Load throw, and XML without ThermalData and, below it,
+        ' ThermoDataConfiguration is put aside. xDoc then stays Nothing and the load falls back
         ' to reading the file as plain text.
         Try
             xDoc = XDocument.Load(sFileName)
+            If Not xDoc.Root.Elements().Any(Function(t) t.Name.LocalName = "ThermalData" AndAlso t.Elements().Any(Function(c) c.Name.LocalName = "ThermoDataConfiguration")) Then xDoc = Nothing
         Catch e As Exception
 
         End Try
@@ -271,8 +273,6 @@ Module modHTFSLoadFile
                 Where elem.Name.LocalName = "ThermalData" _
                 Select elem
 
-            ' First throws when there is no element, so an XML file must contain ThermalData and,
-            ' below it, ThermoDataConfiguration.
             thermalElem = thermoData.First()
 
             Dim thermoConfigElements = _
@@ -1438,9 +1438,12 @@ SimpleExit:
                                 If Val(LTrim$(RTrim$(Mid$(sRecord, 35, 10)))) = 3 Then 'found a component...
                                     iNEL40 = Val(LTrim$(RTrim$(Mid$(sRecord, 45, 10))))
 
-                                    errMsg = "Found " & BJACComponentFromNEL40(iNEL40) & " in stream " & CStr(AcolType)
-                                    sCompList = sCompList & vbCrLf & errMsg
-                                    colComponents(AcolType).Add(BJACComponentFromNEL40(iNEL40))
+                                    ' As in the 302 records, numbers outside 1 to 40 are not added.
+                                    If iNEL40 >= 1 And iNEL40 <= 40 Then
+                                        errMsg = "Found " & BJACComponentFromNEL40(iNEL40) & " in stream " & CStr(AcolType)
+                                        sCompList = sCompList & vbCrLf & errMsg
+                                        colComponents(AcolType).Add(BJACComponentFromNEL40(iNEL40))
+                                    End If
                                 End If
                                 ' Clearing InputStr means only the first 402 record after each 401
                                 ' record is read for a component.

@@ -120,11 +120,56 @@ Public MustInherit Class EngineBase
         End Get
     End Property
 
-    ' The stand-in reads no engine-specific import files: the inputs are kept and the monitor told.
+    ' Reads the stream flows of an import file (.TAI, .ACI, ...): its plain-text input records, or
+    ' the ThermalInput text of its XML form, in the layout the service's own loader reads
+    ' (src/modHTFSLoadFile.vb). A record starts with its section number; "*" lines and lines
+    ' starting with two spaces are skipped, and FINI, CHAN or EXEC ends the input. The letter after
+    ' PROC in a 201 record gives the flow units (S or M: kg/h, B: lb/h); a 202 record starts a
+    ' stream, numbered in columns 5-14 (T and X are Acol's streams 1 and 2); the numbers of the 203
+    ' records that follow are the stream's component flows. Their sum becomes the stream's flow
+    ' rate, "FlRa" & StreamSuffix(stream). Nothing else of the engines' own input is known here.
     Public Sub ImportTAI(ByVal FileName As String, ByVal Monitor As IEDRMonitor, ByVal Scalars As IATVScalars, ByVal Arrays As IATVArrays) Implements IEDREngine.ImportTAI
         TransferData(Scalars, Arrays)
-        Monitor.WinMon("IMPORT", ProgramName & ": this engine stand-in reads no import file (" & FileName & ")")
+        Dim text As String = IO.File.ReadAllText(FileName)
+        If text.TrimStart().StartsWith("<") Then
+            Dim input As XElement = XDocument.Parse(text).Descendants().FirstOrDefault(Function(e) e.Name.LocalName = "ThermalInput")
+            text = If(input Is Nothing, "", input.Value)
+        End If
+        Dim flowUnit As String = "", stream As Integer
+        Dim flows As New SortedDictionary(Of Integer, Double)
+        For Each record As String In text.Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)
+            If record.Trim() = "" OrElse record.Trim().StartsWith("*") OrElse record.StartsWith("  ") Then Continue For
+            Dim section As String = Left(record.Trim(), 4)
+            If section = "FINI" OrElse section = "CHAN" OrElse section = "EXEC" Then Exit For
+            Dim fields As String() = record.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
+            Select Case Left(section, 3)
+                Case "201"
+                    Dim k As Integer = InStr(UCase(record), "PROC")
+                    If k > 0 Then flowUnit = Left(Trim(Mid(record, k + 5)), 1)
+                Case "202"
+                    Dim number As String = Trim(Mid(record, 5, 10))
+                    stream = If(number = "T", 1, If(number = "X", 2, CInt(Val(number))))
+                Case "203"
+                    If stream < 1 Then Continue For
+                    If Not flows.ContainsKey(stream) Then flows(stream) = 0
+                    For Each field As String In fields.Skip(1).Where(Function(f) IsNumeric(f))
+                        flows(stream) += Val(field)
+                    Next
+            End Select
+        Next
+        Dim unit As String = If(flowUnit = "B", "lb/h", If(flowUnit = "S" OrElse flowUnit = "M", "kg/h", ""))
+        For Each flow As KeyValuePair(Of Integer, Double) In flows
+            Dim scalar As IATVScalar = If(unit = "" OrElse StreamSuffix(flow.Key) Is Nothing, Nothing, Scalars("FlRa" & StreamSuffix(flow.Key)))
+            If scalar Is Nothing Then Continue For
+            scalar.Value(unit) = flow.Value
+            Monitor.WinMon("IMPORT", String.Format(Globalization.CultureInfo.InvariantCulture, "{0}: stream {1} flow rate {2} {3}", ProgramName, flow.Key, flow.Value, unit))
+        Next
     End Sub
+
+    ' Suffix of the case's variables of a stream (1-based), or Nothing when the engine has none.
+    Protected Overridable Function StreamSuffix(ByVal stream As Integer) As String
+        Return Nothing
+    End Function
 
     Public ReadOnly Property TubeLayout() As IEDRTubeLayout Implements IEDREngine.TubeLayout
         Get
@@ -199,6 +244,10 @@ Public MustInherit Class TwoStreamEngine
             Return mProgramName
         End Get
     End Property
+
+    Protected Overrides Function StreamSuffix(ByVal stream As Integer) As String
+        Return If(stream = 1, HotSide, If(stream = 2, ColdSide, Nothing))
+    End Function
 
     ' Heat capacity used when the case gives none (water), J/(kg*K).
     Public Const DefaultHeatCapacity As Double = 4187.0

@@ -1,0 +1,119 @@
+Imports System.IO
+Imports ATVDataServer
+Imports ATVInterfacesVB
+
+' Job J9: ATVService.LoadApp reads an HTFS input file (.TAI, .ACI, ...) into a case through
+' modHTFSLoadFile and the engine's ImportTAI.
+Public Class HtfsImportTests
+    Implements IDisposable
+
+    Private ReadOnly mFolder As String = Path.Combine(Path.GetTempPath(), "htfs" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New()
+        Directory.CreateDirectory(mFolder)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(mFolder, True)
+    End Sub
+
+    ' Plain-text input records: SI units, flows in kg/h; both streams on a mass basis (1), stream 1
+    ' with two component flows, stream 2 with one; the 302 record of stream 1 names NEL40 number 1
+    ' (Water), the 402 record of the train names the number given for stream 2.
+    Private Shared Function InputRecords(ByVal trainComponent As String) As String()
+        Return New String() {
+            "START",
+            "101 GEOM S",
+            "201 PROC S",
+            "202 1" & Space(39) & "1",
+            "203 1000 500",
+            "202 2" & Space(39) & "1",
+            "203 2000",
+            "301 COMP",
+            "302 1" & Space(29) & "3" & Space(9) & "1",
+            "401 TRAIN",
+            "402 2" & Space(29) & "3" & Space(9) & trainComponent,
+            "FINI"}
+    End Function
+
+    Private Function Load(ByVal name As String, ByVal lines As String()) As IATVApp
+        Dim file As String = Path.Combine(mFolder, name)
+        IO.File.WriteAllLines(file, lines)
+        Dim service As New ATVService()
+        service.Language = 1
+        Assert.True(service.LoadApp(file, 1))
+        Return service.GetAppByName(If(name.EndsWith(".TAI"), "Tasc", "Acol"))
+    End Function
+
+    ' The XML form: its thermal section sets stream 1 to a mixture of the file's own, whose
+    ' components come from the section; stream 2 is left to the plain-text records it carries.
+    <Fact>
+    Public Sub TaiFileLoadsIntoATascCaseWithItsValues()
+        Dim xml =
+            <Case>
+                <ThermalData>
+                    <ThermoDataConfiguration>
+                        <Stream><StreamDataSource value="Hot mix"/>
+                            <Component><ComponentName value="Methane"/><Composition value="0.7"/></Component>
+                            <Component><ComponentName value="Ethane"/><Composition value="0.3"/></Component>
+                        </Stream>
+                        <Stream><StreamDataSource value="&lt;Not Set Here&gt;"/></Stream>
+                        <ThermoDataSource Name="Hot mix"/>
+                    </ThermoDataConfiguration>
+                    <ThermalInput><%= vbLf & String.Join(vbLf, InputRecords("15")) & vbLf %></ThermalInput>
+                </ThermalData>
+            </Case>
+        Dim app As IATVApp = Load("case.TAI", New String() {xml.ToString()})
+
+        Assert.Equal(2, app.UomSet)
+        Assert.Equal(1500.0, CDbl(app.Scalars("FlRaHS").Value("kg/h")), 2)
+        Assert.Equal(2000.0, CDbl(app.Scalars("FlRaCS").Value("kg/h")), 2)
+        Assert.Equal("3", app.Scalars("DBToBeUsedHS").szValue)
+        Assert.Equal("1", app.Scalars("DBToBeUsedCS").szValue)
+        Assert.Equal("1", app.Scalars("CompSpcCS").szValue)
+        Dim symbols As IATVArray = app.Arrays("ComThermoDBSymbols")
+        symbols.CurrentSet = 1
+        Assert.Equal("Ethane", symbols.szValues2(2, 0))
+        Dim bjac As IATVArray = app.Arrays("BJacDBSymbol")
+        bjac.CurrentSet = 2
+        Assert.Equal("Methane", bjac.szValues2(1, 0))
+        Dim amounts As IATVArray = app.Arrays("BJacDBComposition")
+        amounts.CurrentSet = 2
+        Assert.Equal("2000", amounts.szValues2(1, 0))
+        Dim thermo As Object = app.Objects("COMThermoInfoHS")
+        Assert.Contains("<StreamDataSource value=""Hot mix"" />", thermo.SaveToXMLString())
+    End Sub
+
+    ' A component number above 40 in a train's 402 record is passed over like one in a 302 record:
+    ' the stream, left with no component it knows, is switched to direct input (4).
+    <Fact>
+    Public Sub TrainComponentAbove40IsPassedOver()
+        Dim app As IATVApp = Load("case.ACI", InputRecords("41"))
+
+        Assert.Equal("1", app.Scalars("DBToBeUsedTS").szValue)
+        Assert.Equal("4", app.Scalars("DBToBeUsedOT").szValue)
+        Dim bjac As IATVArray = app.Arrays("BJacDBSymbol")
+        bjac.CurrentSet = 1
+        Assert.Equal("Water", bjac.szValues2(1, 0))
+        bjac.CurrentSet = 2
+        Assert.Equal("", bjac.szValues2(1, 0))
+    End Sub
+
+    ' XML without a thermal section, or whose thermal section has no ThermoDataConfiguration, is
+    ' read from the plain-text records it carries.
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub XmlWithoutThermoDataConfigurationIsReadFromItsRecords(ByVal withThermalData As Boolean)
+        Dim input = <ThermalInput><%= vbLf & String.Join(vbLf, InputRecords("15")) & vbLf %></ThermalInput>
+        Dim xml = If(withThermalData, <Case><ThermalData><%= input %></ThermalData></Case>, <Case><%= input %></Case>)
+        Dim app As IATVApp = Load("case.TAI", New String() {xml.ToString()})
+
+        Assert.Equal(2, app.UomSet)
+        Assert.Equal(2000.0, CDbl(app.Scalars("FlRaCS").Value("kg/h")), 2)
+        Dim bjac As IATVArray = app.Arrays("BJacDBSymbol")
+        bjac.CurrentSet = 1
+        Assert.Equal("Water", bjac.szValues2(1, 0))
+    End Sub
+
+End Class

@@ -72,7 +72,7 @@ Partial Public Class ATVApp
     End Sub
 
     ''' <summary>
-    ''' Checks the Aspen Properties file named by a side's scalar (suffix HS/CS or TS/OT) for the
+    ''' Checks the properties-package file named by a side's scalar (suffix HS/CS or TS/OT) for the
     ''' given stream: a name whose file does not exist is cleared, and the stream keeps no
     ''' properties object.
     ''' </summary>

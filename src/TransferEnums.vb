@@ -99,7 +99,7 @@ Public Enum enumUbendOrier
     ubrVertical = 1
 End Enum
 
-' DBToBeUsed: 1 = built-in databank, 2 = Aspen properties file (ATVService.10.vb:334, ATVService.28.vb:415); 4 = user properties.
+' DBToBeUsed: 1 = built-in databank, 2 = properties-package file (ATVService.10.vb:334, ATVService.28.vb:415); 4 = user properties.
 Public Enum enumDBToBeUsed
     dbToBeUsedAlternateDB = 1
     dbToBeUsedAspen = 2

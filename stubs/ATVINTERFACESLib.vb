@@ -6,7 +6,7 @@ Imports System.Xml.Linq
 
 Namespace ATVINTERFACESLib
 
-    ' Base of the objects an application holds in its Objects collection (thermo info, Aspen
+    ' Base of the objects an application holds in its Objects collection (thermo info, properties-package
     ' properties, tube layout, exchanger structure, recap). It keeps named properties and its
     ' XML text.
     Public Class ATVObject

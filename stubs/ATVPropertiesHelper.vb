@@ -1,9 +1,9 @@
-' Stand-in for the outside library ATVPropertiesHelper (Aspen Properties access and property
+' Stand-in for the outside library ATVPropertiesHelper (properties-package access and property
 ' curve helpers); written from this project's callers.
 
 Namespace ATVPropertiesHelper
 
-    ' Access to Aspen Properties files; one is created for each application.
+    ' Access to properties-package files; one is created for each application.
     Public Class AspenProperties
 
         ' True when the properties object (file) contains a component of the given type,
@@ -19,7 +19,7 @@ Namespace ATVPropertiesHelper
     ' scalar, the comma-separated property arrays and the overwrite flag scalar.
     Public Class PropertiesHelper
 
-        ' State of an Aspen Properties file; 0 means no problem.
+        ' State of an properties-package file; 0 means no problem.
         Public Enum APropFileStatus
             apFileValid = 0
             apFileInvalid = 1
@@ -88,7 +88,7 @@ Namespace ATVPropertiesHelper
             Return True
         End Function
 
-        ' Reads the component list of an Aspen Properties file into the application.
+        ' Reads the component list of an properties-package file into the application.
         Public Sub GetAspenCompFromFile(ByRef app As ATVInterfacesVB.IATVApp, ByRef fileName As String, ByRef stream As Short)
         End Sub
 

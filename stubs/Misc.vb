@@ -1,7 +1,7 @@
 ' Stand-in for several small outside libraries, each in its own namespace below:
 ' ATVDB2Exchanger (XML helpers of the DBS2 exchanger), ATVPropertyImport (PSF file import),
 ' Interop.SLMErrorDialogLib (licence error dialog), BelneLia.EDR.ATVThermoInfo (thermo package
-' container), ATVAspenProps (Aspen properties object), ATVDBSys2_NET (tube layout exchanger),
+' container), ATVAspenProps (properties-package object), ATVDBSys2_NET (tube layout exchanger),
 ' ATVBEXStructure (exchanger structure), ATVRecapProfile (recap object), and the global helpers
 ' ExceptionHelper and SpecialCharacterHelper; written from this project's callers.
 
@@ -92,7 +92,7 @@ End Namespace
 
 Namespace ATVAspenProps
 
-    ' An application's Aspen Properties object.
+    ' An application's properties-package object.
     Public Class ATVAspenProperties
         Inherits ATVINTERFACESLib.ATVObject
     End Class

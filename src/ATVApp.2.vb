@@ -97,11 +97,11 @@ Partial Public Class ATVApp
             If m_Engine Is Nothing Then
                 ' Teams and Teamsc share one engine. If the partner app is already loaded with an
                 ' engine, that engine is reused and no new instance is created.
-                If Name = "Teams" AndAlso mService.GetAppByName("Teamsc") IsNot Nothing AndAlso CType(mService.GetAppByName("Teamsc"), ATVApp).m_Engine IsNot Nothing Then
-                    m_Engine = mService.GetAppByName("Teamsc").Engine
-                    Return m_Engine
-                ElseIf Name = "Teamsc" AndAlso mService.GetAppByName("Teams") IsNot Nothing AndAlso CType(mService.GetAppByName("Teams"), ATVApp).m_Engine IsNot Nothing Then
-                    m_Engine = mService.GetAppByName("Teams").Engine
+                Dim partner As ATVApp = Nothing
+                If Name = "Teams" Then partner = CType(mService.GetAppByName("Teamsc"), ATVApp)
+                If Name = "Teamsc" Then partner = CType(mService.GetAppByName("Teams"), ATVApp)
+                If partner IsNot Nothing AndAlso partner.m_Engine IsNot Nothing Then
+                    m_Engine = partner.m_Engine
                     Return m_Engine
                 End If
                 ' The resolver is attached only around CreateInstance, so the wrapper's

@@ -135,7 +135,11 @@ Public MustInherit Class BatchEngine
     ' Execution error number when an input the calculation needs is missing.
     Public Const InputMissingError As Integer = 1250
 
-    Protected MustOverride ReadOnly Property ProgramName() As String
+    Protected ReadOnly ProgramName As String
+
+    Protected Sub New(ByVal programName As String)
+        Me.ProgramName = programName
+    End Sub
 
     ' Works out the results from the inputs into the result file; returns 0 or an error number.
     Protected MustOverride Function Calculate(ByVal input As EngineInputFile, ByVal output As EngineResultFile, ByVal monitor As IEDRMonitor) As Integer
@@ -161,11 +165,9 @@ Public Class PROPSWrapper
 
     Public Const Points As Integer = 5
 
-    Protected Overrides ReadOnly Property ProgramName() As String
-        Get
-            Return "Props"
-        End Get
-    End Property
+    Public Sub New()
+        MyBase.New("Props")
+    End Sub
 
     Public Function PROPS(ByVal hWnd As Integer, ByVal progPath As String, ByVal inpFile As String, ByVal runOpt As String, ByVal nNum As Integer, ByVal monitor As IEDRMonitor) As Integer
         Return RunBatch(inpFile, monitor)
@@ -194,6 +196,10 @@ End Class
 Public MustInherit Class NoCalculationBatchEngine
     Inherits BatchEngine
 
+    Protected Sub New(ByVal programName As String)
+        MyBase.New(programName)
+    End Sub
+
     Protected Overrides Function Calculate(ByVal input As EngineInputFile, ByVal output As EngineResultFile, ByVal monitor As IEDRMonitor) As Integer
         output.Message(ProgramName & ": this engine stand-in has no calculation for the program (" & input.Scalars.Count & " inputs read)")
         Return InputMissingError
@@ -203,11 +209,9 @@ End Class
 
 Public Class HETRANWrapper
     Inherits NoCalculationBatchEngine
-    Protected Overrides ReadOnly Property ProgramName() As String
-        Get
-            Return "Hetran"
-        End Get
-    End Property
+    Public Sub New()
+        MyBase.New("Hetran")
+    End Sub
     Public Function HETRAN(ByVal hWnd As Integer, ByVal progPath As String, ByVal inpFile As String, ByVal runOpt As String, ByVal nNum As Integer, ByVal monitor As IEDRMonitor) As Integer
         Return RunBatch(inpFile, monitor)
     End Function
@@ -215,11 +219,9 @@ End Class
 
 Public Class AEROTRANWrapper
     Inherits NoCalculationBatchEngine
-    Protected Overrides ReadOnly Property ProgramName() As String
-        Get
-            Return "Aerotran"
-        End Get
-    End Property
+    Public Sub New()
+        MyBase.New("Aerotran")
+    End Sub
     Public Function AEROTRAN(ByVal hWnd As Integer, ByVal progPath As String, ByVal inpFile As String, ByVal runOpt As String, ByVal nNum As Integer, ByVal monitor As IEDRMonitor) As Integer
         Return RunBatch(inpFile, monitor)
     End Function
@@ -227,11 +229,9 @@ End Class
 
 Public Class TEAMSWrapper
     Inherits NoCalculationBatchEngine
-    Protected Overrides ReadOnly Property ProgramName() As String
-        Get
-            Return "Teamsc"
-        End Get
-    End Property
+    Public Sub New()
+        MyBase.New("Teamsc")
+    End Sub
     Public Function TEAMS(ByVal hWnd As Integer, ByVal progPath As String, ByVal inpFile As String, ByVal runOpt As String, ByVal nNum As Integer, ByVal monitor As IEDRMonitor) As Integer
         Return RunBatch(inpFile, monitor)
     End Function
@@ -239,11 +239,9 @@ End Class
 
 Public Class ENSEAWrapper
     Inherits NoCalculationBatchEngine
-    Protected Overrides ReadOnly Property ProgramName() As String
-        Get
-            Return "Ensea"
-        End Get
-    End Property
+    Public Sub New()
+        MyBase.New("Ensea")
+    End Sub
     Public Function ENSEA(ByVal hWnd As Integer, ByVal progPath As String, ByVal inpFile As String, ByVal runOpt As String, ByVal nNum As Integer, ByVal monitor As IEDRMonitor) As Integer
         Return RunBatch(inpFile, monitor)
     End Function
@@ -251,11 +249,9 @@ End Class
 
 Public Class QCHEXWrapper
     Inherits NoCalculationBatchEngine
-    Protected Overrides ReadOnly Property ProgramName() As String
-        Get
-            Return "Qchex"
-        End Get
-    End Property
+    Public Sub New()
+        MyBase.New("Qchex")
+    End Sub
     Public Function QCHEX(ByVal hWnd As Integer, ByVal progPath As String, ByVal inpFile As String, ByVal runOpt As String, ByVal nNum As Integer, ByVal monitor As IEDRMonitor) As Integer
         Return RunBatch(inpFile, monitor)
     End Function
@@ -263,11 +259,9 @@ End Class
 
 Public Class METALSWrapper
     Inherits NoCalculationBatchEngine
-    Protected Overrides ReadOnly Property ProgramName() As String
-        Get
-            Return "Metals"
-        End Get
-    End Property
+    Public Sub New()
+        MyBase.New("Metals")
+    End Sub
     Public Function METALS(ByVal hWnd As Integer, ByVal progPath As String, ByVal inpFile As String, ByVal runOpt As String, ByVal nNum As Integer, ByVal monitor As IEDRMonitor) As Integer
         Return RunBatch(inpFile, monitor)
     End Function

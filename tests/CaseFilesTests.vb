@@ -5,23 +5,7 @@ Imports ATVInterfacesVB
 ' Jobs J7 and J8: a case saved by ATVService.SaveApp and opened again by LoadApp in a new
 ' service keeps its input values, their units and its results, in each file format.
 Public Class CaseFilesTests
-    Implements IDisposable
-
-    Private ReadOnly mFolder As String = Path.Combine(Path.GetTempPath(), "casefiles" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(mFolder)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(mFolder, True)
-    End Sub
-
-    Private Shared Function NewService() As ATVService
-        Dim service As New ATVService()
-        service.Language = 1
-        Return service
-    End Function
+    Inherits CaseFolderTests
 
     <Theory>
     <InlineData("case.edr")>

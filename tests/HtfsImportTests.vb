@@ -5,17 +5,7 @@ Imports ATVInterfacesVB
 ' Job J9: ATVService.LoadApp reads an HTFS input file (.TAI, .ACI, ...) into a case through
 ' modHTFSLoadFile and the engine's ImportTAI.
 Public Class HtfsImportTests
-    Implements IDisposable
-
-    Private ReadOnly mFolder As String = Path.Combine(Path.GetTempPath(), "htfs" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(mFolder)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(mFolder, True)
-    End Sub
+    Inherits CaseFolderTests
 
     ' Plain-text input records: SI units, flows in kg/h; both streams on a mass basis (1), stream 1
     ' with two component flows, stream 2 with one; the 302 record of stream 1 names NEL40 number 1
@@ -39,8 +29,7 @@ Public Class HtfsImportTests
     Private Function Load(ByVal name As String, ByVal lines As String()) As IATVApp
         Dim file As String = Path.Combine(mFolder, name)
         IO.File.WriteAllLines(file, lines)
-        Dim service As New ATVService()
-        service.Language = 1
+        Dim service As ATVService = NewService()
         Assert.True(service.LoadApp(file, 1))
         Return service.GetAppByName(If(name.EndsWith(".TAI"), "Tasc", "Acol"))
     End Function

@@ -4,23 +4,7 @@ Imports ATVInterfacesVB
 
 ' Job J9: input files of other formats are read into cases.
 Public Class ImportsTests
-    Implements IDisposable
-
-    Private ReadOnly mFolder As String = Path.Combine(Path.GetTempPath(), "imports" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(mFolder)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(mFolder, True)
-    End Sub
-
-    Private Shared Function NewService() As ATVService
-        Dim service As New ATVService()
-        service.Language = 1
-        Return service
-    End Function
+    Inherits CaseFolderTests
 
     ' A coded input file: program flags, the unit set, then one "CODE     value" line a field.
     Private Function WriteBji() As String

@@ -174,7 +174,7 @@ e_handler:
 		bAll = True
 		' The target is emptied first so that elements past the source's non-empty size do not
 		' keep old values.
-		Call Target.Clear(False, bAll)
+		Call Target.Clear(False, Not bAll)
 
 		pSource = Source
 		ll = 0

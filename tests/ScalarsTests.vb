@@ -1,19 +1,31 @@
 Imports ATVDataServer
 Imports ATVInterfacesVB
 
-' Job J3: a case's variables are found by their name and by their alias.
+' Job J3: a case's variables are found by their name and by their alias, and CopyArray puts one
+' array's values in place of another's.
 Public Class ScalarsTests
 
     <Fact>
-    Public Sub ScalarIsFoundByNameAndByAlias()
-        Dim app As New ATVApp()
-        Dim scalars As New ATVScalars()
-        Dim scalar As IATVScalar = scalars.Add(app, "12.5", "TempInHS", "Temperature", 0, "C")
-        CType(scalar, ATVScalar).Alias_Renamed = "TINHOT"
+    Public Sub VariablesAreFoundByNameAndAliasAndArraysCopy()
+        Dim service As New ATVService()
+        Dim acol As IATVApp = service.LoadNewApp("Acol")
+        Assert.Equal("FlRaTS", acol.Scalars("FlRaTS").Name)
+        Assert.Null(acol.Scalars("NoSuchName"))
+        ' An alias names one stream of a properties array: TempOT is the second of Temperature.
+        Dim temperature As IATVArray = acol.Arrays("TempOT")
+        Assert.Equal("Temperature", temperature.Name)
+        Assert.Equal(2, temperature.CurrentStream)
 
-        Assert.Same(scalar, scalars("TempInHS"))
-        Assert.Same(scalar, scalars("tinhot"))
-        Assert.Null(scalars("NoSuchName"))
+        Dim app As IATVApp = service.LoadNewApp("Tasc")
+        Dim source As IATVArray = app.Arrays("NozNumTS")
+        Dim target As IATVArray = app.Arrays("NozNumSS")
+        For i As Short = 1 To 6
+            target.szValues(i) = CStr(10 * i)
+            If i <= 4 Then source.szValues(i) = CStr(i)
+        Next
+        service.CopyArray(source, target)
+        Assert.Equal({"1", "2", "3", "4", "", ""}, {target.szValues(1), target.szValues(2), target.szValues(3), target.szValues(4), target.szValues(5), target.szValues(6)})
+        service.CleanUp()
     End Sub
 
 End Class

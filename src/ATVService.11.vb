@@ -448,7 +448,7 @@ Partial Public Class ATVService
 
                     pApp = Nothing
 
-                    pApp = CType(mcolApp.Item(sAppName), ATVApp)
+                    pApp = CType(GetAppByName(sAppName), ATVApp)
                     If (pApp Is Nothing) Then
                         pApp = LoadNewApp(Trim(buffer), nLanguage, pAppUowSet)
                     End If

@@ -3,7 +3,7 @@ Imports ATVDataServer
 Imports ATVInterfacesVB
 
 ' Jobs J7 and J8: a case saved by ATVService.SaveApp and opened again by LoadApp in a new
-' service keeps its input values, their units and its results, in each file format.
+' service keeps its input values, their units, its results and its drawings, in each file format.
 Public Class CaseFilesTests
     Inherits CaseFolderTests
 
@@ -19,7 +19,13 @@ Public Class CaseFilesTests
         app.Scalars("PresOperIn").Uom = "kPa"
         app.Scalars("PresOperIn").szValue = "620"
         app.ResultScalars("HeatLoad").szValue = "12.5"
+        Dim bfd As String = Path.Combine(mFolder, "drawings.BFD")
+        IO.File.WriteAllLines(bfd, New String() {"DRAWING PROPS_Plan", "LINE 0 0 10 5", "END", "DRAWING TEAMS_Plan", "END"})
+        Dim doc As New BJDFile_NET.BJDFile
+        Assert.True(doc.OpenDocumentEx(bfd, "Props"))
+        CType(app, ATVApp).BFDDoc = doc
         Assert.True(service.SaveApp(file))
+        Assert.True(IO.File.Exists(Path.ChangeExtension(file, "BFD")))
 
         Dim service2 As ATVService = NewService()
         Assert.True(service2.LoadApp(file, 1))
@@ -30,6 +36,9 @@ Public Class CaseFilesTests
         Assert.Equal("kPa", app2.Scalars("PresOperIn").Uom)
         Assert.Equal("12.5", app2.ResultScalars("HeatLoad").szValue)
         Assert.Equal(app.ResultScalars("HeatLoad").Uom, app2.ResultScalars("HeatLoad").Uom)
+        Dim doc2 As BJDFile_NET.BJDFile = CType(app2, ATVApp).BFDDoc
+        Assert.Equal(1, doc2.GetSize())
+        Assert.Equal("PROPS_Plan", doc2.GetName(0))
     End Sub
 
     ' The XMLApp getter gives the case as XML, and its setter loads that XML into another service.
@@ -43,25 +52,21 @@ Public Class CaseFilesTests
         Assert.Equal("150", service2.GetAppByName("Props").Scalars("TempIn").szValue)
     End Sub
 
-    ' The drawings document of a case is saved beside the case file and opened with it.
+    ' The recap file a run keeps is a .BJB case: it opens in a new service, and again after that.
     <Fact>
-    Public Sub DrawingsDocumentIsSavedAndOpenedWithTheCase()
-        Dim bfd As String = Path.Combine(mFolder, "drawings.BFD")
-        IO.File.WriteAllLines(bfd, New String() {"DRAWING PROPS_Plan", "LINE 0 0 10 5", "END", "DRAWING TEAMS_Plan", "END"})
-        Dim doc As New BJDFile_NET.BJDFile
-        Assert.True(doc.OpenDocumentEx(bfd, "Props"))
-        Dim service As ATVService = NewService()
-        Dim app As ATVApp = CType(service.LoadNewApp("Props"), ATVApp)
-        app.BFDDoc = doc
-        Dim file As String = Path.Combine(mFolder, "case.dat")
-        Assert.True(service.SaveApp(file))
-        Assert.True(IO.File.Exists(Path.Combine(mFolder, "case.BFD")))
+    Public Sub RecapFileOfARunOpensAsACase()
+        Dim service As ATVService = RunTests.NewService()
+        Dim app As IATVApp = RunTests.NewTascCase(service)
+        CType(app, ATVApp).EnableRun = True
+        service.RunApp("Tasc")
+        Dim file As String = app.RecapFileNames(0)
 
         Dim service2 As ATVService = NewService()
         Assert.True(service2.LoadApp(file, 1))
-        Dim doc2 As BJDFile_NET.BJDFile = CType(service2.GetAppByName("Props"), ATVApp).BFDDoc
-        Assert.Equal(1, doc2.GetSize())
-        Assert.Equal("PROPS_Plan", doc2.GetName(0))
+        Assert.True(service2.LoadApp(file, 1))
+        Assert.Equal(90.0, CDbl(service2.GetAppByName("Tasc").Scalars("TempOutHS").Value("C")), 3)
+        service2.CleanUp()
+        service.CleanUp()
     End Sub
 
     <Fact>

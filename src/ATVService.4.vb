@@ -308,7 +308,7 @@ Partial Public Class ATVService
             End If
             ' Indexes run from 0 to NoItem and slot 0 stays unused. Items land in 1..NoItem, so
             ' the return value is also the highest filled index.
-            ReDim szList(NoItem)
+            szList = New String(NoItem) {}
             Type = CStr(rtrecord("Type"))
             ' PQ and Numeric values go through the culture conversion. Other types are stored as
             ' TrimNull returns them.

@@ -52,6 +52,11 @@ Public Class LookupsTests
         Assert.Equal(4, service.GetSuggestionListEx(2, "TubeOD", uom, items))
         Assert.Equal("mm", uom)
         Assert.Equal(19.05, CDbl(items(2)), 3)
+        ' GetSuggestionList answers in the default unit set, into a String array.
+        Dim names As String() = Nothing
+        Assert.Equal(4, service.GetSuggestionList("TubeOD", uom, names))
+        service.GetSuggestionListEx(service.DefaultUnits, "TubeOD", uom, items)
+        Assert.Equal(CStr(items(2)), names(2))
         Assert.Equal("Outside diameter of the plain tubes.", service.GetDescription("Tasc", "TubeOD", 2))
         Assert.Equal("PQ", service.GetValueType("Tasc", "TubeOD"))
         Assert.Equal("tube_patterns.png", service.GetPicture("TubePattern"))

@@ -852,12 +852,12 @@ MapRecapItemExitSub:
                 AddMatl(dbIndexFilePath, "[USER]")
                 AddJISMat()
                 AddENMat()
-                ' The year and units are recorded only once the lists are loaded, so a load that
-                ' throws is tried again on the next call.
                 mPreAsmeMatYear = mAsmeMatYear
                 mPreASMEMatUnits = mASMEMatUnits
             End If
         Catch e As Exception
+            ' The emptied lists are dropped, so a load that throws is tried again on the next call.
+            mcolMat = Nothing
             GetMaterialName = ""
             Exit Function
         End Try

@@ -45,6 +45,16 @@ Public Class MaterialsTests
             File.Delete(index)
         End Try
         Assert.Equal("P265GH (AD 2000)", service.GetMaterialName("2001", 1))
+
+        ' A year that is not installed gives no names; the year set back gives them again.
+        Try
+            service.ASMEMatYear = 2015
+            Assert.Equal("", service.GetMaterialName("1001", 1))
+        Finally
+            service.ASMEMatYear = 2019
+        End Try
+        Assert.Equal("SA-516 Gr 70", service.GetMaterialName("1001", 1))
+        Assert.Contains("6001", service.GetMatList().Keys)
     End Sub
 
 End Class

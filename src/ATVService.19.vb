@@ -693,7 +693,7 @@ MapRecapItemExitSub:
                                                                  _GetBool(dt, "Heading", row),
                                                                  _GetString(dt, "Form", row),
                                                                  _GetString(dt, "Container", row),
-                                                                 TrimReal(_GetInt(dt, "Scale", row), 1.0),
+                                                                 TrimReal(_GetString(dt, "Scale", row), 1.0),
                                                                  _GetInt(dt, "LeftMargin", row),
                                                                  _GetInt(dt, "TopMargin", row),
                                                                  _GetString(dt, "Form", row) & "." & _GetString(dt, "Container", row)),

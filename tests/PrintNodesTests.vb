@@ -18,6 +18,7 @@ Public Class PrintNodesTests
         Assert.Equal(2, nodes.Count)
         Assert.True(nodes.Item("frmTeaInput.ctlInput").Visible)
         Assert.False(nodes.Item("frmTeaOutWarnings.ctlWarnings").Visible)
+        Assert.Equal(0.75F, nodes.Item("frmTeaOutWarnings.ctlWarnings").fScale)
 
         ' One container by its key; a whole form, which the browsers follow; enabling waits for
         ' results.

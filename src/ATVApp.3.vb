@@ -412,12 +412,6 @@ exitGetCellLabelArrayList:
             End If
         End If
 
-        ' With showValue False, the old entry is removed and nothing is added, so the call only
-        ' disconnects.
-        If showValue = False Then
-            Exit Sub
-        End If
-
         Dim nlabelList As List(Of String) = Nothing
         If (nElem < 0) And (nType = 100 Or nType = 200) Then
             nlabelList = GetCellLabelArrayListGear(xlCell, nType)
@@ -426,7 +420,8 @@ exitGetCellLabelArrayList:
         cell = mExcelGearCells.Add(xlCell, Name, nType, nElem, 0, 0, sKey,
                                compositeUnitComment, nlabelList)
 
-        DisplayCellGearEx(cell)
+        ' With showValue False the cell is registered but its display is not written.
+        If showValue Then DisplayCellGearEx(cell)
     End Sub
 
 

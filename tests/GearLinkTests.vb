@@ -94,10 +94,17 @@ Public Class GearLinkTests
         app.SetExcelSheetGearEx(sheet, New List(Of Object) From {listed}, "S1", True, Nothing, setUnitList)
         tempOut.szValue = "95"
         Assert.Equal("95", listed.StringValue)
+        ' A listed cell is linked both ways: an edit reaches the case and a refresh rewrites it.
+        listed.Value = "85"
+        app.ExcelSheetGearChange(listed, "S1", "")
+        Assert.Equal("85", tempOut.szValue)
+        listed.Value = "0"
+        app.RefreshExcelGear()
+        Assert.Equal("85", listed.StringValue)
 
         app.ClearSheetGear(sheet, "S1", New Dictionary(Of String, String) From {{listed.Address, listed.Comment}})
         tempOut.szValue = "80"
-        Assert.Equal("95", listed.StringValue)
+        Assert.Equal("85", listed.StringValue)
 
         Dim later As GearCell = TaggedCell(4, "JALDEVIKVariable.ISXV.TempOutHS")
         app.AddThisCellGear("S1", later, setUnitList)

@@ -302,9 +302,9 @@ Partial Public Class ATVApp
     End Sub
 
     Public Function GetDrawingName(ByVal ID As Integer) As Object
-        ' The result is an empty string when no drawing names exist.
+        ' The result is an empty string when the ID has no drawing name.
         GetDrawingName = ""
-        If Not mDrawingNames Is Nothing Then
+        If Not mDrawingNames Is Nothing AndAlso mDrawingNames.ContainsKey("D" + CStr(ID)) Then
             GetDrawingName = UCase(mName) + "_" + Mid(mDrawingNames("D" + CStr(ID)), 4)
         End If
     End Function

@@ -116,13 +116,8 @@ Partial Public Class ATVApp
             ShName = UCase(mName) & "_"
             If DrawingID <> 0 Then
 
-                ' Picks any stored name containing "0" followed by the ID. For example, ID 1
-                ' searches for "01". If several names match, the last one enumerated wins.
-                For Each draw As String In mDrawingNames.Values
-                    If draw.Contains("0" & DrawingID) Then
-                        InpName = draw
-                    End If
-                Next
+                ' The drawing is looked up by its key "D" & ID; an unknown ID exports nothing.
+                mDrawingNames.TryGetValue("D" & DrawingID, InpName)
                 If InpName <> "" Then
                     ' ShName already ends with "_", so the file gets a double underscore while the
                     ' sheet name gets a single one. For example, base "job", application "Tasc"

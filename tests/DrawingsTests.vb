@@ -38,4 +38,23 @@ Public Class DrawingsTests
         service.CleanUp()
     End Sub
 
+    ' The ID picks its own drawing (1 is not 10); a program with no drawing names has no name.
+    <Fact>
+    Public Sub DrawingIsPickedByItsWholeID()
+        Dim service As New ATVService()
+        Dim app As ATVApp = service.LoadNewApp("Teams")
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "drawings-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        File.WriteAllText(Path.Combine(folder, "job.BFD"), String.Join(vbLf, "DRAWING TEAMS_Setting plan", "LINE 0 0 1000 0", "END"))
+        Dim doc As New BJDFile()
+        doc.OpenDocument(Path.Combine(folder, "job.BFD"))
+        app.BFDDoc = doc
+
+        Assert.True(app.ExportToDXF(1, Path.Combine(folder, "job.dxf")))
+        Assert.True(File.Exists(Path.Combine(folder, "job-TEAMS__Setting plan.DXF")))
+        Assert.Equal("", CType(service.LoadNewApp("Tasc"), ATVApp).GetDrawingName(1))
+        Directory.Delete(folder, True)
+        service.CleanUp()
+    End Sub
+
 End Class

@@ -64,6 +64,7 @@ Public Class ExcelLinkTests
         Drop("C2", service.GetDragDropString(heatLoad, 0, True))
         Assert.Equal("JALDEVIKVariable.RSXV.HeatLoad", sheet.Range("C2").Comment.Text)
         heatLoad.SetField("42")
+        sheet.Range("C2").Value = "0"
         app.RefreshExcel()
         Assert.Equal("42", sheet.Range("C2").Text)
     End Sub

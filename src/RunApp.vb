@@ -8,7 +8,8 @@ Option Explicit On
 Friend Class RunApp
 
     Public Function LoadAppDll(ByVal AppName As String, ByVal hWnd As Integer, ByVal ProgPath As String, ByVal FileName As String, ByVal RunOpt As String, ByVal nIsEquation As Integer) As Integer
-        Dim domain As AppDomain = AppDomain.CreateDomain("RunApp" & AppName)
+        ' The domain's base is this assembly's folder, where it finds this assembly and the wrapper.
+        Dim domain As AppDomain = AppDomain.CreateDomain("RunApp" & AppName, Nothing, IO.Path.GetDirectoryName(GetType(RunApp).Assembly.Location), "", False)
         Try
             Dim loader As UtilityDomain = CType(domain.CreateInstanceAndUnwrap(GetType(UtilityDomain).Assembly.FullName, GetType(UtilityDomain).FullName), UtilityDomain)
             loader.LoadAssembly(ProgPath & "XEQ\UnmanagedEngineWrapper.DLL")

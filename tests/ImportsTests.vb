@@ -30,18 +30,29 @@ Public Class ImportsTests
         Assert.Equal("6096", app.Scalars("TubeLenInches").szValue)
     End Sub
 
-    ' RunAppDirect turns a BJI file into the engine's .BJT input of the named program before
-    ' the engine runs (the run itself belongs to the engine's stand-in).
+    ' RunAppDirect turns a BJI file into the engine's .BJT input of the named program, and runs
+    ' the engine on it or on the input file it is given: the engine writes its .BOU results.
     <Fact>
-    Public Sub RunAppDirectWritesTheEngineInputFromABjiFile()
+    Public Sub RunAppDirectRunsTheEngineOnABjiFileOrAnInputFile()
         Dim service As ATVService = NewService()
         Dim bji As String = WriteBji()
-        Record.Exception(Sub() service.RunAppDirect(bji, "Teams", 0, ""))
+        service.RunAppDirect(bji, "Teams", 0, "")
 
         Dim lines As String() = IO.File.ReadAllLines(Path.ChangeExtension(bji, "BJT"))
         Assert.Contains(lines, Function(l) l.StartsWith("""[BeginApplication]"",""Teams"",#FALSE#,100,2,"))
         Assert.Contains(lines, Function(l) l.StartsWith("""TubeLng"",""6096"",""mm"""))
         Assert.Empty(service.Apps)
+        Assert.True(IO.File.Exists(Path.ChangeExtension(bji, "BOU")))
+
+        ' A Props case saved as text is an input file the engine reads (values in its units, F).
+        Dim props As IATVApp = service.LoadNewApp("Props")
+        props.UomSet = 2
+        props.Scalars("TempIn").szValue = "100"
+        props.Scalars("TempOut").szValue = "20"
+        Dim input As String = Path.Combine(mFolder, "props.BJT")
+        Assert.True(service.SaveApp(input))
+        service.RunAppDirect(input, "Props", 0, "")
+        Assert.StartsWith("""TemperaturePoints"","""",5,""212"",", IO.File.ReadAllText(Path.ChangeExtension(input, "BOU")))
     End Sub
 
     ' The TASC and HTRI converters hand on a file already in the result layout the loader reads.

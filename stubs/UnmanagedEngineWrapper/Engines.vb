@@ -366,13 +366,19 @@ Public Class AspenCoilWoundEngineWrapper
 
 End Class
 
-' Fired heater (Fire): the process stream is heated by the flue gas; the heat load is the duty
-' taken up by the process stream, the area the radiant and convection surface it needs.
+' Fired heater (Fire): the process stream (CS) is heated by the flue gas (HS); the heat load is the
+' duty taken up by the process stream, the area the radiant and convection surface it needs. The
+' program reports the level of output it wrote, which the service reads as its sign of results.
 Public Class AspenFiredHeaterEngineWrapper
     Inherits TwoStreamEngine
 
     Public Sub New()
-        MyBase.New("Fire", 40.0, "FG", "PS")
+        MyBase.New("Fire", 40.0, "HS", "CS")
+    End Sub
+
+    Protected Overrides Sub WriteResults(ByVal Scalars As IATVScalars, ByVal Arrays As IATVArrays)
+        MyBase.WriteResults(Scalars, Arrays)
+        SetResultSI(Scalars, "Calc_OutputLevel", 1)
     End Sub
 
 End Class

@@ -105,4 +105,29 @@ Public Class HtfsImportTests
         Assert.Equal("Water", bjac.szValues2(1, 0))
     End Sub
 
+    ' The fired-heater (.FHI) and plate-fin (.MUI) inputs load into their programs, which keep the
+    ' database choice and composition basis in arrays indexed by stream.
+    <Theory>
+    <InlineData("case.FHI", "Fire")>
+    <InlineData("case.MUI", "PlateFin")>
+    Public Sub NewlyReachedImportsLoadTheirValues(ByVal name As String, ByVal program As String)
+        Dim file As String = Path.Combine(mFolder, name)
+        IO.File.WriteAllLines(file, InputRecords("15"))
+        Dim service As ATVService = NewService()
+        Assert.True(service.LoadApp(file, 1))
+        Dim app As IATVApp = service.GetAppByName(program)
+
+        Assert.Equal(2, app.UomSet)
+        Assert.Equal(1500.0, CDbl(app.Scalars("FlRaHS").Value("kg/h")), 2)
+        Assert.Equal(2000.0, CDbl(app.Scalars("FlRaCS").Value("kg/h")), 2)
+        Assert.Equal("1", app.Arrays("DBToBeUsed").szValues(1))
+        Assert.Equal("1", app.Arrays("CompositionSpecification").szValues(2))
+        Dim bjac As IATVArray = app.Arrays("BJacDBSymbol")
+        bjac.CurrentSet = 1
+        Assert.Equal("Water", bjac.szValues2(1, 0))
+        Dim amounts As IATVArray = app.Arrays("BJacDBComposition")
+        amounts.CurrentSet = 1
+        Assert.Equal("500", amounts.szValues2(2, 0))
+    End Sub
+
 End Class

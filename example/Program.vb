@@ -46,7 +46,13 @@ Module Program
         Console.WriteLine("status " & app.Status & ", can run " & app.CanRun)
         Dim errorNum As Integer = app.Run()
         Console.WriteLine("run error " & errorNum & If(errorNum > 0, ": " & service.GetExecError(errorNum, "", 1), ""))
+        ' The run's messages as a host shows them: label and number, then the text with its values.
+        Dim messages As IATVArray = app.ResultArrays(app.Name & "Msg")
+        For i As Short = 1 To If(messages Is Nothing, 0, messages.GetNonEmptySize())
+            Console.WriteLine("  " & app.GetCalculationMessage(i).Replace(vbCrLf, ": "))
+        Next
         For Each result As IATVArray In app.ResultArrays
+            If result Is messages Then Continue For
             For i As Short = 1 To result.GetNonEmptySize()
                 Console.WriteLine("  " & result.VName & "(" & i & ") = " & result.szValues(i) & " " & result.Uom)
             Next

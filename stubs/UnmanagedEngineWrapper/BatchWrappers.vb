@@ -16,8 +16,11 @@ Public Class EngineInputFile
     Public ReadOnly Scalars As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
     Public ReadOnly Arrays As New Dictionary(Of String, List(Of String))(StringComparer.OrdinalIgnoreCase)
     Public Property AppName() As String = String.Empty
+    ' The engine's unit set (1-3) the values are in.
+    Public Property UnitSet() As Integer
 
-    ' Reads the sections [Input-Scalar] and [Input-Array]: a scalar row is name, value, unit,
+    ' Reads the program and the engine's unit set from the [BeginApplication] line (its second and
+    ' sixth fields) and the sections [Input-Scalar] and [Input-Array]: a scalar row is name, value, unit,
     ' text, number, value in engine units; an array header is name, "", unit, "", number, count,
     ' followed by count rows of value, text, value in engine units.
     Public Shared Function Read(ByVal fileName As String) As EngineInputFile
@@ -31,7 +34,10 @@ Public Class EngineInputFile
             If fields.Count = 0 Then Continue Do
             If fields(0).StartsWith("[") Then
                 section = fields(0)
-                If section = "[BeginApplication]" AndAlso fields.Count > 1 Then result.AppName = fields(1)
+                If section = "[BeginApplication]" AndAlso fields.Count > 5 Then
+                    result.AppName = fields(1)
+                    result.UnitSet = CInt(Val(fields(5)))
+                End If
                 Continue Do
             End If
             Select Case section
@@ -91,10 +97,12 @@ Public Class EngineResultFile
 
     Private ReadOnly mWriter As StreamWriter
     Private ReadOnly mAppName As String
+    Public ReadOnly FileName As String
 
     Public Sub New(ByVal fileName As String, ByVal appName As String)
         mWriter = New StreamWriter(fileName, False)
         mAppName = appName
+        Me.FileName = fileName
     End Sub
 
     Public Sub Scalar(ByVal name As String, ByVal value As Double)
@@ -227,13 +235,18 @@ Public Class AEROTRANWrapper
     End Function
 End Class
 
+' Shell and tube mechanical program as a batch run (Teamsc): the Teams engine's model
+' (AspenSTMechEngineWrapper.Design), its messages in the results file.
 Public Class TEAMSWrapper
-    Inherits NoCalculationBatchEngine
+    Inherits BatchEngine
     Public Sub New()
         MyBase.New("Teamsc")
     End Sub
     Public Function TEAMS(ByVal hWnd As Integer, ByVal progPath As String, ByVal inpFile As String, ByVal runOpt As String, ByVal nNum As Integer, ByVal monitor As IEDRMonitor) As Integer
         Return RunBatch(inpFile, monitor)
+    End Function
+    Protected Overrides Function Calculate(ByVal input As EngineInputFile, ByVal output As EngineResultFile, ByVal monitor As IEDRMonitor) As Integer
+        Return If(AspenSTMechEngineWrapper.Design(input, output).Code = AspenSTMechEngineWrapper.ThicknessMessage, 0, InputMissingError)
     End Function
 End Class
 

@@ -3,11 +3,13 @@
 ' Aspen<Kind>EngineWrapper types below for a case (src/ATVApp.2.vb); ATVService.LoadAppVB creates a
 ' <NAME>Wrapper type and calls its <NAME> method for a batch run (src/ATVService.9.vb).
 ' The engines are not rebuilt: an engine keeps the inputs it is handed, checks that the ones it needs
-' are there, reports through the monitor, and works out a few results from its inputs with plain
-' formulas (heat load from flow, heat capacity and temperature change; area from heat load, an
-' assumed overall coefficient and the mean temperature difference; price from area).
+' are there, works out a few results from its inputs with plain formulas (heat load from flow, heat
+' capacity and temperature change; area from heat load, an assumed overall coefficient and the mean
+' temperature difference; price from area; a shell's wall thickness from its design pressure) and
+' reports its messages through the monitor (ATVWinMsg), which files them in the case.
 ' The licence check of the engine (ThermoInit) answers like a licence server that refuses.
 
+Imports System.IO
 Imports ATVInterfacesVB
 
 ' The tube layout the engine works on; the service hands it the case's layout group.
@@ -19,16 +21,42 @@ Public Class EngineTubeLayout
 
 End Class
 
+' A message of a run as an engine hands it to the monitor (ATVWinMsg): its number, its severity
+' (1 note, 2 warning, 3 error) and its values, each followed by its unit code (the BJACUOM row of
+' its unit; 0 for a plain number), separated by semicolons.
+Public Class EngineMessage
+
+    Public ReadOnly Code As Integer
+    Public ReadOnly Severity As Integer
+    Public ReadOnly Values As String
+
+    Public Sub New(ByVal code As Integer, ByVal severity As Integer, ByVal ParamArray values As Object())
+        Me.Code = code
+        Me.Severity = severity
+        Me.Values = String.Join(";", values.Select(Function(v) Convert.ToString(v, Globalization.CultureInfo.InvariantCulture)))
+    End Sub
+
+    ' The message as a record of the message array of a program that writes its messages into its
+    ' results file: the label's name (Label_Other), the number, component 0 and the values.
+    Public Function Record() As String
+        Return {"Note", "Warning", "Error"}(Severity - 1) & ";" & Code & ";0;" & Values
+    End Function
+
+End Class
+
 ' What every engine of a case does: keep the inputs, check them, run, hand back the results.
 Public MustInherit Class EngineBase
     Implements IEDREngine, IDisposable
 
     Public Const NoErrorDescription As String = "No Error Descriptions available"
+    ' Message number of missing inputs; the monitor of the thermal programs but Acol adds 1000.
+    Public Const InputMissingMessage As Integer = 14
 
     Protected mScalars As IATVScalars
     Protected mArrays As IATVArrays
     Protected ReadOnly mResults As New Dictionary(Of String, Double)
-    Protected ReadOnly mMessages As New List(Of String)
+    Protected ReadOnly mMessages As New List(Of EngineMessage)
+    Private mMissingInputs As String = String.Empty
     Private mErrorDescription As String = String.Empty
     Private mErrorSource As String = NoErrorDescription
     Private mFileName As String = String.Empty
@@ -64,6 +92,7 @@ Public MustInherit Class EngineBase
                 If scalar IsNot Nothing Then CType(scalar, Object).Status = 2
             End If
         Next
+        mMissingInputs = String.Join(", ", missing)
         If missing.Count = 0 Then
             SetError(String.Empty, NoErrorDescription)
             Return 1
@@ -77,22 +106,17 @@ Public MustInherit Class EngineBase
         mMessages.Clear()
         Monitor.WinMon("RUN", ProgramName & ": calculation started")
         If mScalars Is Nothing OrElse CheckData(mScalars, mArrays) = 0 Then
-            mMessages.Add(mErrorDescription)
+            ' The names go into the text field that $A1 of the message reads (the 17th value).
+            mMessages.Add(New EngineMessage(InputMissingMessage, 3, New String(";"c, 16) & mMissingInputs, ""))
         ElseIf Calculate() Then
-            mMessages.Add(ProgramName & ": calculation finished")
+            Monitor.WinMon("RUN", ProgramName & ": calculation finished")
         End If
-        For Each msg As String In mMessages
-            Monitor.WinMon("MSG", msg)
+        For Each msg As EngineMessage In mMessages
+            Monitor.ATVWinMsg(msg.Code, msg.Severity, msg.Values)
         Next
     End Sub
 
     Public Function TransferResults(ByVal Scalars As IATVScalars, ByVal Arrays As IATVArrays) As Integer Implements IEDREngine.TransferResults
-        Dim msgArray As IATVArray = Arrays(ProgramName & "Msg")
-        If msgArray IsNot Nothing Then
-            For Each msg As String In mMessages
-                msgArray.Insert(msg, 0)
-            Next
-        End If
         If mResults.Count = 0 Then Return 0
         WriteResults(Scalars, Arrays)
         Return 1
@@ -276,14 +300,14 @@ Public MustInherit Class TwoStreamEngine
             q = flowCold * cpCold * (tColdOut.Value - tColdIn)
             tHotOut = tHotIn - q / (flowHot * cpHot)
         Else
-            mMessages.Add(ProgramName & ": give an outlet temperature of one stream")
+            mMessages.Add(New EngineMessage(12, 3))
             Return False
         End If
 
         Dim dt1 As Double = tHotIn - tColdOut.Value
         Dim dt2 As Double = tHotOut.Value - tColdIn
         If q <= 0 OrElse dt1 <= 0 OrElse dt2 <= 0 Then
-            mMessages.Add(ProgramName & ": no heat can pass with these temperatures (temperature cross)")
+            mMessages.Add(New EngineMessage(13, 3))
             Return False
         End If
         Dim lmtd As Double = If(Math.Abs(dt1 - dt2) < 0.000001, dt1, (dt1 - dt2) / Math.Log(dt1 / dt2))
@@ -295,9 +319,8 @@ Public MustInherit Class TwoStreamEngine
         mResults("TempOut" & HotSide) = tHotOut.Value
         mResults("TempOut" & ColdSide) = tColdOut.Value
         mResults("Price") = 20000.0 + 1500.0 * area
-        mMessages.Add(String.Format(Globalization.CultureInfo.InvariantCulture,
-                      "{0}: heat load {1:0.###} kW, LMTD {2:0.##} K, assumed U {3:0} W/(m2*K), area {4:0.###} m2",
-                      ProgramName, q / 1000.0, lmtd, AssumedU, area))
+        ' Heat load (W, unit 5), LMTD (K) and U (W/(m2*K)) as plain numbers, area (m2, unit 6).
+        mMessages.Add(New EngineMessage(11, 1, q, 5, Math.Round(lmtd, 2), 0, AssumedU, 0, area, 6))
         Return True
     End Function
 
@@ -377,14 +400,25 @@ Public Class AspenFiredHeaterEngineWrapper
 
 End Class
 
-' Shell and tube mechanical program (Teams, Teamsc): wall thicknesses of the shell from the design
-' pressures by the thin-wall formula t = P D / (2 S E - 1.2 P), with an assumed allowable stress.
+' Shell and tube mechanical program (Teams; Teamsc runs the same model as a batch program, see
+' TEAMSWrapper): the wall thickness of the shell from the design pressure by the thin-wall formula
+' t = P D / (2 S E - 1.2 P), with an assumed allowable stress. The engine reads the input file the
+' service wrote for the run (.BJT, values in the engine's unit set) and writes beside it the results
+' file (.BOU), the text results (.BJX) and the drawings (.BFD).
 Public Class AspenSTMechEngineWrapper
     Inherits EngineBase
 
     ' Assumed allowable stress (Pa) and joint efficiency.
     Public Const AllowableStress As Double = 138000000.0
     Public Const JointEfficiency As Double = 0.85
+    ' Message numbers: the thickness worked out; a pressure the shell cannot hold.
+    Public Const ThicknessMessage As Integer = 2011
+    Public Const PressureMessage As Integer = 2012
+    ' Units of pressure and length of the engine's unit sets 1-3 (as the rows of BJACUOM), and the
+    ' pascals in each pressure unit.
+    Private Shared ReadOnly PressureUnits As String() = {"", "psi", "kPa", "kgf/cm2"}
+    Private Shared ReadOnly LengthUnits As String() = {"", "in", "mm", "mm"}
+    Private Shared ReadOnly Pascals As Double() = {0, 6894.757293168361, 1000.0, 98066.5}
 
     Protected Overrides ReadOnly Property ProgramName() As String
         Get
@@ -398,23 +432,51 @@ Public Class AspenSTMechEngineWrapper
         End Get
     End Property
 
+    ' The file name the service gives is the input file's with the design code appended (".BJT1").
     Protected Overrides Function Calculate() As Boolean
-        Dim p As Double = InputSI("DesPressSS").Value
-        Dim d As Double = InputSI("ShlCylID").Value
-        Dim t As Double = p * d / (2 * AllowableStress * JointEfficiency - 1.2 * p)
-        If t <= 0 Then
-            mMessages.Add(ProgramName & ": the shell cannot hold this design pressure")
-            Return False
-        End If
-        mResults("ShellThickness") = t
-        mMessages.Add(String.Format(Globalization.CultureInfo.InvariantCulture,
-                      "{0}: shell thickness {1:0.##} mm for {2:0.#} kPa", ProgramName, t * 1000.0, p / 1000.0))
-        Return True
+        Dim inpFile As String = Path.ChangeExtension(FileName, ".BJT")
+        Dim input As EngineInputFile = EngineInputFile.Read(inpFile)
+        Using output As New EngineResultFile(Path.ChangeExtension(inpFile, ".BOU"), input.AppName)
+            mMessages.Add(Design(input, output))
+        End Using
+        Return mMessages(0).Code = ThicknessMessage
     End Function
 
+    ' The results reach the case through the results file.
     Protected Overrides Sub WriteResults(ByVal Scalars As IATVScalars, ByVal Arrays As IATVArrays)
-        Dim thickness As IATVScalar = Scalars("ShlCylThk")
-        If thickness IsNot Nothing Then thickness.ValuePureSI = mResults("ShellThickness")
     End Sub
+
+    ' Works out the shell thickness from an input file (engine units: the allowable stress is taken
+    ' into its pressure unit) and writes the thickness and the message into the results file and,
+    ' beside it, the text results and the drawings under the Teams names of BFDDrawingList: the shell
+    ' in section, the tubesheet (the shell's outer diameter) and the bundle (its inner diameter).
+    ' Returns the message.
+    Public Shared Function Design(ByVal input As EngineInputFile, ByVal output As EngineResultFile) As EngineMessage
+        Dim p As Double? = input.Number("DesPressSS"), d As Double? = input.Number("ShlCylID")
+        Dim units As Integer = input.UnitSet
+        Dim message As New EngineMessage(InputMissingMessage, 3)
+        Dim t As Double
+        If p.HasValue AndAlso d.HasValue Then
+            t = p.Value * d.Value / (2 * AllowableStress / Pascals(units) * JointEfficiency - 1.2 * p.Value)
+            ' Thickness and pressure with their unit codes (3 length, 2 pressure).
+            message = If(t > 0, New EngineMessage(ThicknessMessage, 1, t, 3, p.Value, 2), New EngineMessage(PressureMessage, 3))
+        End If
+        output.Message(message.Record())
+        If t <= 0 Then Return message
+        output.Scalar("ShlCylThk", t)
+
+        Dim r As Double = d.Value / 2, outer As Double = r + t
+        Dim text As String = String.Format(Globalization.CultureInfo.InvariantCulture,
+            "[Section Start] TeamsReport{0}Design pressure {1:0.###} {2}{0}Shell inner diameter {3:0.###} {4}{0}Shell thickness {5:0.###} {4}{0}[Section End]{0}",
+            vbLf, p.Value, PressureUnits(units), d.Value, LengthUnits(units), t)
+        File.WriteAllText(Path.ChangeExtension(output.FileName, ".BJX"), text)
+        text = String.Format(Globalization.CultureInfo.InvariantCulture,
+            "DRAWING TEAMS_Setting plan{0}CIRCLE 0 0 {1}{0}CIRCLE 0 0 {2}{0}TEXT {3} {3} {4} Shell {5:0.###} x {6:0.###} {7}{0}END{0}" &
+            "DRAWING TEAMS_Tubesheet layout{0}CIRCLE 0 0 {1}{0}LINE {3} 0 {1} 0{0}LINE 0 {3} 0 {1}{0}END{0}" &
+            "DRAWING TEAMS_Bundle{0}CIRCLE 0 0 {2}{0}END{0}",
+            vbLf, outer, r, -outer, outer / 10, d.Value, t, LengthUnits(units))
+        File.WriteAllText(Path.ChangeExtension(output.FileName, ".BFD"), text)
+        Return message
+    End Function
 
 End Class

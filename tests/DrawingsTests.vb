@@ -1,40 +1,61 @@
 Imports System.IO
+Imports System.Windows.Forms
 Imports ATVDataServer
 Imports ATVInterfacesVB
 Imports BJDFile_NET
 
-' Job J20: a case's drawings are found by their ID in the drawing-name list and written from its
-' drawing document to DXF files.
+' Job J20: after a Teams run the case's drawings, worked out by the engine from the inputs, are
+' found by their ID in the drawing-name list, drawn into a window and written to DXF files.
 Public Class DrawingsTests
+    Inherits CaseFolderTests
 
     <Fact>
-    Public Sub DrawingsAreFoundByIDAndExportedFromTheDocument()
+    Public Sub TeamsRunDrawsTheShellOfItsInputs()
+        Dim service As ATVService = RunTests.NewService()
+        Dim app As ATVApp = service.LoadNewApp("Teams")
+        For Each input As String In {"DesPressSS=150", "ShlCylID=40", "TEAMSEData=1"}
+            Dim parts As String() = input.Split("="c)
+            app.Scalars(parts(0)).szValue = parts(1)
+        Next
+        Assert.Equal(0, app.Run())
+
+        ' t = P D / (2 S E - 1.2 P) in psi and in: S = 138 MPa, E = 0.85.
+        Dim outer As Double = 20 + 150 * 40 / (2 * 138000000.0 / 6894.757293168361 * 0.85 - 1.2 * 150)
+        Assert.Equal("TEAMS_Tubesheet layout", app.GetDrawingName(2))
+        Assert.True(app.ExportToDXF(2, Path.Combine(mFolder, "job.dxf")))
+        Dim dxf As String() = File.ReadAllLines(Path.Combine(mFolder, "job-TEAMS__Tubesheet layout.DXF"))
+        Assert.Equal("0,CIRCLE,8,0,10,0,20,0,40", String.Join(",", dxf, 4, 9))
+        Assert.Equal(outer, CDbl(dxf(13)), 4)
+        Assert.Equal(2, dxf.Count(Function(l) l = "LINE"))
+        Assert.True(app.ExportToDXF(0, Path.Combine(mFolder, "all")))
+        Assert.Equal(3, Directory.GetFiles(mFolder, "all-TEAMS__*.DXF").Length)
+
+        Using form As New Form() With {.Width = 200, .Height = 200}
+            form.Show()
+            Application.DoEvents()
+            app.DisplayDrawing(CInt(form.Handle), 1)
+            Using shot As New Drawing.Bitmap(100, 100)
+                Using g As Drawing.Graphics = Drawing.Graphics.FromImage(shot)
+                    g.CopyFromScreen(form.PointToScreen(Drawing.Point.Empty), Drawing.Point.Empty, shot.Size)
+                End Using
+                Assert.Contains(Enumerable.Range(0, 100).Select(Function(x) shot.GetPixel(x, 50).R), Function(r) r < 128)
+            End Using
+        End Using
+        service.CleanUp()
+    End Sub
+
+    ' Exporting all drawings goes on past one the document lacks, and then fails.
+    <Fact>
+    Public Sub ExportOfAllDrawingsGoesOnPastAMissingOne()
         Dim service As New ATVService()
         Dim app As ATVApp = service.LoadNewApp("Teams")
-        Assert.Equal("TEAMS_Tubesheet layout", app.GetDrawingName(2))
-        ' Without a document nothing is drawn.
-        app.DisplayDrawing(0, 2)
+        File.WriteAllText(Path.Combine(mFolder, "job.BFD"), "DRAWING TEAMS_Setting plan" & vbLf & "LINE 0 0 1000 0" & vbLf & "END")
+        app.BFDDoc = New BJDFile()
+        app.BFDDoc.OpenDocument(Path.Combine(mFolder, "job.BFD"))
 
-        Dim folder As String = Path.Combine(Path.GetTempPath(), "drawings-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(folder)
-        File.WriteAllText(Path.Combine(folder, "job.BFD"), String.Join(vbLf,
-            "DRAWING TEAMS_Setting plan", "LINE 0 0 1000 0", "END",
-            "DRAWING TEAMS_Tubesheet layout", "CIRCLE 0 0 500", "TEXT -100 0 20 Tube sheet", "END"))
-        Dim doc As New BJDFile()
-        doc.OpenDocument(Path.Combine(folder, "job.BFD"))
-        app.BFDDoc = doc
-
-        Assert.True(app.ExportToDXF(2, Path.Combine(folder, "job.dxf")))
-        Dim dxf As String() = File.ReadAllLines(Path.Combine(folder, "job-TEAMS__Tubesheet layout.DXF"))
-        Assert.Equal("0,CIRCLE,8,0,10,0,20,0,40,500", String.Join(",", dxf, 4, 10))
-        Assert.Equal("Tube sheet", dxf(dxf.Length - 5))
-
-        ' All drawings: the one missing from the document fails the export, the others are written.
-        Assert.False(app.ExportToDXF(0, Path.Combine(folder, "all")))
-        Assert.True(File.Exists(Path.Combine(folder, "all-TEAMS__Setting plan.DXF")))
-        Assert.True(File.Exists(Path.Combine(folder, "all-TEAMS__Tubesheet layout.DXF")))
-        Assert.False(File.Exists(Path.Combine(folder, "all-TEAMS__Bundle.DXF")))
-        Directory.Delete(folder, True)
+        Assert.False(app.ExportToDXF(0, Path.Combine(mFolder, "all")))
+        Assert.True(File.Exists(Path.Combine(mFolder, "all-TEAMS__Setting plan.DXF")))
+        Assert.False(File.Exists(Path.Combine(mFolder, "all-TEAMS__Bundle.DXF")))
         service.CleanUp()
     End Sub
 

@@ -70,7 +70,7 @@ Public Class RunTests
 
         Assert.Equal(1250, service.GetExecErrorNum())
         Assert.Equal(0, app.ResultArrays("arTotalPrice").GetSize())
-        Assert.Contains("FlRaCS", app.ResultArrays("TascMsg").szValues(1))
+        Assert.Equal("Error 1014" & vbCrLf & "Inputs the calculation needs are missing: FlRaCS.", app.GetCalculationMessage(1))
         service.CleanUp()
     End Sub
 

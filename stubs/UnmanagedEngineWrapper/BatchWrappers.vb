@@ -20,9 +20,9 @@ Public Class EngineInputFile
     Public Property UnitSet() As Integer
 
     ' Reads the program and the engine's unit set from the [BeginApplication] line (its second and
-    ' sixth fields) and the sections [Input-Scalar] and [Input-Array]: a scalar row is name, value, unit,
-    ' text, number, value in engine units; an array header is name, "", unit, "", number, count,
-    ' followed by count rows of value, text, value in engine units.
+    ' sixth fields) and the sections [Input-Scalar] and [Input-Array]: a scalar row is name, value,
+    ' unit, text, number, value in engine units; an array header is name, "", unit, "", number,
+    ' count, followed by count rows of value, text, value in engine units.
     Public Shared Function Read(ByVal fileName As String) As EngineInputFile
         Dim result As New EngineInputFile
         Dim section As String = String.Empty

@@ -45,9 +45,8 @@ Public Class AllProgramsTests
         CType(teams, ATVApp).EnableRun = True
         Assert.Equal(0, teams.Run())
         Dim thickness As Double = 1000000.0 * 0.5 / (2 * 138000000.0 * 0.85 - 1.2 * 1000000.0)
-        Dim messages As IATVArray = teams.ResultArrays("TeamsMsg")
-        Assert.Contains(String.Format(Globalization.CultureInfo.InvariantCulture, "shell thickness {0:0.##} mm", thickness * 1000),
-                        String.Join("|", Enumerable.Range(1, messages.GetSize()).Select(Function(i) messages.szValues(CShort(i)))))
+        Assert.Equal(String.Format(Globalization.CultureInfo.InvariantCulture, "Note 2011{0}Shell thickness {1:0.##} mm for the design pressure 1000 kPa.", vbCrLf, thickness * 1000),
+                     teams.GetCalculationMessage(1))
 
         ' A PlateFin split array keeps a set beyond its own sets in its continuation array.
         Dim points As ATVSplitArray = CType(service.GetAppByName("PlateFin").ResultArrays("StreamPoint_Temperature"), ATVSplitArray)

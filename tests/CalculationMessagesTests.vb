@@ -26,7 +26,8 @@ Public Class CalculationMessagesTests
         teamsc.Scalars("DesPressSS").szValue = "150"
         teamsc.Scalars("ShlCylID").szValue = "40"
         Assert.Equal(0, teamsc.Run())
-        Assert.Equal("Note 2011" & vbCrLf & "Shell thickness 0.177 in for the design pressure 150 psi.", teamsc.GetCalculationMessage(1))
+        Assert.Equal("Note 2011" & vbCrLf & "Shell thickness 0.177 in for the design pressure 150 psi.", teamsc.GetCalculationMessageWithGroupname(1, group))
+        Assert.Equal("Pressure design", group)
         teamsc.UomSet = 2
         Assert.Equal("Note 2011" & vbCrLf & "Shell thickness 4.5 mm for the design pressure 1034.214 kPa.", teamsc.GetCalculationMessage(1))
         service.CleanUp()

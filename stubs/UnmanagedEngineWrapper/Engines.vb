@@ -243,6 +243,7 @@ End Class
 ' A two-stream exchanger: hot stream in/out, cold stream in/out, both flows. The heat load comes
 ' from the hot side (or the cold side when the hot outlet is not given), the missing outlet from the
 ' energy balance, the area from Q = U A LMTD (counter-current) and the price from the area.
+' Messages: 11 the results; errors 12 (no outlet temperature given) and 13 (temperature cross).
 Public MustInherit Class TwoStreamEngine
     Inherits EngineBase
 

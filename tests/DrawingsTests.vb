@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.Windows.Forms
 Imports ATVDataServer
 Imports ATVInterfacesVB
-Imports BJDFile_NET
 
 ' Job J20: after a Teams run the case's drawings, worked out by the engine from the inputs, are
 ' found by their ID in the drawing-name list, drawn into a window and written to DXF files.
@@ -27,7 +26,12 @@ Public Class DrawingsTests
         Assert.Equal("0,CIRCLE,8,0,10,0,20,0,40", String.Join(",", dxf, 4, 9))
         Assert.Equal(outer, CDbl(dxf(13)), 4)
         Assert.Equal(2, dxf.Count(Function(l) l = "LINE"))
-        Assert.True(app.ExportToDXF(0, Path.Combine(mFolder, "all")))
+        ' ID 1 is its own drawing, not drawing 10 (listed, but not drawn by the engine).
+        Assert.True(app.ExportToDXF(1, Path.Combine(mFolder, "one.dxf")))
+        Assert.True(File.Exists(Path.Combine(mFolder, "one-TEAMS__Setting plan.DXF")))
+        Assert.Equal("", CType(service.LoadNewApp("Tasc"), ATVApp).GetDrawingName(1))
+        ' Exporting all drawings goes on past the one the document lacks, and then fails.
+        Assert.False(app.ExportToDXF(0, Path.Combine(mFolder, "all")))
         Assert.Equal(3, Directory.GetFiles(mFolder, "all-TEAMS__*.DXF").Length)
 
         Using form As New Form() With {.Width = 200, .Height = 200}
@@ -41,40 +45,6 @@ Public Class DrawingsTests
                 Assert.Contains(Enumerable.Range(0, 100).Select(Function(x) shot.GetPixel(x, 50).R), Function(r) r < 128)
             End Using
         End Using
-        service.CleanUp()
-    End Sub
-
-    ' Exporting all drawings goes on past one the document lacks, and then fails.
-    <Fact>
-    Public Sub ExportOfAllDrawingsGoesOnPastAMissingOne()
-        Dim service As New ATVService()
-        Dim app As ATVApp = service.LoadNewApp("Teams")
-        File.WriteAllText(Path.Combine(mFolder, "job.BFD"), "DRAWING TEAMS_Setting plan" & vbLf & "LINE 0 0 1000 0" & vbLf & "END")
-        app.BFDDoc = New BJDFile()
-        app.BFDDoc.OpenDocument(Path.Combine(mFolder, "job.BFD"))
-
-        Assert.False(app.ExportToDXF(0, Path.Combine(mFolder, "all")))
-        Assert.True(File.Exists(Path.Combine(mFolder, "all-TEAMS__Setting plan.DXF")))
-        Assert.False(File.Exists(Path.Combine(mFolder, "all-TEAMS__Bundle.DXF")))
-        service.CleanUp()
-    End Sub
-
-    ' The ID picks its own drawing (1 is not 10); a program with no drawing names has no name.
-    <Fact>
-    Public Sub DrawingIsPickedByItsWholeID()
-        Dim service As New ATVService()
-        Dim app As ATVApp = service.LoadNewApp("Teams")
-        Dim folder As String = Path.Combine(Path.GetTempPath(), "drawings-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(folder)
-        File.WriteAllText(Path.Combine(folder, "job.BFD"), String.Join(vbLf, "DRAWING TEAMS_Setting plan", "LINE 0 0 1000 0", "END"))
-        Dim doc As New BJDFile()
-        doc.OpenDocument(Path.Combine(folder, "job.BFD"))
-        app.BFDDoc = doc
-
-        Assert.True(app.ExportToDXF(1, Path.Combine(folder, "job.dxf")))
-        Assert.True(File.Exists(Path.Combine(folder, "job-TEAMS__Setting plan.DXF")))
-        Assert.Equal("", CType(service.LoadNewApp("Tasc"), ATVApp).GetDrawingName(1))
-        Directory.Delete(folder, True)
         service.CleanUp()
     End Sub
 

@@ -127,7 +127,7 @@ Public MustInherit Class EngineBase
     ' PROC in a 201 record gives the flow units (S or M: kg/h, B: lb/h); a 202 record starts a
     ' stream, numbered in columns 5-14 (T and X are Acol's streams 1 and 2); the numbers of the 203
     ' records that follow are the stream's component flows. Their sum becomes the stream's flow
-    ' rate, "FlRa" & StreamSuffix(stream). Nothing else of the engines' own input is known here.
+    ' rate, StreamFlowName(stream). Nothing else of the engines' own input is known here.
     Public Sub ImportTAI(ByVal FileName As String, ByVal Monitor As IEDRMonitor, ByVal Scalars As IATVScalars, ByVal Arrays As IATVArrays) Implements IEDREngine.ImportTAI
         TransferData(Scalars, Arrays)
         Dim text As String = IO.File.ReadAllText(FileName)
@@ -159,15 +159,15 @@ Public MustInherit Class EngineBase
         Next
         Dim unit As String = If(flowUnit = "B", "lb/h", If(flowUnit = "S" OrElse flowUnit = "M", "kg/h", ""))
         For Each flow As KeyValuePair(Of Integer, Double) In flows
-            Dim scalar As IATVScalar = If(unit = "" OrElse StreamSuffix(flow.Key) Is Nothing, Nothing, Scalars("FlRa" & StreamSuffix(flow.Key)))
+            Dim scalar As IATVScalar = If(unit = "" OrElse StreamFlowName(flow.Key) Is Nothing, Nothing, Scalars(StreamFlowName(flow.Key)))
             If scalar Is Nothing Then Continue For
             scalar.Value(unit) = flow.Value
             Monitor.WinMon("IMPORT", String.Format(Globalization.CultureInfo.InvariantCulture, "{0}: stream {1} flow rate {2} {3}", ProgramName, flow.Key, flow.Value, unit))
         Next
     End Sub
 
-    ' Suffix of the case's variables of a stream (1-based), or Nothing when the engine has none.
-    Protected Overridable Function StreamSuffix(ByVal stream As Integer) As String
+    ' Name of the case's flow-rate input of a stream (1-based), or Nothing when the engine has none.
+    Protected Overridable Function StreamFlowName(ByVal stream As Integer) As String
         Return Nothing
     End Function
 
@@ -245,8 +245,13 @@ Public MustInherit Class TwoStreamEngine
         End Get
     End Property
 
-    Protected Overrides Function StreamSuffix(ByVal stream As Integer) As String
-        Return If(stream = 1, HotSide, If(stream = 2, ColdSide, Nothing))
+    Protected Overrides Function StreamFlowName(ByVal stream As Integer) As String
+        Return If(stream = 1, InputName("FlRa", HotSide), If(stream = 2, InputName("FlRa", ColdSide), Nothing))
+    End Function
+
+    ' Name of a stream's input in the case: kind ("TempIn", "TempOut" or "FlRa") and side suffix.
+    Protected Overridable Function InputName(ByVal kind As String, ByVal side As String) As String
+        Return kind & side
     End Function
 
     ' Heat capacity used when the case gives none (water), J/(kg*K).
@@ -254,17 +259,17 @@ Public MustInherit Class TwoStreamEngine
 
     Protected Overrides ReadOnly Property NeededInputs() As String()
         Get
-            Return New String() {"TempIn" & HotSide, "TempIn" & ColdSide, "FlRa" & HotSide, "FlRa" & ColdSide}
+            Return New String() {InputName("TempIn", HotSide), InputName("TempIn", ColdSide), InputName("FlRa", HotSide), InputName("FlRa", ColdSide)}
         End Get
     End Property
 
     Protected Overrides Function Calculate() As Boolean
-        Dim tHotIn As Double = InputSI("TempIn" & HotSide).Value
-        Dim tColdIn As Double = InputSI("TempIn" & ColdSide).Value
-        Dim flowHot As Double = InputSI("FlRa" & HotSide).Value
-        Dim flowCold As Double = InputSI("FlRa" & ColdSide).Value
-        Dim tHotOut As Double? = InputSI("TempOut" & HotSide)
-        Dim tColdOut As Double? = InputSI("TempOut" & ColdSide)
+        Dim tHotIn As Double = InputSI(InputName("TempIn", HotSide)).Value
+        Dim tColdIn As Double = InputSI(InputName("TempIn", ColdSide)).Value
+        Dim flowHot As Double = InputSI(InputName("FlRa", HotSide)).Value
+        Dim flowCold As Double = InputSI(InputName("FlRa", ColdSide)).Value
+        Dim tHotOut As Double? = InputSI(InputName("TempOut", HotSide))
+        Dim tColdOut As Double? = InputSI(InputName("TempOut", ColdSide))
         Dim cpHot As Double = ArrayMeanSI("SpHtLiq" & HotSide, DefaultHeatCapacity)
         Dim cpCold As Double = ArrayMeanSI("SpHtLiq" & ColdSide, DefaultHeatCapacity)
         Dim q As Double
@@ -326,13 +331,19 @@ Public Class AspenShellTubeEngineWrapper
 
 End Class
 
-' Air cooler (Acol): tube side cooled by the outside air.
+' Air cooler (Acol): tube side cooled by the outside air, whose inputs have names of their own
+' (the import of process files, src/modPSFImport.vb, and the transfer to Acol, src/ATVService.23.vb).
 Public Class AspenAircooledEngineWrapper
     Inherits TwoStreamEngine
 
     Public Sub New()
         MyBase.New("Acol", 50.0, "TS", "OT", "arTotPrice")
     End Sub
+
+    Protected Overrides Function InputName(ByVal kind As String, ByVal side As String) As String
+        If side <> ColdSide Then Return MyBase.InputName(kind, side)
+        Return If(kind = "TempIn", "TempAirInlet", If(kind = "TempOut", "TempAirOutlet", "FlRaAirSide"))
+    End Function
 
 End Class
 

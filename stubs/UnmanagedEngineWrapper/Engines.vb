@@ -347,12 +347,24 @@ Public Class AspenAircooledEngineWrapper
 
 End Class
 
-' Plate exchanger (Aple).
+' Plate exchanger (Aple): the unit is made of whole plates of an assumed area; the area ratio is
+' the area of those plates over the area the duty needs.
 Public Class AspenPlateEngineWrapper
     Inherits TwoStreamEngine
 
+    ' Assumed heat-transfer area of one plate, m2.
+    Public Const PlateArea As Double = 0.5
+
     Public Sub New()
         MyBase.New("Aple", 2500.0, "HS", "CS")
+    End Sub
+
+    Protected Overrides Sub WriteResults(ByVal Scalars As IATVScalars, ByVal Arrays As IATVArrays)
+        MyBase.WriteResults(Scalars, Arrays)
+        Dim ratio As Double = Math.Ceiling(mResults("Area") / PlateArea) * PlateArea / mResults("Area")
+        SetResultSI(Scalars, "AreaRatio", ratio)
+        Dim ratios As IATVArray = Arrays("arAreaRatio")
+        If ratios IsNot Nothing Then ratios.SetField(CStr(Math.Round(ratio, 4)), 1)
     End Sub
 
 End Class

@@ -64,6 +64,22 @@ Public Class CaseFilesTests
         Assert.Equal("PROPS_Plan", doc2.GetName(0))
     End Sub
 
+    ' A simulator (start-up mode 3) opens Hetran and Aerotran text cases with their design-path prices.
+    <Fact>
+    Public Sub HetranAndAerotranCasesOpenInStartUpMode3WithTheirPrices()
+        Dim file As String = Path.Combine(mFolder, "case.dat")
+        Dim service As ATVService = NewService()
+        service.LoadNewApp("Hetran").ResultArrays("arTotalPrice").szValues(1) = "41000"
+        service.LoadNewApp("Aerotran").ResultArrays("arTotPrice").szValues(1) = "52000"
+        Assert.True(service.SaveApp(file))
+
+        Dim service2 As ATVService = NewService()
+        service2.StartUpMode = 3
+        Assert.True(service2.LoadApp(file, 1))
+        Assert.Equal("41000", service2.GetAppByName("Hetran").ResultArrays("arTotalPrice").szValues(1))
+        Assert.Equal("52000", service2.GetAppByName("Aerotran").ResultArrays("arTotPrice").szValues(1))
+    End Sub
+
     <Fact>
     Public Sub OpeningAMissingOrForeignFileFails()
         Dim service As ATVService = NewService()

@@ -31,7 +31,7 @@ Public Class HtfsImportTests
         IO.File.WriteAllLines(file, lines)
         Dim service As ATVService = NewService()
         Assert.True(service.LoadApp(file, 1))
-        Return service.GetAppByName(If(name.EndsWith(".TAI"), "Tasc", "Acol"))
+        Return service.GetAppByName(If(name.EndsWith(".TAI"), "Tasc", If(name.EndsWith(".API"), "Aple", "Acol")))
     End Function
 
     ' The XML form: its thermal section sets stream 1 to a mixture of the file's own, whose
@@ -101,6 +101,32 @@ Public Class HtfsImportTests
         Assert.Equal(2, app.UomSet)
         Assert.Equal(2000.0, CDbl(app.Scalars("FlRaCS").Value("kg/h")), 2)
         Dim bjac As IATVArray = app.Arrays("BJacDBSymbol")
+        bjac.CurrentSet = 1
+        Assert.Equal("Water", bjac.szValues2(1, 0))
+    End Sub
+
+    ' Imports newly reached: a Hetran coded input (BJI) maps its codes through the temporary
+    ' variables; an Aple input file (.API) loads its streams' flows and components.
+    <Fact>
+    Public Sub NewlyReachedImportsLoadTheirValues()
+        Dim bji As String = Path.Combine(mFolder, "case.BJI")
+        IO.File.WriteAllLines(bji, New String() {"HETRANXX=1", "XMEASURE=2", "XLTUXXXX 6096", "QUTUPXXX 4", "DONOHSIN 150", "QUNOHSIN 2", "ORNOCSOU 3"})
+        Dim service As ATVService = NewService()
+        service.LoadAppFromBjiFile(bji, 1)
+        Dim hetran As IATVApp = service.GetAppByName("Hetran")
+        Assert.Equal("6096", hetran.Scalars("TubeLng").szValue)
+        Assert.Equal("mm", hetran.Scalars("TubeLng").Uom)
+        Assert.Equal("4", hetran.Scalars("TubePassNum").szValue)
+        Assert.Equal("150", hetran.Arrays("NozDiam").szValues(1))
+        Assert.Equal("2", hetran.Arrays("NozNum").szValues(1))
+        Assert.Equal("3", hetran.Arrays("NozOrie").szValues(5))
+
+        Dim aple As IATVApp = Load("case.API", InputRecords("15"))
+        Assert.Equal(1500.0, CDbl(aple.Scalars("FlRaHS").Value("kg/h")), 2)
+        Assert.Equal(2000.0, CDbl(aple.Scalars("FlRaCS").Value("kg/h")), 2)
+        Assert.Equal("1", aple.Arrays("DBToBeUsed").szValues(1))
+        Assert.Equal("1", aple.Arrays("CompositionSpecification").szValues(1))
+        Dim bjac As IATVArray = aple.Arrays("BJacDBSymbol")
         bjac.CurrentSet = 1
         Assert.Equal("Water", bjac.szValues2(1, 0))
     End Sub

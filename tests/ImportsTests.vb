@@ -7,27 +7,30 @@ Public Class ImportsTests
     Inherits CaseFolderTests
 
     ' A coded input file: program flags, the unit set, then one "CODE     value" line a field.
-    Private Function WriteBji() As String
+    Private Function WriteBji(Optional ByVal unitSet As Integer = 2, Optional ByVal tubeLength As String = "6096") As String
         Dim file As String = Path.Combine(mFolder, "case.BJI")
-        IO.File.WriteAllLines(file, New String() {"TEAMSEXX=1", "XMEASURE=2", "TUBELNGX 6096", "TUBEPATX 30"})
+        IO.File.WriteAllLines(file, New String() {"TEAMSEXX=1", "XMEASURE=" & unitSet, "TUBELNGX " & tubeLength, "TUBEPATX 30"})
         Return file
     End Function
 
     ' The BJI import replaces the loaded programs by those the file names, in its unit set,
-    ' and maps its values (TeamsMapBJI copies the pattern and the tube length).
-    <Fact>
-    Public Sub BjiFileLoadsTheProgramsItNamesWithItsValues()
+    ' and maps its values (TeamsMapBJI copies the pattern and the tube length, which US units
+    ' give in feet).
+    <Theory>
+    <InlineData(2, "6096", "mm", "6096")>
+    <InlineData(1, "20", "ft", "240")>
+    Public Sub BjiFileLoadsTheProgramsItNamesWithItsValues(ByVal unitSet As Integer, ByVal tubeLength As String, ByVal uom As String, ByVal inches As String)
         Dim service As ATVService = NewService()
         service.LoadNewApp("Props")
-        service.LoadAppFromBjiFile(WriteBji(), 1)
+        service.LoadAppFromBjiFile(WriteBji(unitSet, tubeLength), 1)
 
         Assert.Null(service.GetAppByName("Props"))
         Dim app As IATVApp = service.GetAppByName("Teams")
-        Assert.Equal(2, app.UomSet)
-        Assert.Equal("6096", app.Scalars("TubeLng").szValue)
-        Assert.Equal("mm", app.Scalars("TubeLng").Uom)
+        Assert.Equal(unitSet, app.UomSet)
+        Assert.Equal(tubeLength, app.Scalars("TubeLng").szValue)
+        Assert.Equal(uom, app.Scalars("TubeLng").Uom)
         Assert.Equal("30", app.Scalars("TubePattern").szValue)
-        Assert.Equal("6096", app.Scalars("TubeLenInches").szValue)
+        Assert.Equal(inches, app.Scalars("TubeLenInches").szValue)
     End Sub
 
     ' RunAppDirect turns a BJI file into the engine's .BJT input of the named program before

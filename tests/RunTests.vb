@@ -105,6 +105,41 @@ Public Class RunTests
         service.CleanUp()
     End Sub
 
+    ' Hetran and Aerotran run through their batch engines, which calculate nothing: the run
+    ' reaches them and ends with error 1250 (no results).
+    <Theory>
+    <InlineData("Hetran")>
+    <InlineData("Aerotran")>
+    Public Sub HetranAndAerotranRunsReachTheirBatchEngines(ByVal name As String)
+        Dim service As ATVService = NewService()
+        Dim app As IATVApp = service.LoadNewApp(name)
+        CType(app, ATVApp).EnableRun = True
+
+        service.RunApp(name)
+
+        Assert.Equal(1250, service.GetExecErrorNum())
+        Assert.True(IO.File.Exists(service.GetTempPath() & app.RunID & ".BJT"))
+        service.CleanUp()
+    End Sub
+
+    ' The shell thickness the Teams engine works out, t = P D / (2 S E - 1.2 P), is a result.
+    <Fact>
+    Public Sub TeamsRunPutsTheShellThicknessInItsResults()
+        Dim service As ATVService = NewService()
+        Dim app As IATVApp = service.LoadNewApp("Teams")
+        app.UomSet = 2
+        For Each input As String In {"DesPressSS=1000", "ShlCylID=1000", "ShlCylOD=1020", "TEAMSEData=1"}
+            Dim parts As String() = input.Split("="c)
+            app.Scalars(parts(0)).szValue = parts(1)
+        Next
+        CType(app, ATVApp).EnableRun = True
+
+        service.RunApp("Teams")
+
+        Assert.Equal(1000000.0 / (2 * 138000000.0 * 0.85 - 1200000.0) * 1000, CDbl(app.ResultScalars("ShlCylThk").Value("mm")), 4)
+        service.CleanUp()
+    End Sub
+
     Private Shared Sub CallPrivate(ByVal target As Object, ByVal name As String, ByVal ParamArray args As Object())
         target.GetType().GetMethod(name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(target, args)
     End Sub

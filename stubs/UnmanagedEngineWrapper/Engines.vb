@@ -5,7 +5,8 @@
 ' The engines are not rebuilt: an engine keeps the inputs it is handed, checks that the ones it needs
 ' are there, reports through the monitor, and works out a few results from its inputs with plain
 ' formulas (heat load from flow, heat capacity and temperature change; area from heat load, an
-' assumed overall coefficient and the mean temperature difference; price from area).
+' assumed overall coefficient and the mean temperature difference; price from area; the plate
+' exchanger's area ratio from whole plates).
 ' The licence check of the engine (ThermoInit) answers like a licence server that refuses.
 
 Imports ATVInterfacesVB

@@ -20,11 +20,15 @@ Public Class AllProgramsTests
         ' J/(kg*K) * 60 K, cold outlet 60 C, LMTD of 90 K and 70 K.
         Dim q As Double = 2 * 4187.0 * 60
         Dim lmtd As Double = 20 / Math.Log(90 / 70.0)
-        For Each engine As KeyValuePair(Of String, Double) In New Dictionary(Of String, Double) From {{"Tasc", 500}, {"Fire", 40}, {"PlateFin", 300}, {"CoilWound", 800}}
+        ' Acol's tube side is TS, its air side has names of its own.
+        Dim acolNames As New Dictionary(Of String, String) From {{"TempInHS", "TempInTS"}, {"TempOutHS", "TempOutTS"}, {"FlRaHS", "FlRaTS"},
+            {"PresOperInHS", "PresOperInTS"}, {"TempInCS", "TempAirInlet"}, {"FlRaCS", "FlRaAirSide"}}
+        For Each engine As KeyValuePair(Of String, Double) In New Dictionary(Of String, Double) From {{"Tasc", 500}, {"Acol", 50}, {"Aple", 2500}, {"Fire", 40}, {"PlateFin", 300}, {"CoilWound", 800}}
             Dim app As IATVApp = service.GetAppByName(engine.Key)
             app.UomSet = 2
             For Each input As String In {"TempInHS=150", "TempOutHS=90", "TempInCS=20", "FlRaHS=2", "FlRaCS=3", "PresOperInHS=300", "PresOperInCS=300"}
                 Dim parts As String() = input.Split("="c)
+                If engine.Key = "Acol" AndAlso acolNames.ContainsKey(parts(0)) Then parts(0) = acolNames(parts(0))
                 If app.Scalars(parts(0)) IsNot Nothing Then app.Scalars(parts(0)).szValue = parts(1)
             Next
             CType(app, ATVApp).EnableRun = True
@@ -45,8 +49,7 @@ Public Class AllProgramsTests
         CType(teams, ATVApp).EnableRun = True
         Assert.Equal(0, teams.Run())
         Dim thickness As Double = 1000000.0 * 0.5 / (2 * 138000000.0 * 0.85 - 1.2 * 1000000.0)
-        Assert.Equal(String.Format(Globalization.CultureInfo.InvariantCulture, "Note 2011{0}Shell thickness {1:0.##} mm for the design pressure 1000 kPa.", vbCrLf, thickness * 1000),
-                     teams.GetCalculationMessage(1))
+        Assert.Equal(thickness * 1000, CDbl(teams.ResultScalars("ShlCylThk").Value("mm")), 4)
 
         ' A PlateFin split array keeps a set beyond its own sets in its continuation array.
         Dim points As ATVSplitArray = CType(service.GetAppByName("PlateFin").ResultArrays("StreamPoint_Temperature"), ATVSplitArray)

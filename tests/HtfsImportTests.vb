@@ -105,29 +105,41 @@ Public Class HtfsImportTests
         Assert.Equal("Water", bjac.szValues2(1, 0))
     End Sub
 
-    ' The fired-heater (.FHI) and plate-fin (.MUI) inputs load into their programs, which keep the
-    ' database choice and composition basis in arrays indexed by stream.
-    <Theory>
-    <InlineData("case.FHI", "Fire")>
-    <InlineData("case.MUI", "PlateFin")>
-    Public Sub NewlyReachedImportsLoadTheirValues(ByVal name As String, ByVal program As String)
-        Dim file As String = Path.Combine(mFolder, name)
-        IO.File.WriteAllLines(file, InputRecords("15"))
+    ' Imports newly reached: a Hetran coded input (BJI) maps its codes through the temporary
+    ' variables; the plate (.API), fired-heater (.FHI) and plate-fin (.MUI) inputs load their
+    ' streams' flows, database choice, composition basis and components.
+    <Fact>
+    Public Sub NewlyReachedImportsLoadTheirValues()
+        Dim bji As String = Path.Combine(mFolder, "case.BJI")
+        IO.File.WriteAllLines(bji, New String() {"HETRANXX=1", "XMEASURE=2", "XLTUXXXX 6096", "QUTUPXXX 4", "DONOHSIN 150", "QUNOHSIN 2", "ORNOCSOU 3"})
         Dim service As ATVService = NewService()
-        Assert.True(service.LoadApp(file, 1))
-        Dim app As IATVApp = service.GetAppByName(program)
+        service.LoadAppFromBjiFile(bji, 1)
+        Dim hetran As IATVApp = service.GetAppByName("Hetran")
+        Assert.Equal("6096", hetran.Scalars("TubeLng").szValue)
+        Assert.Equal("mm", hetran.Scalars("TubeLng").Uom)
+        Assert.Equal("4", hetran.Scalars("TubePassNum").szValue)
+        Assert.Equal("150", hetran.Arrays("NozDiam").szValues(1))
+        Assert.Equal("2", hetran.Arrays("NozNum").szValues(1))
+        Assert.Equal("3", hetran.Arrays("NozOrie").szValues(5))
 
-        Assert.Equal(2, app.UomSet)
-        Assert.Equal(1500.0, CDbl(app.Scalars("FlRaHS").Value("kg/h")), 2)
-        Assert.Equal(2000.0, CDbl(app.Scalars("FlRaCS").Value("kg/h")), 2)
-        Assert.Equal("1", app.Arrays("DBToBeUsed").szValues(1))
-        Assert.Equal("1", app.Arrays("CompositionSpecification").szValues(2))
-        Dim bjac As IATVArray = app.Arrays("BJacDBSymbol")
-        bjac.CurrentSet = 1
-        Assert.Equal("Water", bjac.szValues2(1, 0))
-        Dim amounts As IATVArray = app.Arrays("BJacDBComposition")
-        amounts.CurrentSet = 1
-        Assert.Equal("500", amounts.szValues2(2, 0))
+        For Each input As String() In {New String() {"case.API", "Aple", "1"}, New String() {"case.FHI", "Fire", "2"}, New String() {"case.MUI", "PlateFin", "2"}}
+            Dim file As String = Path.Combine(mFolder, input(0))
+            IO.File.WriteAllLines(file, InputRecords("15"))
+            service = NewService()
+            Assert.True(service.LoadApp(file, 1))
+            Dim app As IATVApp = service.GetAppByName(input(1))
+            Assert.Equal(2, app.UomSet)
+            Assert.Equal(1500.0, CDbl(app.Scalars("FlRaHS").Value("kg/h")), 2)
+            Assert.Equal(2000.0, CDbl(app.Scalars("FlRaCS").Value("kg/h")), 2)
+            Assert.Equal("1", app.Arrays("DBToBeUsed").szValues(1))
+            Assert.Equal("1", app.Arrays("CompositionSpecification").szValues(CShort(input(2))))
+            Dim bjac As IATVArray = app.Arrays("BJacDBSymbol")
+            bjac.CurrentSet = 1
+            Assert.Equal("Water", bjac.szValues2(1, 0))
+            Dim amounts As IATVArray = app.Arrays("BJacDBComposition")
+            amounts.CurrentSet = 1
+            Assert.Equal("500", amounts.szValues2(2, 0))
+        Next
     End Sub
 
 End Class

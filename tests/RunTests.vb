@@ -105,6 +105,23 @@ Public Class RunTests
         service.CleanUp()
     End Sub
 
+    ' Hetran and Aerotran run through their batch engines, which calculate nothing: the run
+    ' reaches them and ends with error 1250 (no results).
+    <Theory>
+    <InlineData("Hetran")>
+    <InlineData("Aerotran")>
+    Public Sub HetranAndAerotranRunsReachTheirBatchEngines(ByVal name As String)
+        Dim service As ATVService = NewService()
+        Dim app As IATVApp = service.LoadNewApp(name)
+        CType(app, ATVApp).EnableRun = True
+
+        service.RunApp(name)
+
+        Assert.Equal(1250, service.GetExecErrorNum())
+        Assert.True(IO.File.Exists(service.GetTempPath() & app.RunID & ".BJT"))
+        service.CleanUp()
+    End Sub
+
     Private Shared Sub CallPrivate(ByVal target As Object, ByVal name As String, ByVal ParamArray args As Object())
         target.GetType().GetMethod(name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(target, args)
     End Sub

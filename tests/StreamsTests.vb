@@ -96,4 +96,22 @@ Public Class StreamsTests
         Assert.Null(tasc.Objects("COMThermoInfoCS"))
     End Sub
 
+    ' ResizeArrays sizes the arrays whose ResizeVariable names the count to the count's value, and
+    ' ResizeArraysOverrideSize to the size given; arrays named for no count keep their size.
+    <Fact>
+    Public Sub ArraysNamedForACountFollowIt()
+        Dim service As New ATVService()
+        Dim app As IATVApp = service.LoadNewApp("PlateFin")
+        app.Scalars("Exch_NumStreams").szValue = "5"
+
+        service.ResizeArrays(app, "Exch_NumStreams")
+        Assert.Equal(5, app.Arrays("NumberOfCurves").GetSize())
+        Assert.Equal(5, app.Arrays("CompositionSpecification").GetSize())
+        Assert.Equal(4, app.Arrays("PFFileName").GetSize())
+
+        service.ResizeArraysOverrideSize(app, "Exch_NumStreams", False, 2)
+        Assert.Equal(2, app.Arrays("AspenFileName").GetSize())
+        Assert.Equal(4, app.Arrays("PFFileName").GetSize())
+    End Sub
+
 End Class

@@ -42,10 +42,7 @@ Public Class AllProgramsTests
         ' Teams: shell thickness t = P D / (2 S E - 1.2 P) for 1000 kPa and 500 mm.
         Dim teams As IATVApp = service.GetAppByName("Teams")
         teams.UomSet = 2
-        For Each input As String In {"DesPressSS=1000", "ShlCylID=500", "ShlCylOD=520", "TEAMSEData=1"}
-            Dim parts As String() = input.Split("="c)
-            teams.Scalars(parts(0)).szValue = parts(1)
-        Next
+        RunTests.SetInputs(teams, "DesPressSS=1000", "ShlCylID=500", "ShlCylOD=520", "TEAMSEData=1")
         CType(teams, ATVApp).EnableRun = True
         Assert.Equal(0, teams.Run())
         Dim thickness As Double = 1000000.0 * 0.5 / (2 * 138000000.0 * 0.85 - 1.2 * 1000000.0)

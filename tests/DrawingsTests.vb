@@ -12,10 +12,7 @@ Public Class DrawingsTests
     Public Sub TeamsRunDrawsTheShellOfItsInputs()
         Dim service As ATVService = RunTests.NewService()
         Dim app As ATVApp = service.LoadNewApp("Teams")
-        For Each input As String In {"DesPressSS=150", "ShlCylID=40", "TEAMSEData=1"}
-            Dim parts As String() = input.Split("="c)
-            app.Scalars(parts(0)).szValue = parts(1)
-        Next
+        RunTests.SetInputs(app, "DesPressSS=150", "ShlCylID=40", "TEAMSEData=1")
         Assert.Equal(0, app.Run())
 
         ' t = P D / (2 S E - 1.2 P) in psi and in: S = 138 MPa, E = 0.85.

@@ -27,12 +27,17 @@ Public Class RunTests
     Friend Shared Function NewTascCase(ByVal service As ATVService) As IATVApp
         Dim app As IATVApp = service.LoadNewApp("Tasc")
         app.UomSet = 2
-        For Each input As String In {"TempInHS=150", "TempOutHS=90", "TempInCS=20", "FlRaHS=2", "FlRaCS=3", "PresOperInHS=300", "PresOperInCS=300"}
+        SetInputs(app, "TempInHS=150", "TempOutHS=90", "TempInCS=20", "FlRaHS=2", "FlRaCS=3", "PresOperInHS=300", "PresOperInCS=300")
+        Return app
+    End Function
+
+    ' Sets the case's inputs given as name=value.
+    Friend Shared Sub SetInputs(ByVal app As IATVApp, ByVal ParamArray inputs As String())
+        For Each input As String In inputs
             Dim parts As String() = input.Split("="c)
             app.Scalars(parts(0)).szValue = parts(1)
         Next
-        Return app
-    End Function
+    End Sub
 
     <Fact>
     Public Sub TascRunWorksOutResultsFromInputsAndMapsToRecap()

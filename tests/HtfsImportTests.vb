@@ -122,6 +122,21 @@ Public Class HtfsImportTests
         Assert.Equal("2", hetran.Arrays("NozNum").szValues(1))
         Assert.Equal("3", hetran.Arrays("NozOrie").szValues(5))
 
+        ' An Aerotran coded input in US units: its own tube length code, converted into the case's
+        ' unit, and the outside air's temperature curve; RunAppDirect writes the engine's input.
+        IO.File.WriteAllLines(bji, New String() {"AEROTRAN=1", "XMEASURE=1", "XLTUXXAE 240", "EQUIPTYP 2", "TEREOTXX 90"})
+        service = NewService()
+        service.LoadAppFromBjiFile(bji, 1)
+        Dim aerotran As IATVApp = service.GetAppByName("Aerotran")
+        Assert.Equal(1, aerotran.UomSet)
+        Assert.Equal("2", aerotran.Scalars("EquipType").szValue)
+        Assert.Equal(20.0, CDbl(aerotran.Scalars("TubeLng").Value("ft")), 6)
+        Assert.Equal(90.0, CDbl(aerotran.Arrays("TempOT").Values(1, "F")), 6)
+        service.RunAppDirect(bji, "Aerotran", 0, "")
+        Dim lines As String() = IO.File.ReadAllLines(Path.ChangeExtension(bji, "BJT"))
+        Assert.Contains("""[BeginApplication]"",""Aerotran"",#FALSE#,100,1,1", lines)
+        Assert.Contains(lines, Function(l) l.StartsWith("""TubeLng"",""240"",""in"""))
+
         For Each input As String() In {New String() {"case.API", "Aple", "1"}, New String() {"case.FHI", "Fire", "2"}, New String() {"case.MUI", "PlateFin", "2"}}
             Dim file As String = Path.Combine(mFolder, input(0))
             IO.File.WriteAllLines(file, InputRecords("15"))

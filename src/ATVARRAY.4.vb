@@ -408,8 +408,11 @@ Partial Public Class ATVArray
                     End With
                 End If
                 ResetGetAbsIndex(blAddedNewStreams)
-
+            Else
+                ResetGetAbsIndex(blAddedNewStreams)
             End If
+        Else
+            ResetGetAbsIndex(blAddedNewStreams)
         End If
     End Sub
 
@@ -421,19 +424,21 @@ Partial Public Class ATVArray
         If Not mScalar Is Nothing Then
             mScalar.SetValue(vData, 0)
         Else
-            Index = GetAbsIndex(Index, blAddedNewStreams)
+            SyncLock lockObject
+                Index = GetAbsIndex(Index, blAddedNewStreams)
 
-            If Index > mSize Then
-                SetSize(Index, "", False)
-            End If
+                If Index > mSize Then
+                    SetSize(Index, "", False)
+                End If
 
-            ' An unchanged value returns early, so status, display, SI copy and cells are not
-            ' touched.
-            If mInputs(Index - 1) = vData Then
-                ResetGetAbsIndex(blAddedNewStreams)
-                Return
-            End If
-            mInputs(Index - 1) = vData
+                ' An unchanged value returns early, so status, display, SI copy and cells are not
+                ' touched.
+                If mInputs(Index - 1) = vData Then
+                    ResetGetAbsIndex(blAddedNewStreams)
+                    Return
+                End If
+                mInputs(Index - 1) = vData
+            End SyncLock
 
             CheckStatus()
             If Not (mControl Is Nothing) Then

@@ -277,7 +277,7 @@ Partial Public Class ATVApp
         For i = 0 To szArray.Length - 1
             szArray(i) = szArray(i).Trim
         Next
-        If szArray.Length = 0 Then
+        If szArray.Length < 2 Then
             Exit Function
         End If
         Select Case mName
@@ -367,7 +367,8 @@ Partial Public Class ATVApp
         Else
             Msg = Msg & CSingle(CStr(vp))
         End If
-        vs = CSng(Val(Trim(szArray(nCol + 1))))
+        vs = 0
+        If szArray.Length > nCol + 1 Then vs = CSng(Val(Trim(szArray(nCol + 1))))
         ' The comparison value reuses the units worked out for the first value, so both print in
         ' the same unit.
         If vs = 0 Then Exit Sub
@@ -486,10 +487,11 @@ Partial Public Class ATVApp
         If nStart > 0 Then
             Msg = Msg & Mid(strMsg, Start, nStart - Start)
             ' With too few columns the rest of the template after the marker is appended as it
-            ' stands. The recursion still continues from the marker.
-            If szArray.Length < nEnd Then
+            ' stands. No further placeholders are filled.
+            If szArray.Length < nEnd + 2 Then
                 If nStart < Len(strMsg) Then
                     Msg = Msg & Mid(strMsg, nStart + 1)
+                    Return bCheckState
                 Else
                     Return bCheckState
                 End If

@@ -97,12 +97,12 @@ Partial Public Class ATVApp
             Try
                 For Each oScl As ATVScalar In mScalars
                     If oScl.Source = 0 And Not String.IsNullOrEmpty(oScl.InitialValue) Then
-                        ' Input and output values are reset only when non-empty; empty ones stay
-                        ' empty.
-                        If oScl.Category = PropertiesHelper.GridType.InputData And Not String.IsNullOrEmpty(CStr(oScl.ValuePureSI)) Then
+                        ' Input and output values are reset only when empty; non-empty ones are
+                        ' kept.
+                        If oScl.Category = PropertiesHelper.GridType.InputData And String.IsNullOrEmpty(CStr(oScl.ValuePureSI)) Then
                             oScl.ValuePureSI = oScl.InitialValue
                         End If
-                        If oScl.Category = PropertiesHelper.GridType.OutputData And Not String.IsNullOrEmpty(CStr(oScl.ValuePureSI)) Then
+                        If oScl.Category = PropertiesHelper.GridType.OutputData And String.IsNullOrEmpty(CStr(oScl.ValuePureSI)) Then
                             oScl.ValuePureSI = oScl.InitialValue
                         End If
                         If oScl.Category = PropertiesHelper.GridType.ParameterData Then

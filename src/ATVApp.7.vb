@@ -81,6 +81,7 @@ Partial Public Class ATVApp
                         If Application.Current IsNot Nothing Then
                             Application.Current.Dispatcher.Invoke(
                                 New System.Action(Sub()
+                                                      Clipboard.Clear()
                                                       msExcelApp = Me.ATVService.GetProgDrawingForExecel(DrawName, "", currentUnit:=0, metaDataType:=3, orientation:=0, leg:=cell.DrawingColor, parms:=phase & "#" & DrawName)
                                                   End Sub))
                         End If
@@ -123,10 +124,10 @@ Partial Public Class ATVApp
 
                         Dim WMF_width, WMF_height As Integer
                         ' The export size is ten times the size encoded in Element. With
-                        ' Element 300450 this gives width 4500 and height 3004. 300450 / 1000
-                        ' * 10 = 3004.5, which rounds to the even 3004.
+                        ' Element 300450 this gives width 4500 and height 3000. 300450 \ 1000
+                        ' * 10 = 3000.
                         WMF_width = (myCell.Element Mod 1000) * 10
-                        WMF_height = (myCell.Element / 1000) * 10
+                        WMF_height = (myCell.Element \ 1000) * 10
                         Dim args(3) As Object
                         args(0) = Me
                         args(1) = myCell.Name
@@ -226,7 +227,7 @@ Partial Public Class ATVApp
                         ' These sizes are not scaled by ten as in DisplayDrawingForExecel.
                         ' Element 300450 gives 450 by 300.
                         WMF_width = myCell.Element Mod 1000
-                        WMF_height = myCell.Element / 1000
+                        WMF_height = myCell.Element \ 1000
 
                         Dim args(3) As Object
                         args(0) = Me
@@ -250,7 +251,7 @@ Partial Public Class ATVApp
 
                         shapes = myExcelSheet.Shapes
                         ' The last shape after the paste is taken as the new picture.
-                        Dim i As Short = shapes.Count
+                        Dim i As Short = shapes.Count - 1
                         shapepic = shapes.Item(i)
                         shapepic.Name = piccell
                         shapepic.Width = 350
@@ -292,8 +293,8 @@ Partial Public Class ATVApp
         Dim ReturnValue As Integer
         Try
             ' In start-up mode 1, Run2 runs on the WPF UI thread. The flag is set before Run2,
-            ' so if Run2 throws there, the exception is swallowed and the fallback below does
-            ' not run it again.
+            ' so if Run2 throws there, Excel change handling is turned back on, the exception is
+            ' passed on and the fallback below does not run it again.
             If Not Me.ATVService Is Nothing AndAlso Me.ATVService.StartUpMode = 1 Then  '1-ATVModal
                 If Not System.Windows.Application.Current Is Nothing Then
                     System.Windows.Application.Current.Dispatcher.Invoke(
@@ -304,6 +305,10 @@ Partial Public Class ATVApp
                 End If
             End If
         Catch ex As System.Exception
+            If bHasExecuted Then
+                mEnableExcelChange = True
+                Throw
+            End If
         End Try
 
         ' Reached when the mode is not 1, when there is no WPF application, or when ATVService
@@ -311,7 +316,7 @@ Partial Public Class ATVApp
         ' the run.
         If Not bHasExecuted Then
             ReturnValue = Run2(1)
-            If ((Me.ATVService.StartUpMode = 0) And (Not (mExcelApp Is Nothing))) Then FireForeignAction(1)
+            If ((Not Me.ATVService Is Nothing) AndAlso (Me.ATVService.StartUpMode = 0) AndAlso (Not (mExcelApp Is Nothing))) Then FireForeignAction(1)
         End If
 
         Return ReturnValue

@@ -127,13 +127,14 @@ Partial Public Class ATVArray
                         tempValue = String.Empty
                     Else
                         tempValue = n.Attribute("value").Value
-                        ' Once an arrayvalue holds "RTFDATA" with text "COMPRESSED", every later
-                        ' arrayvalue in this element is decompressed, while the marker itself
-                        ' stays plain; this pairs with the compression in SaveValuesSection.
+                        ' Once an arrayvalue holds "RTFDATA" with text "COMPRESSED", or with no text
+                        ' (non-results arrays save none), every later arrayvalue in this element is
+                        ' decompressed, while the marker itself stays plain; this pairs with the
+                        ' compression in SaveValuesSection.
                         If bRTFIsCompressed Then
                             tempValue = StringCompressor.Decompress(tempValue)
                         End If
-                        If tempValue = "RTFDATA" AndAlso (n.Attribute("text").Value = "COMPRESSED") Then
+                        If tempValue = "RTFDATA" AndAlso (n.Attribute("text") Is Nothing OrElse n.Attribute("text").Value = "COMPRESSED") Then
                             bRTFIsCompressed = True
                         End If
                     End If
@@ -268,6 +269,7 @@ Partial Public Class ATVArray
                             ' valueslist must come before sourcelist in the element; the save
                             ' writes them in that order.
                             Dim TempStringLocal As String
+                            Dim bListIsCompressed As Boolean = False
                             For jSource = LBound(TempStringArray1) To UBound(TempStringArray1)
                                 If TempStringArray1(jSource) = "" Then
                                     Dim mSourceLoc As ATVDataSource
@@ -287,9 +289,18 @@ Partial Public Class ATVArray
                                                 Case "Aple", "Fire", "PlateFin", "Tasc", "Acol", "CoilWound"
                                                     Dim mSourceLoc As ATVDataSource
                                                     mSourceLoc = Source(j + jSource)
+                                                    TempStringLocal = TempStringArray1(jSource)
+                                                    If bListIsCompressed Then
+                                                        TempStringLocal = StringCompressor.Decompress(TempStringLocal)
+                                                    End If
+                                                    If TempStringLocal = "RTFDATA" Then
+                                                        bListIsCompressed = True
+                                                    End If
+                                                    TempStringLocal = Replace(TempStringLocal, "??????", indentX6)
+                                                    TempStringLocal = Replace(TempStringLocal, "?????", indentX5)
                                                     ' Reverses the comma to "???" substitution done on
                                                     ' save for these applications.
-                                                    TempStringLocal = Replace(TempStringArray1(jSource), "???", ",")
+                                                    TempStringLocal = Replace(TempStringLocal, "???", ",")
                                                     SetField(TempStringLocal, CShort(j + jSource))
                                                     Source(j + jSource) = mSourceLoc
                                                 Case Else
@@ -461,6 +472,13 @@ Partial Public Class ATVArray
                         tStringValue = tstring
 
                     End If
+
+                    Select Case mApp.Name
+                        Case "Aple", "Fire", "PlateFin", "Tasc", "Acol", "CoilWound"
+                            If Not objATVService.SaveAsNonMultiStream Then
+                                tStringValue = Replace(tStringValue, ",", "???")
+                            End If
+                    End Select
 
                     ' Only values after the "RTFDATA" marker are compressed, because the flag is
                     ' set after this check; the marker is written plain so the load can recognise

@@ -233,6 +233,7 @@ Partial Public Class ATVArray
                     End If
                 End If
             End If
+            ResetGetAbsIndex(bDirty)
         End Get
         Set(ByVal Value As String)
             Dim bDirty As Boolean
@@ -242,9 +243,9 @@ Partial Public Class ATVArray
                 ResetGetAbsIndex(bDirty)
             Else
                 If Index > mSize Then SetSize(Index, "", False)
-                ' Index 0 writes the last element rather than being ignored.
+                ' Index 0 writes the last element rather than being ignored; on an empty array it is ignored.
                 If Index = 0 Then
-                    mText(mSize - 1) = Value
+                    If mSize > 0 Then mText(mSize - 1) = Value
                 Else
                     mText(Index - 1) = Value
                 End If

@@ -33,6 +33,8 @@ Partial Public Class ATVArray
 
             If nItemID > 1 Then
                 If mSets > 0 And mSizePerSet > 0 Then
+                    ' The set acted on; as in AbsIndex, a set outside 1..Sets means the current set.
+                    Dim nSet As Short = If(nDataSet > 0 And nDataSet <= Sets, nDataSet, mCurrentSet)
                     i = AbsIndex(Index, nDataSet, 0)
 
                     ' i is 1-based and must fall inside the array.
@@ -42,8 +44,8 @@ Partial Public Class ATVArray
                         ' MoveUp leaves a copy of the old last value in the final slot of the set.
                         ' Clearing it to defaults keeps the set at its fixed size without touching
                         ' later sets.
-                        If mCurrentSet < Sets Then
-                            i = AbsIndex(mSizePerSet, mCurrentSet, 0) - 1
+                        If nSet < Sets Then
+                            i = AbsIndex(mSizePerSet, nSet, 0) - 1
 
                             mInputs(i) = ""
                             mSource(i) = 0
@@ -60,7 +62,7 @@ Partial Public Class ATVArray
 
                     ' Only the last set can shrink the arrays, because no later set's data sits
                     ' after it.
-                    If mCurrentSet = Sets Then
+                    If nSet = Sets Then
                         ReDim Preserve mInputs(nItemID - 1 - 1)
                         ReDim Preserve mText(nItemID - 1 - 1)
                         ReDim Preserve mInputsPureSI(nItemID - 1 - 1)
@@ -144,6 +146,7 @@ Partial Public Class ATVArray
             Else
                 OldItem_id = mSizePerSet * (nSetNum - 1) + 1 + (m_CurrentStream - 1) * mSizePerSet * m_SetsPerStream
                 ShiftLeft(OldItem_id, mSizePerSet)
+                mSize -= mSizePerSet
             End If
         Else
             ' For example, with 3 items per set, set 2 starts at position 4.
@@ -154,8 +157,8 @@ Partial Public Class ATVArray
             mSize -= mSizePerSet
         End If
 
-        ' A size of 1 or less collapses to the single-slot empty state.
-        If (mSize > 1) Then
+        ' A size of 0 or less collapses to the single-slot empty state.
+        If (mSize > 0) Then
             ReDim Preserve mInputs(mSize - 1)
             ReDim Preserve mText(mSize - 1)
             ReDim Preserve mInputsPureSI(mSize - 1)

@@ -189,6 +189,7 @@ Partial Public Class ATVArray
                     nTotal = GetNonEmptySize()
                     ' elemStart and elemEnd are 1-based, while the arrays are 0-based, hence n -
                     ' 1. The end is clamped to the non-empty size.
+                    nEnd = elemEnd
                     If elemEnd > nTotal Then
                         elemEnd = nTotal
                     End If
@@ -215,8 +216,8 @@ Partial Public Class ATVArray
                             Next
                     End Select
 
-                    If elemEnd > nTotal Then
-                        For n = nTotal + 1 To elemEnd
+                    If nEnd > nTotal Then
+                        For n = Max(nTotal + 1, elemStart) To nEnd
                             rtv.Add(String.Empty) '- starts with 1 'value start with 0
                         Next
                     End If

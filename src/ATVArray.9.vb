@@ -125,9 +125,9 @@ Partial Public Class ATVArray
 								If myCell.ElementEnd > sz Then
 									' Empties the cells for elements sz+1 to ElementEnd so
 									' values left from a longer array disappear.
-									For e = CShort(sz + 1) To CShort(myCell.ElementEnd)
-										If .Sheet.Cell(r + e - 1, c).StringValue <> "" Then
-											.Sheet.Cell(r + e - 1, c).StringValue = ""
+									For e = CShort(System.Math.Max(sz + 1, clip)) To CShort(myCell.ElementEnd)
+										If .Sheet.Cell(r + e - clip, c).StringValue <> "" Then
+											.Sheet.Cell(r + e - clip, c).StringValue = ""
 										End If
 									Next
 								End If
@@ -171,9 +171,9 @@ Partial Public Class ATVArray
 								End Select
 								' we can write empty values with the .element property
 								If myCell.ElementEnd > sz Then
-									For e = CShort(sz + 1) To CShort(myCell.ElementEnd)
-										If .Sheet.Cell(r, c + e - 1).StringValue <> "" Then
-											.Sheet.Cell(r, c + e - 1).StringValue = ""
+									For e = CShort(System.Math.Max(sz + 1, clip)) To CShort(myCell.ElementEnd)
+										If .Sheet.Cell(r, c + e - clip).StringValue <> "" Then
+											.Sheet.Cell(r, c + e - clip).StringValue = ""
 										End If
 									Next
 								End If

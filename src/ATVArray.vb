@@ -165,7 +165,7 @@ Partial Public Class ATVArray
                 szValues2PureSI(CType(Index - newLength, Short), CType(lastelement, Short)) = Me.szInputsPureSI(CType(Index, Short))
 
                 'now, reset the system generated values in all of the remaining sets
-                If newLength Then
+                If newLength <> 0 AndAlso mSizePerSet <> mOldSizePerSet Then
                     Me.szValuesPureSI(CType(Index, Short)) = ""
                     Me.Source(CType(Index, Short)) = ATVDataSource.atvDataSourceBlank
                 End If

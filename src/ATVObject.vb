@@ -251,14 +251,14 @@ Public Class ATVObject
 
     ''' <summary>
     ''' A value that is not required, or is disabled, always counts as complete (1). Only a
-    ''' required, enabled value asks mInp. UpdateStatus stores the result without telling controls
-    ''' or the tree.
+    ''' required, enabled value asks mInp, and counts as incomplete (0) while it has none.
+    ''' UpdateStatus stores the result without telling controls or the tree.
     ''' </summary>
     Public Function GetFieldStatus(Optional ByVal UpdateStatus As Boolean = False) As Short Implements IATVObjectVB.GetFieldStatus
         'IS COMPLETE?
         If mRequired Then
             If mEnabled Then
-                If mInp.IsComplete Then
+                If mInp IsNot Nothing AndAlso mInp.IsComplete Then
                     GetFieldStatus = 1
                 Else
                     GetFieldStatus = 0
@@ -360,7 +360,7 @@ Public Class ATVObject
         Dim s As String
         Dim ao As ATVINTERFACESLib.ATVPersistence
 
-        If mVName = "TubeLayout" And mApp.Name = "Tasc" Then
+        If mVName = "TubeLayout" AndAlso mApp IsNot Nothing AndAlso mApp.Name = "Tasc" Then
             Dim TubeLayout As ATVInterfacesVB.IEDRTubeLayout = mApp.Engine.TubeLayout
             If TubeLayout IsNot Nothing AndAlso TubeLayout.FirstRun = True Then
                 Return ""

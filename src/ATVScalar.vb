@@ -180,8 +180,8 @@ Public Class ATVScalar
         Set(ByVal Value As Object)
             InpPureSI = Value ' save the value in the pure SI storage
             ' Storing the display value below goes through SetInternalValue. With mConvert still
-            ' True, that call would recompute mInpPureSI from the display string at single
-            ' precision and overwrite the SI value that was just stored.
+            ' True, that call would recompute mInpPureSI from the display string and overwrite
+            ' the SI value that was just stored.
             mConvert = False ' Temporarily disable the conversion mechanism
             Dim atvService As IATVService, usUOM As ATVUOMCls
             atvService = mApp.ATVService ' Create ATVService interface
@@ -1162,11 +1162,9 @@ Public Class ATVScalar
                 Exit Sub
             End If
             With convUom
-                ' The SI copy derived from the display value is narrowed to single precision
-                ' before it is stored, so about seven significant digits survive. For example,
-                ' 123456789 is stored as 123456792. This is why setters that already hold the SI
-                ' value store it directly and switch mConvert off.
-                mInpPureSI = GetStringData(CSingle(.ConvertUnit(CDouble(mInp), .GetUOMIndex(mUom), .DefaultUOM(9))), mCategory)
+                ' The SI copy is derived from the display value at double precision. Setters that
+                ' already hold the SI value store it directly and switch mConvert off.
+                mInpPureSI = GetStringData(.ConvertUnit(CDouble(mInp), .GetUOMIndex(mUom), .DefaultUOM(9)), mCategory)
             End With
         End If
     End Sub

@@ -64,10 +64,10 @@ Partial Public Class ATVService
                         ' These formats reset the apps here. DBO does not, and the plain text
                         ' format resets later, only after its header has been checked.
                         Case "EDR", "EDT", "TAI", "ACI", "API", "FHI", "MUI"
-                            ' Only a positive value resets here, while the text format below also
-                            ' resets on zero. Resetting keeps just UTILITIES; otherwise every app
+                            ' Zero or a positive value resets here, as in the text format below.
+                            ' Resetting keeps just UTILITIES; otherwise every app
                             ' stays and only its data is cleared.
-                            If nFunction > 0 Then
+                            If nFunction > -1 Then
                                 languageid = nFunction
                                 CleanUpApps(True)
                             Else
@@ -110,6 +110,7 @@ Partial Public Class ATVService
                             a = False
                             GoTo LoadDone
                         End Try
+                        Try
                         ' Skip the first line
                         strObjTitle = LineInput(intFileNum)
                         ' The second field is the product tag. It is stored as the file version
@@ -234,7 +235,7 @@ Partial Public Class ATVService
                                     objApp = Nothing
                                     ' A results appendix is attached to an app already loaded
                                     ' under the same title.
-                                    objApp = mcolApp(strObjTitle)
+                                    If mcolApp.ContainsKey(strObjTitle) Then objApp = mcolApp(strObjTitle)
                                     If objApp IsNot Nothing Then
                                         ReadSingleAppendixResults(intFileNum, objApp)
                                     End If
@@ -243,19 +244,21 @@ Partial Public Class ATVService
                             End Select
                         End While
 
-                        Try
-                            FileClose(intFileNum)
-                        Catch
+                        Finally
+                            Try
+                                FileClose(intFileNum)
+                            Catch
+                            End Try
                         End Try
                         ' objApp holds the last application handled. If it is unsupported, it is
-                        ' removed and False is returned directly.
+                        ' removed and the load fails.
                         If Not objApp Is Nothing Then
 
                             If mcolApp.ContainsKey(objApp.Name) = True Then
                                 If AppNotSupported(objApp.Name) = True Then
                                     mcolApp.Remove(objApp.Name)
                                     a = False
-                                    Return a
+                                    GoTo LoadDone
                                 End If
                             End If
                         End If

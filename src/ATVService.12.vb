@@ -145,6 +145,8 @@ Partial Public Class ATVService
                 Input(fn, source)
                 Input(fn, strVal)
                 If (str = "[Results-Array]") Then Exit Do
+                ' A save without results ends the application right after this section.
+                If (str = "[EndApplication]") Then Exit Sub
                 s = CType(mApp.ResultScalars.Item(CStr(str)), ATVScalar)
 
                 If s IsNot Nothing Then
@@ -214,7 +216,7 @@ Partial Public Class ATVService
             Loop
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
@@ -258,6 +260,7 @@ Partial Public Class ATVService
             For i = 1 To ArraySize
                 If Not bAlwaysLoad And sd(i - 1).Source = 0 Then Continue For
                 scalar = Scalars.Item(sd(i - 1).Name)
+                If scalar Is Nothing Then Continue For
 
                 With scalar
                     If .Category = 0 And sd(i - 1).Uom <> .Uom Then .Uom0 = sd(i - 1).Uom
@@ -289,6 +292,10 @@ Partial Public Class ATVService
                     Throw New System.IO.InvalidDataException("Invalid array size in case file.")
                 End If
                 array = Arrays.Item(ah(i - 1).Name)
+                If array Is Nothing Then
+                    offset = offset + ah(i - 1).Size
+                    Continue For
+                End If
                 With array
                     If .Category = 0 And ah(i - 1).Uom <> .Uom Then .Uom0 = ah(i - 1).Uom
                     For n = 1 To ah(i - 1).Size

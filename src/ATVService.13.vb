@@ -158,6 +158,7 @@ Partial Public Class ATVService
                                 WriteLine(fn, .VName, Trim(Str(.Value)), .Uom, "", x.GvalNumber, .Value(sAppName))
                             End If
                         Else
+                            sAppName = ""
                             If mApp.Name = "Teams" Then 'save source
                                 WriteLine(fn, .VName, Trim(Str(.Value)), "", .Source, x.GvalNumber, .Value(sAppName))
                             Else

@@ -437,6 +437,7 @@ NextPArray11:
                 .ShowOpen()
             Catch
                 OpenFile = ""
+                Exit Function
             End Try
             If Len(.Filename) > 0 Then
                 OpenFile = .Filename
@@ -491,6 +492,7 @@ NextPArray11:
         mEngineDll = New Global.ATVDataServer.RunApp
         ' The engine is chosen by the upper-case application name.
         mEngineDll.LoadAppDll(AppName.ToString.ToUpperInvariant(), hWndMsg, mPathName, EngineFileName, RunOpt, nIsEquation)
+        RunAppDirect = True
 
         mEngineDll = Nothing
 

@@ -94,6 +94,7 @@ Partial Public Class ATVService
             cFile = FreeFile()
             FileOpen(cFile, Filename, OpenMode.Input)
         Catch ex As Exception
+            Throw
         End Try
 
 

@@ -48,12 +48,14 @@ Partial Public Class ATVService : Implements ATVInterfacesVB.IATVService
         Dim iOptPathItemNum As Short
         Dim iOptPathOffset As Short
 
-        theApp = Apps(AppName)
+        If Apps.ContainsKey(AppName) Then theApp = Apps(AppName)
+        If theApp Is Nothing Then
+            mExecErrorNum = -1
+            Exit Sub
+        End If
 
         If mStartUpMode <> 3 _
        And mStartUpMode <> 4 Then
-            'theApp will be nothing if the batch file contains an incorrect app name.
-            'within Excel, this condition will never be encountered.
             theApp.CheckData(False)
         End If
 
@@ -295,8 +297,8 @@ Partial Public Class ATVService : Implements ATVInterfacesVB.IATVService
                 End If
         End Select
 
-        ' EnableExcel is restored only in the success branch further down. After an error code, or
-        ' the GoTo ExitSub jumps, it stays False. The early returns above happen before this line,
+        ' EnableExcel is restored in the success and error branches further down, and before the
+        ' Teams abort jump. The early returns above happen before this line,
         ' so they have nothing to restore.
         theApp.BFDDoc = Nothing 'Invalidate the developing BFD
         Dim CurrentExcelFlag As Boolean 'To preserve Excel flag of application
@@ -735,9 +737,10 @@ Partial Public Class ATVService : Implements ATVInterfacesVB.IATVService
                     Dim cacbool As Boolean = False
                     ' When the calculation was aborted, this jumps to ExitSub with error 0 and
                     ' skips the .BJX load, the tube layout copy, the BEX path and the refresh.
-                    ' EnableExcel is left False.
+                    ' EnableExcel is put back to its earlier value.
                     modTeamsHelper.CleanTeamsIfCalcAbort(theApp, cacbool)
                     If (cacbool = True) Then
+                        theApp.EnableExcel = CurrentExcelFlag
                         theApp.IsDirty = True
                         theApp.IsMatch = True
                         mExecErrorNum = 0
@@ -877,6 +880,7 @@ Partial Public Class ATVService : Implements ATVInterfacesVB.IATVService
             theApp.ResultFormAfterRun = ""
             theApp.RefreshOnCalculation()
             theApp.ResultFormAfterRun = tmpFormAfter
+            theApp.EnableExcel = CurrentExcelFlag
             mExecErrorNum = retVal
         Else
             Dim _app As ATVApp = theApp

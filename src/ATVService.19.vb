@@ -178,8 +178,11 @@ Partial Public Class ATVService
         '---------OPEN RESULT FILE----------
         fn = FreeFile()
         FileOpen(fn, Filename, OpenMode.Input, OpenAccess.Default, OpenShare.Shared)
-        Call LoadResults(fn, mApp, mApp.ResultArrays, mApp.ResultScalars, OptPathItemNum)
-        FileClose(fn)
+        Try
+            Call LoadResults(fn, mApp, mApp.ResultArrays, mApp.ResultScalars, OptPathItemNum)
+        Finally
+            FileClose(fn)
+        End Try
         ' The drawing file sits beside the result file with the last three characters of the name
         ' replaced, e.g. "case1.RES" becomes "case1.BFD".
         exist = Left(Filename, Len(Filename) - 3) & "BFD"
@@ -238,6 +241,7 @@ Partial Public Class ATVService
         ' Each record is a tag, a value and a count. When the count is above 0, that many value
         ' and BAlgo pairs follow. Every skip path still reads all the pairs, so the next tag lines
         ' up.
+        LoadResults = True
         Do While Not EOF(fn)
             Input(fn, sFetch) 'Get the tag name
             Input(fn, data) 'Get the value
@@ -250,6 +254,7 @@ Partial Public Class ATVService
                 Dim tmpLine As Object = LineInput(fn) 'Get rest of line
                 Exit Do
             Else
+                i = 0
                 Try
                     If count = 0 Then
                         'scalar - convert and set the value
@@ -359,13 +364,16 @@ Partial Public Class ATVService
                     ' An error on one tag skips only the rest of that tag, and the loop goes on
                     ' with the next record.
                     LoadResults = False
+                    For i = i + 1 To count
+                        If EOF(fn) Then Exit For
+                        Input(fn, data)
+                        Input(fn, BAlgo)
+                    Next i
 
                 End Try
 
             End If
         Loop
-        'success
-        LoadResults = True
 
     End Function
 
@@ -682,7 +690,7 @@ MapRecapItemExitSub:
         For row = 0 To dt.Rows.Count - 1
             ' The Page value times 100 splits into a page number and a sub-page in the last two
             ' digits, e.g. 3.02 gives page 3, sub-page 2. A sub-page of 0 becomes 1.
-            page = CSingle(_GetInt(dt, "Page", row)) * 100
+            page = Val(Convert.ToString(dt.Rows(row)("Page"), CultureInfo.InvariantCulture)) * 100
             SubPage = page Mod 100
             If SubPage = 0 Then SubPage = 1
             page = Fix(page / 100.0F)

@@ -55,7 +55,7 @@ Partial Public Class ATVService
                 'Add material name only one time so don't get a duplicate
                 'key error.
                 mcolMat.Add(CType(matlRow("JALDEVIKNo"), String), aTmpString)
-            ElseIf mcolGask.ContainsKey(CType(matlRow("JALDEVIKNo"), String)) = False Then
+            ElseIf CType(matlRow("JALDEVIKMatType"), Integer) = 151 AndAlso mcolGask.ContainsKey(CType(matlRow("JALDEVIKNo"), String)) = False Then
                 mcolGask.Add(CType(matlRow("JALDEVIKNo"), String), aTmpString)
             End If
         Next matlRow

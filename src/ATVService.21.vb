@@ -131,6 +131,7 @@ Partial Public Class ATVService
 		RoundValue = ""
 		If sValue = "" Then Exit Function
 
+		If Not VB.IsNumeric(sValue) Then Exit Function
 		If Not (IsNum(CStr(CSng(sValue))) = True) Then Exit Function
 		value = CStr(CSng(sValue))
 		' Zero is returned directly because Log(0) is negative infinity and cannot become an

@@ -99,13 +99,13 @@ Partial Public Class ATVService
                         Dim pArr As ATVArray = pApp.Arrays("NozWallThkSS")
                         pArr.Values(iNoz) = ""
                     End If
-                    pApp.Arrays("NozNomSizeTS").Source(iNoz) = ATVInterfacesVB.ATVDataSource.atvDSNotSet
-                    pApp.Arrays("NozActualIDTS").Source(iNoz) = ATVInterfacesVB.ATVDataSource.atvDSNotSet
-                    pApp.Arrays("NozWallThkTS").Source(iNoz) = ATVInterfacesVB.ATVDataSource.atvDSNotSet
-                    pApp.Arrays("NozNomSizeSS").Source(iNoz) = ATVInterfacesVB.ATVDataSource.atvDSNotSet
-                    pApp.Arrays("NozNomDiamSS").Source(iNoz) = ATVInterfacesVB.ATVDataSource.atvDSNotSet
-                    pApp.Arrays("NozActualIDSS").Source(iNoz) = ATVInterfacesVB.ATVDataSource.atvDSNotSet
-                    pApp.Arrays("NozWallThkSS").Source(iNoz) = ATVInterfacesVB.ATVDataSource.atvDSNotSet
+                    If pApp.Arrays("NozNomSizeTS") IsNot Nothing Then pApp.Arrays("NozNomSizeTS").Source(iNoz) = ATVInterfacesVB.ATVDataSource.atvDSNotSet
+                    If pApp.Arrays("NozActualIDTS") IsNot Nothing Then pApp.Arrays("NozActualIDTS").Source(iNoz) = ATVInterfacesVB.ATVDataSource.atvDSNotSet
+                    If pApp.Arrays("NozWallThkTS") IsNot Nothing Then pApp.Arrays("NozWallThkTS").Source(iNoz) = ATVInterfacesVB.ATVDataSource.atvDSNotSet
+                    If pApp.Arrays("NozNomSizeSS") IsNot Nothing Then pApp.Arrays("NozNomSizeSS").Source(iNoz) = ATVInterfacesVB.ATVDataSource.atvDSNotSet
+                    If pApp.Arrays("NozNomDiamSS") IsNot Nothing Then pApp.Arrays("NozNomDiamSS").Source(iNoz) = ATVInterfacesVB.ATVDataSource.atvDSNotSet
+                    If pApp.Arrays("NozActualIDSS") IsNot Nothing Then pApp.Arrays("NozActualIDSS").Source(iNoz) = ATVInterfacesVB.ATVDataSource.atvDSNotSet
+                    If pApp.Arrays("NozWallThkSS") IsNot Nothing Then pApp.Arrays("NozWallThkSS").Source(iNoz) = ATVInterfacesVB.ATVDataSource.atvDSNotSet
                 Next iNoz
             Case "Aerotran"
                 TransferData(strAppName, "Aerotran", True)

@@ -98,11 +98,13 @@ Partial Public Class ATVService
     '********************************************************************
     Function CloseMessageWindow() As Integer
         Dim obj As System.Windows.Forms.Form
-        For Each obj In System.Windows.Forms.Application.OpenForms
+        Dim i As Integer
+        For i = System.Windows.Forms.Application.OpenForms.Count - 1 To 0 Step -1
+            obj = System.Windows.Forms.Application.OpenForms(i)
             ' Matches on the runtime type name, so every open frmMsgWnd is closed. The function
             ' always returns 0.
             If TypeName(obj) = "frmMsgWnd" Then obj.Close()
-        Next obj
+        Next i
     End Function
     '********************************************************************
     Private Function UserCustomDBFilesLocation(ByRef pApp As ATVApp) As Integer

@@ -207,10 +207,10 @@ NextRecord:
 
         Select Case DataType 'Clear the array before copying
             Case "Array2"
-                Target.ClearSet(1, False)
+                Target.ClearSet(nsetTAr, False)
                 Size = Source.GetValidSize(1)
             Case "Array3"
-                Target.ClearStream(1, False)
+                Target.ClearStream(nsetTAr, False)
                 Size = Source.GetLastNonEmptyIndexForStream((nSet - 1) * Source.SizePerSet * Source.SetsPerStream + 1, nSet * Source.SizePerSet * Source.SetsPerStream)
         End Select
 
@@ -605,8 +605,8 @@ NextRecord:
     End Function
 
     ''' <summary>
-    ''' Only Tasc, Aple, Acol, PlateFin and Fire are checked. The text after the first "(" up to the
-    ''' next "." must parse as an integer: "(33.2.1)" gives 33 and True, and "(34.0)" gives False.
+    ''' Only Tasc, Aple, Acol, PlateFin and Fire are checked. The last word of the text after the first
+    ''' "(" up to the next "." must parse as an integer: "(33.2.1)" gives 33 and True, and "(34.0)" gives False.
     ''' No "(", no ".", a "." right after "(", or non-numeric text all give False.
     ''' </summary>
     Private Function IsThermalFileAndOlderThanV88(versionStr As String, AppName As String) As Boolean
@@ -630,6 +630,7 @@ NextRecord:
             dotPosition = InStr(verString, ".")
             If dotPosition <= 1 Then Return False
             shortVerString = verString.Substring(0, dotPosition - 1)
+            shortVerString = shortVerString.Substring(shortVerString.LastIndexOf(" "c) + 1)
             If Integer.TryParse(shortVerString, verInt) Then
                 If verInt < 34 Then
                     Return True

@@ -223,7 +223,7 @@ StartOver:
                         indexes.Add(TrimNull(CStr(GetDataRowItem(dr, "Index"))))
                     Case Else
                         lstItm = TrimNull(GetDataRowItem(dr, "English"))
-                        If lstItm = "" Then GoTo SetEnglish
+                        If lstItm = "" And dblanguage <> 1 Then GoTo SetEnglish
                         lstItems.Add(lstItm)
                         indexes.Add(TrimNull(CStr(GetDataRowItem(dr, "Index"))))
                 End Select

@@ -102,13 +102,17 @@ Partial Public Class ATVService
             ' failing one are not added. Loading still carries on.
             Try
                 NewApp.NumberOfStreams = 2
+                xObjName = "TubeLayout" : xObjClass = "ATVDBSys2_NET.ATVDBS2Exchanger"
                 ATVObj = New ATVDBSys2_NET.ATVDBS2Exchanger
                 NewApp.Objects.Add(NewApp, ATVObj, "TubeLayout", "ATVDBS2Exchanger", False, 0)
+                xObjName = "ResultsTubeLayout" : xObjClass = "ATVDBSys2_NET.ATVDBS2Exchanger"
                 ATVObj = New ATVDBSys2_NET.ATVDBS2Exchanger
                 NewApp.Objects.Add(NewApp, ATVObj, "ResultsTubeLayout", "ATVDBS2Exchanger", False, 0)
+                xObjName = "BEXStructure" : xObjClass = "ATVBEXStructure.engExchanger"
                 ATVObj = New ATVBEXStructure.engExchanger
                 NewApp.Objects.Add(NewApp, ATVObj, "BEXStructure", "ATVDBS2Exchanger", False, 0)
 
+                xObjName = "AspenPropertiesHS" : xObjClass = "ATVAspenProps.ATVAspenProperties"
                 ATVObj = New ATVAspenProps.ATVAspenProperties
                 NewApp.Objects.Add(NewApp, ATVObj, "AspenPropertiesHS", "ATVAspenProperties", False, 0)
 
@@ -123,8 +127,10 @@ Partial Public Class ATVService
             Dim xObjName As String = ""
             Dim xObjClass As String = ""
             Try
+                xObjName = "TubeLayout" : xObjClass = "ATVDBSys2_NET.ATVDBS2Exchanger"
                 ATVObj = New ATVDBSys2_NET.ATVDBS2Exchanger
                 NewApp.Objects.Add(NewApp, ATVObj, "TubeLayout", "ATVDBS2Exchanger", False, 0)
+                xObjName = "BEXStructure" : xObjClass = "ATVBEXStructure.engExchanger"
                 ATVObj = New ATVBEXStructure.engExchanger
                 NewApp.Objects.Add(NewApp, ATVObj, "BEXStructure", "ATVDBS2Exchanger", False, 0)
             Catch ex As Exception

@@ -435,6 +435,10 @@ ErrNoWrite:
             FilePut(iFile, sbHeader.ToString())
             FileClose(iFile)
         Catch ex As Exception
+            Try
+                FileClose(iFile)
+            Catch
+            End Try
             pApp.RecapFileNames.Remove(sFileName)
             ' One retry with a fresh unique name; passing False stops further recursion, and a
             ' second failure is not reported.

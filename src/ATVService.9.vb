@@ -22,13 +22,14 @@ Partial Public Class ATVService
 
         If pApp.IsDirty Then
             Beep()
-            If MsgBox(pApp.ATVService.GetLabel("OTHER", "DoYouWantToContinue", pApp.Language), vbQuestion + vbYesNo + vbCritical, "Exchanger Design Studio") <> vbYes Then
+            If MsgBox(pApp.ATVService.GetLabel("OTHER", "DoYouWantToContinue", pApp.Language), vbQuestion + vbYesNo, "Exchanger Design Studio") <> vbYes Then
                 Return False
             End If
         End If
         ' Stays True until the reload finishes, so other code can tell the values are changing as
         ' a batch.
         _updatingApp = True
+        Try
 
         For Each Var In pApp.ResultScalars
             Var.Clear()
@@ -51,6 +52,7 @@ Partial Public Class ATVService
         fn = FreeFile()
         sAppName = pApp.RecapFileNames(nCase - 1)
         FileOpen(fn, sAppName, OpenMode.Binary)
+        Try
 
         ' The file starts with two 32-byte strings, a Short unit set and two Shorts (match flag,
         ' result status); the app data follows.
@@ -70,7 +72,9 @@ Partial Public Class ATVService
         LoadSingleAppFromBJBFile(fn, pApp)
         pApp.SetUom(nUomSourceSiOrEnglish)
 
-        FileClose(fn)
+        Finally
+            FileClose(fn)
+        End Try
         ' Swaps the last three characters of the case file name, so the BFD and xml files must
         ' share the case file's base name.
         sAppName = Mid(sAppName, 1, Len(sAppName) - 3) + "BFD"
@@ -109,7 +113,9 @@ Partial Public Class ATVService
         pApp.CheckData()
         pApp.RecapCaseNum = nCase
         If pApp.ATVBrowser IsNot Nothing Then pApp.ATVBrowser.CCCheck()
-        _updatingApp = False
+        Finally
+            _updatingApp = False
+        End Try
 
         Return True
 
@@ -132,6 +138,7 @@ Partial Public Class ATVService
         Catch ex As Exception
             Return Nothing
         End Try
+        Try
         Dim str32Bytes As String = Space(32)
         FileGet(fn, str32Bytes) 'get the header
         FileGet(fn, str32Bytes)
@@ -145,7 +152,9 @@ Partial Public Class ATVService
         varUserInput = LoadDataForRecap(fn, pApp, varName)
         varResult = LoadDataForRecap(fn, pApp, varName)
 
-        FileClose(fn)
+        Finally
+            FileClose(fn)
+        End Try
         ' When neither section holds the name, Nothing is returned with isResult True.
         isResult = True
         If varUserInput Is Nothing And Not varResult Is Nothing Then

@@ -173,7 +173,7 @@ Partial Public Class ATVService
             'Skip UTILITIES - no need to save defaults for UTILITIES as it is user defined plot now
             If Not pApp Is Nothing Then
                 If pApp.Name <> "UTILITIES" Then
-                    appStr = appStr & "<application name=""" & pApp.Name & """>"
+                    appStr = appStr & "<application name=""" & System.Security.SecurityElement.Escape(pApp.Name) & """>"
                     appStr = appStr & "<objects>"
 
                     For Each Obj As ATVObject In pApp.Objects
@@ -183,7 +183,7 @@ Partial Public Class ATVService
                             If bObj.GetProperty("Default") And bObj.GetProperty("User") Then
                                 bObj.SetProperty("Default", False)
                                 Dim tmpObj As ATVINTERFACESLib.ATVPersistence = bObj
-                                objStr = "<object name=""" & Obj.VName & """>"
+                                objStr = "<object name=""" & System.Security.SecurityElement.Escape(Obj.VName) & """>"
                                 objStr = objStr & tmpObj.SaveToXMLString
                                 ' The fourth argument of Replace is the start position, not a
                                 ' count. Every "plot>" is renamed, including the closing tag, so

@@ -14,9 +14,9 @@ Class ATVUOMs
         objNewMember.Coef = Coef
         objNewMember.Count = Count
         If Len(sKey) = 0 Then
-            ' Unnamed sets all share the key "", so a second unnamed Add throws on the duplicate
+            ' Unnamed sets each get a generated unique
             ' key.
-            mCol.Add("", objNewMember)
+            mCol.Add(System.Guid.NewGuid().ToString(), objNewMember)
         Else
             mCol.Add(sKey, objNewMember)
         End If

@@ -77,7 +77,7 @@ Public Class VBUom
     ''' </summary>
     Public Sub Clear()
         Do While mControls.Count > 1
-            mControls.RemoveAt(0)
+            mControls.RemoveAt(mControls.Count - 1)
         Loop
 
     End Sub
@@ -91,7 +91,7 @@ Public Class VBUom
     ''' Marks the container as active. Returns 0 until a control is added.
     ''' </summary>
     Public Function GetUomCount() As Integer
-        mApp.ATVService.ActiveControl = mContainer
+        If mApp IsNot Nothing Then mApp.ATVService.ActiveControl = mContainer
 
         If mControls.Count = 0 Then
             Return 0

@@ -195,12 +195,12 @@ Partial Public Class ATVArray
         For iElement = mSizePerSet To 1 Step -1
             ' 1-based position of the element, e.g. 3 sets per stream, 4 per set, stream 2,
             ' set 2, element 4 gives 12 + 4 + 4 = 20.
-            Dim iPos As Short = m_SetsPerStream * mSizePerSet * (DataStream - 1) + (DataSet - 1) * mSizePerSet + iElement
+            Dim iPos As Short = m_SetsPerStream * mSizePerSet * (Math.Max(DataStream, CShort(1)) - 1) + (DataSet - 1) * mSizePerSet + iElement
             ' Positions past mSize are treated as empty rather than read.
             If iPos > mSize Then
                 Continue For
             End If
-            If mInputs(m_SetsPerStream * mSizePerSet * (DataStream - 1) + (DataSet - 1) * mSizePerSet + iElement - 1) <> "" Then
+            If mInputs(iPos - 1) <> "" Then
                 Return iElement
             End If
         Next
@@ -293,7 +293,7 @@ Partial Public Class ATVArray
         For I = nStart - 1 To nStart + nShifts - 1 - 1
             mInputs(I) = ""
             mSource(I) = ATVDataSource.atvDefault
-            m_InitialValue(I) = m_InitialValue(1)
+            m_InitialValue(I) = ""
             mText(I) = ""
             mInputsPureSI(I) = ""
             mTextPureSI(I) = ""
@@ -589,7 +589,7 @@ Partial Public Class ATVArray
         ' An empty array just takes the value in slot 0, with no shift and no dirty mark.
         If mSize = 0 Then
             mInputs(0) = Dat
-            m_InitialValue(0) = InitVal
+            m_InitialValue(0) = InitialVal
             mSize = 1
         Else
             ' Every set is padded to full length first so the absolute position and the shift
@@ -766,7 +766,7 @@ Partial Public Class ATVArray
             Dim OldIndex As Boolean
 
             Dim inx As Integer = GetAbsIndex(Index, OldIndex)
-            Values2PureSI(1, 0) = ValuesPureSI(AbsIndex(Index, DataSet, 0))
+            sChar = CStr(ValuesPureSI(AbsIndex(Index, DataSet, 0)))
 
             ResetGetAbsIndex(OldIndex)
             Return sChar

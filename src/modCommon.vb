@@ -615,7 +615,7 @@ Module modCommon
         IsReadOnly = True
         Try
             fileAttr = IO.File.GetAttributes(Filename)
-            IsReadOnly = True
+            IsReadOnly = ((fileAttr And FileAttributes.ReadOnly) = FileAttributes.ReadOnly)
         Catch
         End Try
 
@@ -683,6 +683,7 @@ Module modCommon
         End Try
 
 
+        Try
         ' The first line and the first comma field of the next line are read and thrown away as
         ' the header.
         D7 = LineInput(iFile)
@@ -730,7 +731,9 @@ Module modCommon
                     End If
             End Select
         Next
-        FileClose(iFile)
+        Finally
+            FileClose(iFile)
+        End Try
 
 
         GetFileDesc = FileDesc
@@ -775,7 +778,7 @@ Module modCommon
         Dim verPattern As New Regex("[(]\d+[.]\d+")
         If (verPattern.IsMatch(FileVersion)) Then
             Dim versionnumber As String = verPattern.Match(FileVersion).Value.Replace("(", String.Empty)
-            Decimal.TryParse(versionnumber, returnValue)
+            Decimal.TryParse(versionnumber, System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.InvariantCulture, returnValue)
         End If
         Return returnValue
     End Function

@@ -91,7 +91,10 @@ Module modPSFImport
 			myPsfScanner = myPSFImporter.QueryPSF(sStreamList, IsVisible, "")
 
 			' When no scan is returned, the sub writes nothing and does not run the final check.
-			If myPsfScanner Is Nothing Then Exit Sub
+			If myPsfScanner Is Nothing Then
+				mApp.DoCheck = True
+				Exit Sub
+			End If
 			ihxLoopFinal = 24
 			hl = 0
 			'***** First Get hot side data
@@ -272,7 +275,7 @@ Module modPSFImport
 					' 110.
 					If fVal <> 0 Then
 						If hl = 0 Then
-							hl = fVal
+							hl = Math.Abs(fVal)
 						Else
 							hl = (Math.Abs(fVal) + Math.Abs(hl)) / 2
 						End If
@@ -395,7 +398,10 @@ Module modPSFImport
 
 			myPsfScanner = myPSFImporter.QueryPSF(sStreamList, IsVisible, "")
 
-			If myPsfScanner Is Nothing Then Exit Sub
+			If myPsfScanner Is Nothing Then
+				mApp.DoCheck = True
+				Exit Sub
+			End If
 			If nStreams = -1 Then
 				nStreams = myPsfScanner.StreamCount
 				' The case is resized before the loop, which writes arrays at indices 1 to

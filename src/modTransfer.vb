@@ -1170,8 +1170,8 @@ Module modTransfer
                 gService.CopyScalar(sapp.Scalars("TempInHS"), pApp.Scalars("TempInTS"))
                 gService.CopyScalar(sapp.Scalars("TempOutHS"), pApp.Scalars("TempOutTS"))
                 ' This runs after the vapor fraction step and writes FlRaTS from the hot-side
-                ' scalar again.
-                gService.CopyScalar(sapp.Scalars("FlRaHS"), pApp.Scalars("FlRaTS"))
+                ' scalar again, unless that step derived a total because the source total was blank.
+                If Dflv <= 0 Or sapp.Scalars("FlRaHS").Value("") > 0 Then gService.CopyScalar(sapp.Scalars("FlRaHS"), pApp.Scalars("FlRaTS"))
                 gService.CopyScalar(sapp.Scalars("PresOperInHS"), pApp.Scalars("PresOperInTS"))
                 gService.CopyScalar(sapp.Scalars("PrDrAlloHS"), pApp.Scalars("PrDrAlloTS"))
                 gService.CopyScalar(sapp.Scalars("FoulResHS"), pApp.Scalars("FoulResTS"))
@@ -1306,7 +1306,7 @@ Module modTransfer
                 gService.CopyArray(sapp.Arrays("MolWtVapCS"), pApp.Arrays("MolWtVapTS"))
                 gService.CopyScalar(sapp.Scalars("TempInCS"), pApp.Scalars("TempInTS"))
                 gService.CopyScalar(sapp.Scalars("TempOutCS"), pApp.Scalars("TempOutTS"))
-                gService.CopyScalar(sapp.Scalars("FlRaCS"), pApp.Scalars("FlRaTS"))
+                If Dflv <= 0 Or sapp.Scalars("FlRaCS").Value("") > 0 Then gService.CopyScalar(sapp.Scalars("FlRaCS"), pApp.Scalars("FlRaTS"))
                 gService.CopyScalar(sapp.Scalars("PresOperInCS"), pApp.Scalars("PresOperInTS"))
                 gService.CopyScalar(sapp.Scalars("PrDrAlloCS"), pApp.Scalars("PrDrAlloTS"))
                 gService.CopyScalar(sapp.Scalars("FoulResCS"), pApp.Scalars("FoulResTS"))

@@ -632,9 +632,9 @@ Partial Public Class ATVArray
                     If iDelete > 0 And iDelete < Cnt + 1 Then
                         MoveUp2(iDelete, nDataSet, ChangeMovedSource)
                         ' The slot left free at the end of the set is reset only when the
-                        ' current set is not the last one. lastEnabled decides whether that
-                        ' slot is enabled.
-                        If mCurrentSet < Sets Then
+                        ' set (DataSet, or the current one outside 1..Sets) is not the last one.
+                        ' lastEnabled decides whether that slot is enabled.
+                        If If(nDataSet > 0 And nDataSet <= Sets, nDataSet, mCurrentSet) < Sets Then
                             iDelete = AbsIndex(mSizePerSet, nDataSet, 0) - 1
                             mInputs(iDelete) = ""
                             mInputsPureSI(iDelete) = ""

@@ -238,8 +238,8 @@ Partial Public Class ATVService
 		Dim strRecapVariables As String = CStr(CType(obj.Value, ATVINTERFACESLib.IATVObject).GetProperty("RecapVariables"))
 
 		Dim ret As String = "<recap>"
-		ret += "<recapname value=""" + strRecapName + """/>"
-		ret += "<recapvariables value=""" + strRecapVariables + """/>"
+		ret += "<recapname value=""" + System.Security.SecurityElement.Escape(strRecapName) + """/>"
+		ret += "<recapvariables value=""" + System.Security.SecurityElement.Escape(strRecapVariables) + """/>"
 		ret += "</recap>"
 
 		Return ret
@@ -251,13 +251,13 @@ Partial Public Class ATVService
 			If Not (pApp Is Nothing) Then
 				With pApp
 					If (.Name <> "UTILITIES") Then
-						strXML &= "<application name=""" & pApp.Name & """>"
+						strXML &= "<application name=""" & System.Security.SecurityElement.Escape(pApp.Name) & """>"
 						strXML &= "<objects>"
 						For Each obj As ATVObject In .Objects
 							If obj.VType = "ATVRecapProfile.ATVRecap" Then
 								Dim aRP As ATVINTERFACESLib.ATVPersistence
 								aRP = obj
-								Dim strTemp As String = "<object name=""" & obj.VName & """>"
+								Dim strTemp As String = "<object name=""" & System.Security.SecurityElement.Escape(obj.VName) & """>"
 								strTemp += SaveRecapToXMLString(aRP)
 								strTemp += "</object>"
 								strXML += strTemp

@@ -773,11 +773,12 @@ Module modCommon
 
     Public Function GetMajorVersion(FileVersion As String) As Decimal
         Dim returnValue As Decimal = 10000
-        ' This takes the first "(" followed by digits, a dot and digits, so "(37.1.2)" gives 37.1.
-        ' With no match the result stays 10000. A match that TryParse cannot read gives 0.
-        Dim verPattern As New Regex("[(]\d+[.]\d+")
+        ' This takes the first digits, a dot and digits after the first "(", past any words, so
+        ' "(37.1.2)" and "(Created by ... 37.1.2.)" give 37.1. With no match the result stays 10000.
+        ' A match that TryParse cannot read gives 0.
+        Dim verPattern As New Regex("[(][^().]*?(\d+[.]\d+)")
         If (verPattern.IsMatch(FileVersion)) Then
-            Dim versionnumber As String = verPattern.Match(FileVersion).Value.Replace("(", String.Empty)
+            Dim versionnumber As String = verPattern.Match(FileVersion).Groups(1).Value
             Decimal.TryParse(versionnumber, System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.InvariantCulture, returnValue)
         End If
         Return returnValue

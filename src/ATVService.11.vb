@@ -415,12 +415,12 @@ Partial Public Class ATVService
         'Open it as a binary file
         l = FreeFile()
         FileOpen(l, Filename, OpenMode.Binary, OpenAccess.Default, OpenShare.Default)
+        Try
         'Read it into the Buffer variable
         FileGet(l, buffer)
         ' The first 15 of the 32 header bytes must read AspenTech/EDR. Otherwise the file is
         ' closed and nothing is loaded.
         If (Trim(Left(buffer, 15)) <> Left("AspenTech/EDR", 15)) Then
-            FileClose(l)
             Return False
         End If
 
@@ -485,7 +485,9 @@ Partial Public Class ATVService
             End Select
 
         Loop
-        FileClose(l)
+        Finally
+            FileClose(l)
+        End Try
         Return True
 
     End Function

@@ -422,12 +422,15 @@ Partial Public Class ATVService
                     End Try
                 Else
                     ' For other files the second text line is the version. A file with fewer than
-                    ' two lines makes LineInput throw, and that error is not caught here.
+                    ' two lines makes LineInput throw; the file is closed and the error passed on.
                     FF = FreeFile()
                     FileOpen(FF, Filename, OpenMode.Input)
-                    fv = LineInput(FF)
-                    fv = LineInput(FF)
-                    FileClose(FF)
+                    Try
+                        fv = LineInput(FF)
+                        fv = LineInput(FF)
+                    Finally
+                        FileClose(FF)
+                    End Try
                     FileVersion = fv
                 End If
             End If

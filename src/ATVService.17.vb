@@ -65,16 +65,22 @@ Partial Public Class ATVService
 		vApp.EngineUom = intenguom
 		FHnum = FreeFile
 		FileOpen(FHnum, sfname, OpenMode.Input)
-		LoadResults(FHnum, vApp, vApp.Arrays, vApp.Scalars, 0)
-		FileClose(FHnum)
+		Try
+			LoadResults(FHnum, vApp, vApp.Arrays, vApp.Scalars, 0)
+		Finally
+			FileClose(FHnum)
+		End Try
 
 		If AppName <> "Tasc" Then
 		vApp = DirectCast(LoadNewApp("Tasc", mLanguage, intenguom), ATVApp)
 		vApp.EngineUom = intenguom
 		FHnum = FreeFile
 		FileOpen(FHnum, sfname, OpenMode.Input)
-		LoadResults(FHnum, vApp, vApp.Arrays, vApp.Scalars, 0)
-		FileClose(FHnum)
+		Try
+			LoadResults(FHnum, vApp, vApp.Arrays, vApp.Scalars, 0)
+		Finally
+			FileClose(FHnum)
+		End Try
 		End If
 
 		If AppName <> "Acol" Then
@@ -82,8 +88,11 @@ Partial Public Class ATVService
 		vApp.EngineUom = intenguom
 		FHnum = FreeFile
 		FileOpen(FHnum, sfname, OpenMode.Input)
-		LoadResults(FHnum, vApp, vApp.Arrays, vApp.Scalars, 0)
-		FileClose(FHnum)
+		Try
+			LoadResults(FHnum, vApp, vApp.Arrays, vApp.Scalars, 0)
+		Finally
+			FileClose(FHnum)
+		End Try
 		End If
 		flag = True
 
@@ -146,8 +155,11 @@ Fin:
 		vApp.EngineUom = intenguom
 		FHnum = FreeFile
 		FileOpen(FHnum, sfname, OpenMode.Input)
-		LoadResults(FHnum, vApp, vApp.Arrays, vApp.Scalars, 0)
-		FileClose(FHnum)
+		Try
+			LoadResults(FHnum, vApp, vApp.Arrays, vApp.Scalars, 0)
+		Finally
+			FileClose(FHnum)
+		End Try
 		flag = True
 
 Fin:

@@ -105,8 +105,8 @@ Partial Public Class ATVArray
                                 Next
                         End Select
                         If myCell.ElementEnd > ebuf Then
-                            For e = ebuf + 1 To myCell.ElementEnd
-                                wks.Offset(e - 1, 0).Value2 = ""
+                            For e = Math.Max(ebuf + 1, kminus) To myCell.ElementEnd
+                                wks.Offset(e - kminus, 0).Value2 = ""
                             Next
                         End If
                     Else
@@ -132,11 +132,11 @@ Partial Public Class ATVArray
                                     End If
                                 Next
                         End Select
-                    End If
-                    If myCell.ElementEnd > ebuf Then
-                        For e = ebuf + 1 To myCell.ElementEnd
-                            wks.Offset(0, e - 1).Value2 = ""
-                        Next
+                        If myCell.ElementEnd > ebuf Then
+                            For e = Math.Max(ebuf + 1, kminus) To myCell.ElementEnd
+                                wks.Offset(0, e - kminus).Value2 = ""
+                            Next
+                        End If
                     End If
                 ElseIf myCell.Element < 1 Then
                     ' A negative Element holds minus the number of cells filled last time. Cells

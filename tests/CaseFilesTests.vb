@@ -41,6 +41,21 @@ Public Class CaseFilesTests
         Assert.Equal("PROPS_Plan", doc2.GetName(0))
     End Sub
 
+    ' A text case of two programs saved without results opens with both.
+    <Fact>
+    Public Sub InputOnlyTextCaseOfTwoProgramsReopensWithBoth()
+        Dim file As String = Path.Combine(mFolder, "case.dat")
+        Dim service As ATVService = NewService()
+        service.LoadNewApp("Props").Scalars("TempIn").szValue = "150"
+        service.LoadNewApp("Tasc").Scalars("TempInHS").szValue = "77"
+        Assert.True(service.SaveApp(file, 0))
+
+        Dim service2 As ATVService = NewService()
+        Assert.True(service2.LoadApp(file, 1))
+        Assert.Equal("150", service2.GetAppByName("Props").Scalars("TempIn").szValue)
+        Assert.Equal("77", service2.GetAppByName("Tasc").Scalars("TempInHS").szValue)
+    End Sub
+
     ' The XMLApp getter gives the case as XML, and its setter loads that XML into another service.
     <Fact>
     Public Sub XmlAppCarriesTheCaseToAnotherService()
@@ -50,6 +65,25 @@ Public Class CaseFilesTests
         Dim service2 As ATVService = NewService()
         service2.XMLApp = service.XMLApp
         Assert.Equal("150", service2.GetAppByName("Props").Scalars("TempIn").szValue)
+    End Sub
+
+    ' Notes keep their tab runs, commas and the text after the "RTFDATA" marker through the XML
+    ' case, in the list form (Tasc) and in the element form (Teams).
+    <Theory>
+    <InlineData("Tasc")>
+    <InlineData("Teams")>
+    Public Sub NotesKeepTabsCommasAndRichTextThroughXml(ByVal name As String)
+        Dim service As ATVService = NewService()
+        Dim notes As IATVArray = service.LoadNewApp(name).Arrays("Heading")
+        Dim values As String() = {StrDup(5, vbTab), StrDup(6, vbTab) & "A, B", "RTFDATA", "x, y", "z"}
+        For i As Short = 1 To 5
+            notes.szValues(i) = values(i - 1)
+        Next
+
+        Dim service2 As ATVService = NewService()
+        service2.XMLApp = service.XMLApp
+        Dim notes2 As IATVArray = service2.GetAppByName(name).Arrays("Heading")
+        Assert.Equal(values, {notes2.szValues(1), notes2.szValues(2), notes2.szValues(3), notes2.szValues(4), notes2.szValues(5)})
     End Sub
 
     ' The recap file a run keeps is a .BJB case: it opens in a new service, and again after that.
@@ -64,6 +98,12 @@ Public Class CaseFilesTests
         Dim service2 As ATVService = NewService()
         Assert.True(service2.LoadApp(file, 1))
         Assert.True(service2.LoadApp(file, 1))
+        Assert.Equal(90.0, CDbl(service2.GetAppByName("Tasc").Scalars("TempOutHS").Value("C")), 3)
+        ' Names the model does not define, as in a case of another version, are skipped.
+        Dim latin1 As Text.Encoding = Text.Encoding.GetEncoding(28591)
+        Dim other As String = Path.Combine(mFolder, "other.BJB")
+        IO.File.WriteAllBytes(other, latin1.GetBytes(latin1.GetString(IO.File.ReadAllBytes(file)).Replace("TempInHS", "TempInQQ").Replace("arTotalPrice", "arTotalPricX")))
+        Assert.True(service2.LoadApp(other, 1))
         Assert.Equal(90.0, CDbl(service2.GetAppByName("Tasc").Scalars("TempOutHS").Value("C")), 3)
         service2.CleanUp()
         service.CleanUp()
@@ -95,6 +135,12 @@ Public Class CaseFilesTests
         IO.File.WriteAllLines(file, New String() {"""first line""", """SomeOtherProgram 1.0"""})
         Assert.False(service.LoadApp(file, 1))
         Assert.Equal(1200, service.GetExecErrorNum)
+
+        ' A file that ends before its first record fails, and is closed.
+        file = Path.Combine(mFolder, "short.dat")
+        IO.File.WriteAllLines(file, New String() {"""first line"""})
+        Assert.ThrowsAny(Of Exception)(Function() service.LoadApp(file, 1))
+        IO.File.WriteAllText(file, "")
     End Sub
 
 End Class

@@ -78,6 +78,22 @@ Public Class GearLinkTests
         Assert.Equal("160", cell.StringValue)
     End Sub
 
+    ' A range cell shows its elements down the column and blanks only its own cells past the data.
+    <Fact>
+    Public Sub RangeGearCellBlanksOnlyItsOwnCells()
+        Dim price As IATVArray = app.ResultArrays("arTotalPrice")
+        For i As Short = 1 To 4
+            price.szValues(i) = CStr(i)
+        Next
+        For row As Integer = 2 To 8
+            sheet.Cell(row, 2).Value = "x"
+        Next
+        Dim cell As GearCell = TaggedCell(2, "JALDEVIKVariable.RAVV.arTotalPrice@3-7")
+        app.SetExcelSheetGearEx(sheet, New List(Of Object), "S1", False, Nothing, setUnitList)
+        app.AddThisCellGear("S1", cell, setUnitList)
+        Assert.Equal({"3", "4", "", "", "", "x", "x"}, Enumerable.Range(2, 7).Select(Function(row) sheet.Cell(row, 2).StringValue).ToArray())
+    End Sub
+
     <Fact>
     Public Sub UnitTaggedGearCellAsksForItsUnitList()
         Dim cell As GearCell = TaggedCell(2, "JALDEVIKVariable.ISXU.TempInHS")

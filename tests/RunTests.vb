@@ -79,6 +79,14 @@ Public Class RunTests
         service.CleanUp()
     End Sub
 
+    <Fact>
+    Public Sub RunOfAProgramWithNoCaseEndsWithErrorMinus1()
+        Dim service As ATVService = NewService()
+        service.RunApp("Tasc")
+        Assert.Equal(-1, service.GetExecErrorNum())
+        service.CleanUp()
+    End Sub
+
     ' The batch-engine branch of RunApp (SaveAppToEngFile, LoadAppVB, LoadResultsFromFile), taken
     ' step by step with no main form: with one, RunApp pumps window messages there, and without
     ' one it sets the cursor; both need a display.
@@ -107,6 +115,8 @@ Public Class RunTests
             Assert.Equal(100 - 20 * (i - 1), CDbl(points.Values(i)), 3)
         Next
         Assert.Equal("Props: 5 temperature points", app.ResultArrays("PropsMsg").szValues(1))
+        Dim group As String = ""
+        Assert.Equal("", app.GetCalculationMessageWithGroupname(1, group))
         service.CleanUp()
     End Sub
 

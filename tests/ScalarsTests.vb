@@ -15,6 +15,15 @@ Public Class ScalarsTests
         Dim temperature As IATVArray = acol.Arrays("TempOT")
         Assert.Equal("Temperature", temperature.Name)
         Assert.Equal(2, temperature.CurrentStream)
+        ' Reading an element's text through the alias leaves the next write in the alias's stream.
+        Dim text As String = temperature.Text(1)
+        temperature.szValues(1) = "42"
+        Assert.Equal({"", "42"}, {CType(temperature, ATVArray).szValues3(1, 1, 1), CType(temperature, ATVArray).szValues3(1, 1, 2)})
+        ' A value set in a unit keeps its SI copy at full precision.
+        Dim tempIn As IATVScalar = acol.Scalars("TempInTS")
+        tempIn.Uom = "F"
+        tempIn.SetField("150")
+        Assert.Equal(338.7055556, Val(tempIn.szValuePureSI), 6)
 
         Dim app As IATVApp = service.LoadNewApp("Tasc")
         Dim source As IATVArray = app.Arrays("NozNumTS")

@@ -52,6 +52,23 @@ Public Class StreamsTests
         Assert.Equal(25.0, CDbl(CType(app.Arrays("HtLdEnthHS"), ATVArray).Values2(2, 2, "kJ/kg")), 3)
     End Sub
 
+    ' Removing an element of set 2 while set 1 is current shifts set 2 only.
+    <Fact>
+    Public Sub RemovingFromAnotherSetLeavesTheCurrentSet()
+        Dim app As ATVApp = CType(New ATVService().LoadNewApp("Hetran"), ATVApp)
+        Dim arr As ATVArray = CType(app.Arrays("HtLdCumulHS"), ATVArray)
+        arr.SizePerSet = 3
+        arr.Sets = 2
+        For i As Short = 1 To 6
+            arr.szValues(i) = CStr(i)
+        Next
+
+        arr.Remove(1, 2)
+
+        Assert.Equal(5, CInt(arr.GetSize()))
+        Assert.Equal({"1", "2", "3", "5", "6"}, {arr.szValues(1), arr.szValues(2), arr.szValues(3), arr.szValues(4), arr.szValues(5)})
+    End Sub
+
     <Fact>
     Public Sub AddedStreamGetsVariablesAndContainerAndStreamsSwitch()
         Dim service As New ATVService()

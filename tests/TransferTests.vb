@@ -83,6 +83,21 @@ Public Class TransferTests
         Assert.Contains("Outside flow specified heat transfer coefficient", IO.File.ReadAllText(log))
     End Sub
 
+    ' A condensing wet vapour given by its vapour and liquid flows alone reaches Acol with their total.
+    <Fact>
+    Public Sub AerotranCondenserFlowTotalReachesAcol()
+        Dim service As New ATVService()
+        Dim acol As IATVApp = service.LoadNewApp("Acol")
+        Dim aero As IATVApp = service.LoadNewApp("Aerotran")
+        aero.UomSet = 2
+        RunTests.SetInputs(aero, "EquipType=1", "ApplTypeTS=3", "FlRaVapInHS=3", "FlRaLiqInHS=1")
+
+        service.TransferDataNoChecking("Aerotran", "Acol")
+
+        Assert.Equal(4.0, CDbl(acol.Scalars("FlRaTS").Value("kg/s")), 3)
+        Assert.Equal(0.75, CDbl(acol.Scalars("VapFrcInTS").Value("")), 3)
+    End Sub
+
     <Fact>
     Public Sub UpdateAppMovesResultsIntoInputs()
         Dim service As New ATVService()

@@ -1,7 +1,7 @@
 Imports ATVDataServer
 Imports ATVInterfacesVB
 
-' Jobs J2, J3 and J6 for every program the code serves: LoadNewApp makes a case of each, and the
+' Every program the code serves: LoadNewApp makes a case of each, and the
 ' case-engine programs run from app.Run() (start-up mode 0) to the results their engine stand-in
 ' works out from the inputs.
 Public Class AllProgramsTests

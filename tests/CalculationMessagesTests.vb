@@ -1,7 +1,7 @@
 Imports ATVDataServer
 Imports ATVInterfacesVB
 
-' Job J12: the messages of a run read as text with their values in the case's unit set: Tasc's as
+' The messages of a run read as text with their values in the case's unit set: Tasc's as
 ' its engine files them through the monitor (values in SI), Teamsc's as its batch engine writes
 ' them into the results file (values in the engine's unit set).
 Public Class CalculationMessagesTests

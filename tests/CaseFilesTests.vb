@@ -2,7 +2,7 @@ Imports System.IO
 Imports ATVDataServer
 Imports ATVInterfacesVB
 
-' Jobs J7 and J8: a case saved by ATVService.SaveApp and opened again by LoadApp in a new
+' A case saved by ATVService.SaveApp and opened again by LoadApp in a new
 ' service keeps its input values, their units, its results and its drawings, in each file format.
 Public Class CaseFilesTests
     Inherits CaseFolderTests

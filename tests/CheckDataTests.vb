@@ -2,7 +2,7 @@ Imports System.Threading
 Imports ATVDataServer
 Imports ATVInterfacesVB
 
-' Job J5: checking a case's input hands it to the engine, and the case's status follows.
+' Checking a case's input hands it to the engine, and the case's status follows.
 Public Class CheckDataTests
 
     Private Shared ReadOnly RequiredInputs As String() = {"TempInHS", "TempInCS", "PresOperInHS", "PresOperInCS", "FlRaHS", "FlRaCS"}

@@ -3,7 +3,7 @@ Imports System.Windows.Forms
 Imports ATVDataServer
 Imports ATVInterfacesVB
 
-' Job J20: after a Teams run the case's drawings, worked out by the engine from the inputs, are
+' After a Teams run the case's drawings, worked out by the engine from the inputs, are
 ' found by their ID in the drawing-name list, drawn into a window and written to DXF files.
 Public Class DrawingsTests
     Inherits CaseFolderTests

@@ -1,7 +1,7 @@
 Imports ATVDataServer
 Imports ATVInterfacesVB
 
-' Job J17: a case's variables linked to worksheet cells through their drag-drop strings, with the
+' A case's variables linked to worksheet cells through their drag-drop strings, with the
 ' spreadsheet program's stand-in (stubs/Excel.vb) running.
 Public Class ExcelLinkTests
     Implements IDisposable

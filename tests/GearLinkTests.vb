@@ -1,7 +1,7 @@
 Imports ATVDataServer
 Imports ATVInterfacesVB
 
-' Job J18: a case's variables linked to the cells of the host's spreadsheet control. The control is
+' A case's variables linked to the cells of the host's spreadsheet control. The control is
 ' the host's object; GearSheet and GearCell below are shaped only as the data server calls them.
 Public Class GearLinkTests
     Implements IDisposable

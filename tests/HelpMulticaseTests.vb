@@ -1,7 +1,7 @@
 Imports ATVDataServer
 Imports BelneLia.HtmlHelp.HelpIntegration
 
-' Job J22: help links and script variables go to the host's objects handed in; the multicase mode
+' Help links and script variables go to the host's objects handed in; the multicase mode
 ' stays behind its key check.
 Public Class HelpMulticaseTests
 

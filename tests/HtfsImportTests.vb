@@ -2,7 +2,7 @@ Imports System.IO
 Imports ATVDataServer
 Imports ATVInterfacesVB
 
-' Job J9: ATVService.LoadApp reads an HTFS input file (.TAI, .ACI, ...) into a case through
+' ATVService.LoadApp reads an HTFS input file (.TAI, .ACI, ...) into a case through
 ' modHTFSLoadFile and the engine's ImportTAI.
 Public Class HtfsImportTests
     Inherits CaseFolderTests

@@ -2,7 +2,7 @@ Imports System.IO
 Imports ATVDataServer
 Imports ATVInterfacesVB
 
-' Job J9: input files of other formats are read into cases.
+' Input files of other formats are read into cases.
 Public Class ImportsTests
     Inherits CaseFolderTests
 

@@ -1,7 +1,7 @@
 Imports ATVDataServer
 Imports ATVInterfacesVB
 
-' Job J11: captions, labels, messages and lists come from the shipped tables in the language asked
+' Captions, labels, messages and lists come from the shipped tables in the language asked
 ' for, with English where that language has no text.
 Public Class LookupsTests
 

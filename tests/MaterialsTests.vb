@@ -2,7 +2,7 @@ Imports System.IO
 Imports ATVDataServer
 Imports BelneLia.EDR.Components.Configuration
 
-' Job J13: material names and lists come from the ASME tables of the year and units chosen and from
+' Material names and lists come from the ASME tables of the year and units chosen and from
 ' the other material databases.
 Public Class MaterialsTests
 

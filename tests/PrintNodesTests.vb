@@ -1,7 +1,7 @@
 Imports ATVDataServer
 Imports ATVInterfacesVB
 
-' Job J19: a case's print nodes come from its <App>_PRINT rows; the host's browser and the
+' A case's print nodes come from its <App>_PRINT rows; the host's browser and the
 ' forms' state decide which are visible and enabled.
 Public Class PrintNodesTests
 

@@ -2,7 +2,7 @@ Imports System.IO
 Imports ATVDataServer
 Imports ATVInterfacesVB
 
-' Job J14: a new case gets the shipped default plots; the user's default plots and recap profiles
+' A new case gets the shipped default plots; the user's default plots and recap profiles
 ' are written to the user's files and a new case reads them; a run's results land in the recap.
 Public Class RecapAndPlotsTests
 

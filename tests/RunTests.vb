@@ -1,7 +1,7 @@
 Imports ATVDataServer
 Imports ATVInterfacesVB
 
-' Job J6: a case runs on the engine stand-in and its results come from its inputs; the licence
+' A case runs on the engine stand-in and its results come from its inputs; the licence
 ' check stays in force, so the runs themselves start behind it at ATVService.RunApp.
 Public Class RunTests
 

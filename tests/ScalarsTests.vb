@@ -1,7 +1,7 @@
 Imports ATVDataServer
 Imports ATVInterfacesVB
 
-' Job J3: a case's variables are found by their name and by their alias, and CopyArray puts one
+' A case's variables are found by their name and by their alias, and CopyArray puts one
 ' array's values in place of another's.
 Public Class ScalarsTests
 

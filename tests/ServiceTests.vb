@@ -1,7 +1,7 @@
 Imports ATVDataServer
 Imports ATVInterfacesVB
 
-' Jobs J1-J4: the service starts from its install data, makes cases from the variable tables,
+' The service starts from its install data, makes cases from the variable tables,
 ' keeps values with units and converts them when the unit set changes.
 Public Class ServiceTests
 

@@ -1,7 +1,7 @@
 Imports ATVDataServer
 Imports ATVInterfacesVB
 
-' Jobs J15 (flow-rate and heat-load helpers) and J16 (multi-stream and thermo upkeep).
+' Flow-rate and heat-load helpers, and multi-stream and thermo upkeep.
 Public Class StreamsTests
 
     Private Shared Function Container(ByVal app As IATVApp, ByVal name As String) As ATVINTERFACESLib.IATVObject

@@ -1,7 +1,7 @@
 Imports ATVDataServer
 Imports ATVInterfacesVB
 
-' Job J10: data moves between programs through the mapping tables and modTransfer's routines.
+' Data moves between programs through the mapping tables and modTransfer's routines.
 Public Class TransferTests
 
     Private Shared Function Container(ByVal app As IATVApp, ByVal name As String) As ATVINTERFACESLib.IATVObject

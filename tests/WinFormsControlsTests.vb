@@ -2,7 +2,7 @@ Imports System.Windows.Forms
 Imports ATVDataServer
 Imports ATVInterfacesVB
 
-' Job J21: a VBLabel shows a case's variable on a WinForms label and its unit on the buddy unit
+' A VBLabel shows a case's variable on a WinForms label and its unit on the buddy unit
 ' control; the scalar's control set (CControls) carries each change to every control it holds.
 ' Needs an X display (run under xvfb-run).
 Public Class WinFormsControlsTests

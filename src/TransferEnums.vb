@@ -1,12 +1,12 @@
 ' Input-code enumerations that the Transfer routines of modTransfer compare with program input variables and assign to them.
 
-' Unit set of an application (ATVApp.UomSet). 1 = English (ATVService.7.vb:188, modTeamsMapBJI.vb:40); metric = 2 is inferred.
+' Unit set of an application (ATVApp.UomSet). 1 = English (ATVService.DefaultValues.vb:188, modTeamsMapBJI.vb:40); metric = 2 is inferred.
 Public Enum enumUomSet
     usEng = 1
     usMetric = 2
 End Enum
 
-' DesignDimUnits: 2 = inches for English units, 1 = mm otherwise (ATVService.6.vb:537-543).
+' DesignDimUnits: 2 = inches for English units, 1 = mm otherwise (ATVService.NewApp.vb:537-543).
 Public Enum enumDimUnits
     dimmm = 1
     dimin = 2
@@ -33,7 +33,7 @@ Public Enum enumShlDiaRef
     srShlInsideDiameter = 1
 End Enum
 
-' HetrProgMode / TascProgMode. 1 = design (ATVService.23.vb:33-43 sets 2 after a run); standards = 4 is a guess.
+' HetrProgMode / TascProgMode. 1 = design (ATVService.UpdateApp.vb:33-43 sets 2 after a run); standards = 4 is a guess.
 Public Enum enumHetrProgMode
     hpmProduction = 1
     hpmStandards = 4
@@ -71,7 +71,7 @@ Public Enum enumBaffleType
     btNTIW = 6
 End Enum
 
-' Target BafType for rod baffles: code 5 keeps the baffle count but clears the orientation (ATVService.23.vb:45-54).
+' Target BafType for rod baffles: code 5 keeps the baffle count but clears the orientation (ATVService.UpdateApp.vb:45-54).
 Public Enum BaffleType
     btMissRod = 5
 End Enum
@@ -89,7 +89,7 @@ Public Enum enumShlType
     stDIVSCHmg = 10
 End Enum
 
-' HdReType: 7 = U-tube, no rear tubesheet (ATVService.23.vb:60-66).
+' HdReType: 7 = U-tube, no rear tubesheet (ATVService.UpdateApp.vb:60-66).
 Public Enum enumHTReType
     hrtULevelTube = 7
 End Enum
@@ -99,7 +99,7 @@ Public Enum enumUbendOrier
     ubrVertical = 1
 End Enum
 
-' DBToBeUsed: 1 = built-in databank, 2 = properties-package file (ATVService.10.vb:334, ATVService.28.vb:415); 4 = user properties.
+' DBToBeUsed: 1 = built-in databank, 2 = properties-package file (ATVService.LoadApp.vb:334, ATVService.StreamProperties.vb:415); 4 = user properties.
 Public Enum enumDBToBeUsed
     dbToBeUsedAlternateDB = 1
     dbToBeUsedAspen = 2

@@ -1,7 +1,7 @@
 ' Stand-in for UnmanagedEngineWrapper.dll, the wrapper of the native calculation engines; written
 ' from this project's callers. ATVApp loads this assembly from its own folder and creates one of the
-' Aspen<Kind>EngineWrapper types below for a case (src/ATVApp.2.vb); ATVService.LoadAppVB creates a
-' <NAME>Wrapper type and calls its <NAME> method for a batch run (src/ATVService.9.vb).
+' Aspen<Kind>EngineWrapper types below for a case (src/ATVApp.Properties.vb); ATVService.LoadAppVB creates a
+' <NAME>Wrapper type and calls its <NAME> method for a batch run (src/ATVService.RecapFiles.vb).
 ' The engines are not rebuilt: an engine keeps the inputs it is handed, checks that the ones it needs
 ' are there, works out a few results from its inputs with plain formulas (heat load from flow, heat
 ' capacity and temperature change; area from heat load, an assumed overall coefficient and the mean
@@ -357,7 +357,7 @@ Public Class AspenShellTubeEngineWrapper
 End Class
 
 ' Air cooler (Acol): tube side cooled by the outside air, whose inputs have names of their own
-' (the import of process files, src/modPSFImport.vb, and the transfer to Acol, src/ATVService.23.vb).
+' (the import of process files, src/modPSFImport.vb, and the transfer to Acol, src/ATVService.UpdateApp.vb).
 Public Class AspenAircooledEngineWrapper
     Inherits TwoStreamEngine
 

@@ -2,7 +2,7 @@
  * Stand-in for SecuChk.dll (the licence-check library declared in src/modCommon.vb).
  * It is a licence server that ALWAYS REFUSES: no key is ever made, looked for or accepted.
  * Behaviour is derived only from the callers in src/:
- *   - SecurityLoginVB: callers (ATVService.20.vb, CheckOutAppLicense) treat 0 as "licensed";
+ *   - SecurityLoginVB: callers (ATVService.MaterialsAndLicensing.vb, CheckOutAppLicense) treat 0 as "licensed";
  *     this returns 1012, the code the callers use for a failed licence check.
  *   - GetKeyTypeSetting: 0 = no key type (matches none of the HASP-SINGLE/NETWORK/LM cases 1..3,
  *     so LicenseError never offers the 1013 wait-and-retry loop).

@@ -3,7 +3,7 @@
  * built once for each with CONVERTER set to its entry name. The real converters' source formats
  * are not available, so this hands the input on unchanged: it copies the file named by the first
  * argument to the temp file named by the second and returns 0, the success value the callers
- * (ATVService.17.vb, LoadAppFromHTRIFile and LoadAppFromTASCFile) expect; nonzero if the copy
+ * (ATVService.HtriTascImport.vb, LoadAppFromHTRIFile and LoadAppFromTASCFile) expect; nonzero if the copy
  * fails. Both strings arrive as VBByRefStr (char* buffers); prog is ignored.
  */
 #include <stdio.h>

@@ -14,23 +14,23 @@ Partial Public Class ATVArray
 
     Public Property ValuesPureSI(Optional ByVal Index As Short = 0) As Object Implements ATVInterfacesVB.IATVArray.ValuesPureSI
         Get
-            Dim OldGA As Boolean
-            Index = CShort(GetAbsIndex(Index, OldGA))
+            Dim wasAbsIndex As Boolean
+            Index = CShort(GetAbsIndex(Index, wasAbsIndex))
             Dim temp As Object
             temp = InputsPureSI(Index)
-            ResetGetAbsIndex(OldGA)
+            ResetGetAbsIndex(wasAbsIndex)
             Return temp
         End Get
         Set(ByVal Value As Object)
             ' Notes OK
-            Dim OldGA As Boolean
+            Dim wasAbsIndex As Boolean
             Dim mSrv As ATVInterfacesVB.IATVService
             Dim oUom As ATVUOMCls
 
 
             mSrv = mApp.ATVService
 
-            Index = CShort(GetAbsIndex(Index, OldGA))
+            Index = CShort(GetAbsIndex(Index, wasAbsIndex))
 
             ' Set the value
             InputsPureSI(Index) = Value
@@ -39,7 +39,7 @@ Partial Public Class ATVArray
             oUom = mSrv.GetUom(mVType)
             If oUom Is Nothing Then
                 Me.Inputs(Index) = Value
-                ResetGetAbsIndex(OldGA)
+                ResetGetAbsIndex(wasAbsIndex)
                 Return
             End If
 
@@ -48,29 +48,29 @@ Partial Public Class ATVArray
                 ' the display inputs always follow the SI store.
                 Inputs(Index) = .ConvertUnit(CDouble(InputsPureSI(Index)), .DefaultUOM(ATVInterfacesVB.ATVUomType.SI), .GetUOMIndex(mUom))
             End With
-            ResetGetAbsIndex(OldGA)
+            ResetGetAbsIndex(wasAbsIndex)
         End Set
 
     End Property
     Public Overridable Property Values2PureSI(Optional ByVal Index As Short = 1, Optional ByVal DataSet As Short = 0) As Object Implements ATVInterfacesVB.IATVArray.Values2PureSI
         Get
-            Dim OldGA As Boolean
+            Dim wasAbsIndex As Boolean
             ' Index is resolved here, and ValuesPureSI resolves the combined index again inside
             ' its own GetAbsIndex pair.
-            Index = GetAbsIndex(Index, OldGA)
+            Index = GetAbsIndex(Index, wasAbsIndex)
 
             Dim temp As Object
             ' Restituisce il valore in bcc
             temp = Me.ValuesPureSI(CShort(AbsIndex(Index, DataSet)))
-            ResetGetAbsIndex(OldGA)
+            ResetGetAbsIndex(wasAbsIndex)
             Return temp
         End Get
         Set(ByVal Value As Object)
-            Dim OldGA As Boolean
-            Index = GetAbsIndex(Index, OldGA)
+            Dim wasAbsIndex As Boolean
+            Index = GetAbsIndex(Index, wasAbsIndex)
 
             Me.InputsPureSI(CShort(AbsIndex(Index, DataSet))) = Value
-            ResetGetAbsIndex(OldGA)
+            ResetGetAbsIndex(wasAbsIndex)
         End Set
     End Property
 
@@ -105,67 +105,67 @@ Partial Public Class ATVArray
                 Return mScalar.szValuePureSI
             End If
             If mSize = 0 Then Return ""
-            Dim OldGA As Boolean
-            Index = CShort(GetAbsIndex(Index, OldGA))
+            Dim wasAbsIndex As Boolean
+            Index = CShort(GetAbsIndex(Index, wasAbsIndex))
             If Index = 0 Or Index > mSize Then
                 szInputsPureSI = ""
             Else
                 szInputsPureSI = VB.RTrim(mInputsPureSI(Index - 1))
             End If
-            ResetGetAbsIndex(OldGA)
+            ResetGetAbsIndex(wasAbsIndex)
         End Get
         Set(ByVal Value As String)
-            Dim OldGA As Boolean
+            Dim wasAbsIndex As Boolean
 
             If Not mScalar Is Nothing Then
                 mScalar.szValuePureSI = Value
                 Return
             End If
-            Index = CShort(GetAbsIndex(Index, OldGA))
+            Index = CShort(GetAbsIndex(Index, wasAbsIndex))
 
             ' Index 0 addresses the whole array and can't be written as one element, so it is
             ' ignored.
-            If Index = 0 Then ResetGetAbsIndex(OldGA) : Return
+            If Index = 0 Then ResetGetAbsIndex(wasAbsIndex) : Return
             ' Writing past the end grows the array to Index, so a setter can extend the data.
             If Index > mSize Then
                 SetSize(Index, "", False)
             End If
 
             ' If the value is unchanged, the document is not marked dirty.
-            If mInputsPureSI(Index - 1) = Value Then ResetGetAbsIndex(OldGA) : Return
+            If mInputsPureSI(Index - 1) = Value Then ResetGetAbsIndex(wasAbsIndex) : Return
             ' Dirty is only flagged while the application is checking changes.
             If mApp.DoCheck Then mApp.IsDirty = True
             mInputsPureSI(Index - 1) = Value
 
-            ResetGetAbsIndex(OldGA)
+            ResetGetAbsIndex(wasAbsIndex)
 
         End Set
     End Property
 
     Public Property Source(Optional ByVal Index As Short = 0) As ATVInterfacesVB.ATVDataSource Implements ATVInterfacesVB.IATVArray.Source
         Get
-            Dim OldGA As Boolean
+            Dim wasAbsIndex As Boolean
 
             If Not mScalar Is Nothing Then
                 Return mScalar.Source
             End If
-            Index = CShort(GetAbsIndex(Index, OldGA))
+            Index = CShort(GetAbsIndex(Index, wasAbsIndex))
 
             If Index = 0 Or Index > mSize Then
                 Source = CType(0, ATVDataSource)
             Else
                 Source = mSource(Index - 1)
             End If
-            ResetGetAbsIndex(OldGA)
+            ResetGetAbsIndex(wasAbsIndex)
         End Get
         Set(ByVal Value As ATVInterfacesVB.ATVDataSource)
-            Dim OldGA As Boolean
+            Dim wasAbsIndex As Boolean
 
             If Not mScalar Is Nothing Then
                 mScalar.Source = Value
                 Return
             End If
-            Index = CShort(GetAbsIndex(Index, OldGA))
+            Index = CShort(GetAbsIndex(Index, wasAbsIndex))
             If Index = 0 Then Return
 
             If Index > mSize Then
@@ -180,54 +180,54 @@ Partial Public Class ATVArray
                     mControl.ChangeGridColor(mVName, Index, mStatus)
                 End If
             End If
-            ResetGetAbsIndex(OldGA)
+            ResetGetAbsIndex(wasAbsIndex)
 
         End Set
     End Property
 
     Public Overridable Property Source2(Optional ByVal Index As Short = 1, Optional ByVal DataSet As Short = 0) As ATVInterfacesVB.ATVDataSource Implements ATVInterfacesVB.IATVArray.Source2
         Get
-            Dim OldGA As Boolean
-            Index = GetAbsIndex(Index, OldGA)
+            Dim wasAbsIndex As Boolean
+            Index = GetAbsIndex(Index, wasAbsIndex)
 
 
             Dim Temp As Object
 
             Temp = Source(CShort(AbsIndex(Index, DataSet)))
 
-            ResetGetAbsIndex(OldGA)
+            ResetGetAbsIndex(wasAbsIndex)
             Return Temp
 
         End Get
         Set(ByVal Value As ATVInterfacesVB.ATVDataSource)
-            Dim OldGA As Boolean
-            Index = GetAbsIndex(Index, OldGA)
+            Dim wasAbsIndex As Boolean
+            Index = GetAbsIndex(Index, wasAbsIndex)
 
             Source(CShort(AbsIndex(Index, DataSet))) = Value
-            ResetGetAbsIndex(OldGA)
+            ResetGetAbsIndex(wasAbsIndex)
         End Set
     End Property
 
     Public Overridable Property Source3(Optional ByVal Index As Short = 1, Optional ByVal DataSet As Short = 0, Optional ByVal Stream As Short = 0) As ATVInterfacesVB.ATVDataSource Implements ATVInterfacesVB.IATVArray.Source3
         Get
-            Dim OldGA As Boolean
-            Index = GetAbsIndex(Index, OldGA)
+            Dim wasAbsIndex As Boolean
+            Index = GetAbsIndex(Index, wasAbsIndex)
 
 
             Dim Temp As Object
 
             Temp = Source(CShort(AbsIndex(Index, DataSet, Stream)))
 
-            ResetGetAbsIndex(OldGA)
+            ResetGetAbsIndex(wasAbsIndex)
             Return Temp
 
         End Get
         Set(ByVal Value As ATVInterfacesVB.ATVDataSource)
-            Dim OldGA As Boolean
-            Index = GetAbsIndex(Index, OldGA)
+            Dim wasAbsIndex As Boolean
+            Index = GetAbsIndex(Index, wasAbsIndex)
 
             Source(CShort(AbsIndex(Index, DataSet, Stream))) = Value
-            ResetGetAbsIndex(OldGA)
+            ResetGetAbsIndex(wasAbsIndex)
         End Set
     End Property
 
@@ -332,18 +332,18 @@ Partial Public Class ATVArray
 
     Property RequiredElement(ByVal iElement As Short) As Boolean
         Get
-            Dim OldGA As Boolean
-            iElement = CShort(GetAbsIndex(iElement, OldGA))
+            Dim wasAbsIndex As Boolean
+            iElement = CShort(GetAbsIndex(iElement, wasAbsIndex))
             ' Beyond mSize the getter returns False. The setter does not grow the array, so the
             ' index must already exist.
             If iElement <= mSize Then
                 RequiredElement = mRequiredElement(iElement - 1)
             End If
-            ResetGetAbsIndex(OldGA)
+            ResetGetAbsIndex(wasAbsIndex)
         End Get
         Set(ByVal Value As Boolean)
-            Dim OldGA As Boolean
-            iElement = CShort(GetAbsIndex(iElement, OldGA))
+            Dim wasAbsIndex As Boolean
+            iElement = CShort(GetAbsIndex(iElement, wasAbsIndex))
             If mRequiredElement(iElement - 1) <> Value Then
                 mRequiredElement(iElement - 1) = Value
                 ' Colour and status updates run only once the array is attached to an application.
@@ -354,23 +354,23 @@ Partial Public Class ATVArray
                     CheckStatusElement(iElement)
                 End If
             End If
-            ResetGetAbsIndex(OldGA)
+            ResetGetAbsIndex(wasAbsIndex)
         End Set
     End Property
 
     Property EnabledElement(ByVal iElement As Short) As Boolean Implements IATVArray.EnabledElement
         Get
 
-            Dim OldGA As Boolean
-            iElement = CShort(GetAbsIndex(iElement, OldGA))
+            Dim wasAbsIndex As Boolean
+            iElement = CShort(GetAbsIndex(iElement, wasAbsIndex))
             If iElement <= mSize Then
                 EnabledElement = mEnabledElement(iElement - 1)
             End If
-            ResetGetAbsIndex(OldGA)
+            ResetGetAbsIndex(wasAbsIndex)
         End Get
         Set(ByVal Value As Boolean)
-            Dim OldGA As Boolean
-            iElement = CShort(GetAbsIndex(iElement, OldGA))
+            Dim wasAbsIndex As Boolean
+            iElement = CShort(GetAbsIndex(iElement, wasAbsIndex))
             If mEnabledElement(iElement - 1) <> Value Then
                 mEnabledElement(iElement - 1) = Value
                 If Not mControl Is Nothing Then
@@ -379,21 +379,21 @@ Partial Public Class ATVArray
                 ' Unlike RequiredElement, this runs even without an application.
                 CheckStatusElement(iElement)
             End If
-            ResetGetAbsIndex(OldGA)
+            ResetGetAbsIndex(wasAbsIndex)
         End Set
     End Property
 
     Property StatusElement(ByVal iElement As Short) As Short
         Get
-            Dim OldGA As Boolean
-            iElement = CShort(GetAbsIndex(iElement, OldGA))
+            Dim wasAbsIndex As Boolean
+            iElement = CShort(GetAbsIndex(iElement, wasAbsIndex))
             StatusElement = mStatusElement(iElement - 1)
-            ResetGetAbsIndex(OldGA)
+            ResetGetAbsIndex(wasAbsIndex)
         End Get
         Set(ByVal Value As Short)
             Dim lCurrentNI As Integer
-            Dim OldGA As Boolean
-            iElement = CShort(GetAbsIndex(iElement, OldGA))
+            Dim wasAbsIndex As Boolean
+            iElement = CShort(GetAbsIndex(iElement, wasAbsIndex))
             If mStatusElement(iElement - 1) <> Value Then
                 mStatusElement(iElement - 1) = Value
                 If Not mControl Is Nothing Then
@@ -417,7 +417,7 @@ Partial Public Class ATVArray
                     End If
                 Next
             End If
-            ResetGetAbsIndex(OldGA)
+            ResetGetAbsIndex(wasAbsIndex)
         End Set
     End Property
 
@@ -507,17 +507,17 @@ Partial Public Class ATVArray
 
     Property EngineStatus(Optional ByVal Index As Short = 0) As ATVInterfacesVB.ATVEngineStatus Implements ATVInterfacesVB.IATVArray.EngineStatus
         Get
-            Dim OldGA As Boolean
-            Index = CShort(GetAbsIndex(Index, OldGA))
+            Dim wasAbsIndex As Boolean
+            Index = CShort(GetAbsIndex(Index, wasAbsIndex))
             EngineStatus = m_EngineStatus(Index - 1)
-            ResetGetAbsIndex(OldGA)
+            ResetGetAbsIndex(wasAbsIndex)
         End Get
         Set(ByVal Value As ATVInterfacesVB.ATVEngineStatus)
             Dim mSrv As ATVInterfacesVB.IATVService
-            Dim OldGA As Boolean
+            Dim wasAbsIndex As Boolean
             mSrv = mApp.ATVService
 
-            Index = CShort(GetAbsIndex(Index, OldGA))
+            Index = CShort(GetAbsIndex(Index, wasAbsIndex))
             ' temporaneo..
             If Index > 0 And Index <= mSize Then
                 If m_EngineStatus(Index - 1) <> Value Then
@@ -573,7 +573,7 @@ Partial Public Class ATVArray
                     EnabledElement(Index) = False
                 End If
             End If
-            ResetGetAbsIndex(OldGA)
+            ResetGetAbsIndex(wasAbsIndex)
         End Set
     End Property
 
@@ -588,19 +588,19 @@ Partial Public Class ATVArray
 
     Property ErrorElement(ByVal iElement As Short) As Boolean
         Get
-            Dim OldGA As Boolean
-            iElement = CShort(GetAbsIndex(iElement, OldGA))
+            Dim wasAbsIndex As Boolean
+            iElement = CShort(GetAbsIndex(iElement, wasAbsIndex))
             If iElement <= mSize Then
                 ErrorElement = m_ErrorElement(iElement - 1)
             End If
-            ResetGetAbsIndex(OldGA)
+            ResetGetAbsIndex(wasAbsIndex)
         End Get
         Set(ByVal Value As Boolean)
-            Dim OldGA As Boolean
-            iElement = CShort(GetAbsIndex(iElement, OldGA))
+            Dim wasAbsIndex As Boolean
+            iElement = CShort(GetAbsIndex(iElement, wasAbsIndex))
             ' There is no change check or notification here, unlike WarningElement.
             m_ErrorElement(iElement - 1) = Value
-            ResetGetAbsIndex(OldGA)
+            ResetGetAbsIndex(wasAbsIndex)
         End Set
     End Property
 
@@ -611,66 +611,66 @@ Partial Public Class ATVArray
     Public Overridable Property ErrorElement3(ByVal iElement As Short, Optional ByVal DataSet As Short = 0, Optional ByVal Stream As Short = 0) As Boolean
 
         Get
-            Dim OldGA As Boolean
+            Dim wasAbsIndex As Boolean
             Dim Cstmp As Integer
-            ' This call is made for OldGA. Each GetAbsIndex is paired with
-            ' ResetGetAbsIndex(OldGA), and the returned index is not used.
-            Cstmp = GetAbsIndex(1, OldGA)
+            ' This call is made for wasAbsIndex. Each GetAbsIndex is paired with
+            ' ResetGetAbsIndex(wasAbsIndex), and the returned index is not used.
+            Cstmp = GetAbsIndex(1, wasAbsIndex)
             Dim Temp As Boolean
 
             Temp = ErrorElement(CShort(AbsIndex(iElement, DataSet, Stream)))
 
-            ResetGetAbsIndex(OldGA)
+            ResetGetAbsIndex(wasAbsIndex)
             Return Temp
 
 
         End Get
 
         Set(ByVal Value As Boolean)
-            Dim OldGA As Boolean
+            Dim wasAbsIndex As Boolean
             Dim Cstmp As Integer
-            Cstmp = GetAbsIndex(1, OldGA)
+            Cstmp = GetAbsIndex(1, wasAbsIndex)
             ErrorElement(CShort(AbsIndex(iElement, DataSet, Stream))) = Value
-            ResetGetAbsIndex(OldGA)
+            ResetGetAbsIndex(wasAbsIndex)
         End Set
     End Property
 
     Public Overridable Property ErrorElement2(ByVal iElement As Short, Optional ByVal DataSet As Short = 0) As Boolean
         Get
-            Dim OldGA As Boolean
+            Dim wasAbsIndex As Boolean
             Dim Cstmp As Integer
-            Cstmp = GetAbsIndex(1, OldGA)
+            Cstmp = GetAbsIndex(1, wasAbsIndex)
             Dim Temp As Boolean
 
             Temp = ErrorElement(AbsIndex(iElement, DataSet))
 
-            ResetGetAbsIndex(OldGA)
+            ResetGetAbsIndex(wasAbsIndex)
             Return Temp
 
         End Get
 
         Set(ByVal Value As Boolean)
-            Dim OldGA As Boolean
+            Dim wasAbsIndex As Boolean
             Dim Cstmp As Integer
-            Cstmp = GetAbsIndex(1, OldGA)
+            Cstmp = GetAbsIndex(1, wasAbsIndex)
             ErrorElement(AbsIndex(iElement, DataSet)) = Value
-            ResetGetAbsIndex(OldGA)
+            ResetGetAbsIndex(wasAbsIndex)
         End Set
     End Property
 
 
     Property WarningElement(ByVal iElement As Short) As Boolean
         Get
-            Dim OldGA As Boolean
-            iElement = CShort(GetAbsIndex(iElement, OldGA))
+            Dim wasAbsIndex As Boolean
+            iElement = CShort(GetAbsIndex(iElement, wasAbsIndex))
             If iElement <= mSize Then
                 WarningElement = m_WarningElement(iElement - 1)
             End If
-            ResetGetAbsIndex(OldGA)
+            ResetGetAbsIndex(wasAbsIndex)
         End Get
         Set(ByVal Value As Boolean)
-            Dim OldGA As Boolean
-            iElement = CShort(GetAbsIndex(iElement, OldGA))
+            Dim wasAbsIndex As Boolean
+            iElement = CShort(GetAbsIndex(iElement, wasAbsIndex))
             ' An unchanged flag skips recolouring and status checks.
             If m_WarningElement(iElement - 1) = Value Then Return
             m_WarningElement(iElement - 1) = Value
@@ -682,29 +682,29 @@ Partial Public Class ATVArray
 
                 CheckStatusElement(iElement)
             End If
-            ResetGetAbsIndex(OldGA)
+            ResetGetAbsIndex(wasAbsIndex)
         End Set
     End Property
 
     Public Overridable Property WarningElement2(ByVal iElement As Short, Optional ByVal DataSet As Short = 0) As Boolean
         Get
-            Dim OldGA As Boolean
+            Dim wasAbsIndex As Boolean
             Dim Cstmp As Integer
-            Cstmp = GetAbsIndex(1, OldGA)
+            Cstmp = GetAbsIndex(1, wasAbsIndex)
             Dim Temp As Boolean
 
             Temp = WarningElement(AbsIndex(iElement, DataSet))
-            ResetGetAbsIndex(OldGA)
+            ResetGetAbsIndex(wasAbsIndex)
             Return Temp
 
         End Get
 
         Set(ByVal Value As Boolean)
-            Dim OldGA As Boolean
+            Dim wasAbsIndex As Boolean
             Dim Cstmp As Integer
-            Cstmp = GetAbsIndex(1, OldGA)
+            Cstmp = GetAbsIndex(1, wasAbsIndex)
             WarningElement(AbsIndex(iElement, DataSet)) = Value
-            ResetGetAbsIndex(OldGA)
+            ResetGetAbsIndex(wasAbsIndex)
         End Set
     End Property
 
@@ -749,8 +749,8 @@ Partial Public Class ATVArray
     End Property
 
     Public Function IsElementEmpty(Optional ByVal Index As Short = 1) As Boolean Implements ATVInterfacesVB.IATVArray.IsElementEmpty
-        Dim OldGA As Boolean
-        Index = CShort(GetAbsIndex(Index, OldGA))
+        Dim wasAbsIndex As Boolean
+        Index = CShort(GetAbsIndex(Index, wasAbsIndex))
         ' Index 0 asks whether the whole array is empty. Indexes past mSize count as empty. The
         ' test reads the display inputs, not the SI store.
         If Index = 0 Then
@@ -762,17 +762,17 @@ Partial Public Class ATVArray
         Else
             IsElementEmpty = False
         End If
-        ResetGetAbsIndex(OldGA)
+        ResetGetAbsIndex(wasAbsIndex)
     End Function
 
     Public Function IsElementEmpty3(Optional ByVal Index As Short = 1, Optional ByVal DataSet As Short = 0, Optional ByVal Stream As Short = 0) As Boolean Implements ATVInterfacesVB.IATVArray.IsElementEmpty3
-        Dim OldGA As Boolean
+        Dim wasAbsIndex As Boolean
         ' An out-of-range set or stream is reported as empty without resolving an index. Reading
         ' Streams here also resizes the stream state arrays.
         If DataSet > Sets Or Stream > Streams Then Return True
-        Index = CShort(GetAbsIndex(Index, OldGA))
+        Index = CShort(GetAbsIndex(Index, wasAbsIndex))
         IsElementEmpty3 = IsElementEmpty(AbsIndex(Index, DataSet, Stream))
-        ResetGetAbsIndex(OldGA)
+        ResetGetAbsIndex(wasAbsIndex)
     End Function
 
     Public Sub AddControl(ByVal MyControl As Object) Implements ATVInterfacesVB.IATVArray.AddControl

@@ -13,7 +13,7 @@ Partial Class ATVArray
 
     Private Sub TrimAll(ByVal nSize As Short)
         Dim i As Short
-        Dim nDecimals As Short
+        Dim uomIndex As Short
         Dim oUom As ATVUOMCls
         Dim oSERVICE As ATVInterfacesVB.IATVService
         Dim j As Short
@@ -27,12 +27,12 @@ Partial Class ATVArray
             Case AtvDataType.adPQ
                 oSERVICE = mApp.ATVService
                 oUom = oSERVICE.GetUom(mVType)
-                nDecimals = oUom.GetUOMIndex(mUom)
+                uomIndex = oUom.GetUOMIndex(mUom)
                 For i = 0 To nSize - 1
                     If IsNum(mInputs(i)) Then
                         ' mInputs is read from 0 while szInputs is read at i + 1, the same 1-based
                         ' indexing ConvertUom uses.
-                        mBuf(i) = oUom.Trim_Renamed(CDouble(szInputs(i + 1)), nDecimals, False)
+                        mBuf(i) = oUom.Trim_Renamed(CDouble(szInputs(i + 1)), uomIndex, False)
                     Else
                         mBuf(i) = ""
                     End If
@@ -59,7 +59,7 @@ Partial Class ATVArray
 #Region "ATVPersistence"
 
     Private Sub ATVPersistence_LoadFromXMLString(ByVal XMLString As String) Implements ATVINTERFACESLib.ATVPersistence.LoadFromXMLString
-        'TFS 48590, read value into XElement
+        'Read value into XElement
         Dim Xdoc As XElement
         ' Parse throws on malformed XML rather than returning Nothing.
         Xdoc = XElement.Parse(XMLString)
@@ -75,7 +75,6 @@ Partial Class ATVArray
         nStream = 0
         iPreviousStreamsCount = 1
         With Xdoc
-            'Requested by TFS 39370.
             'If the user tries to copy an array to a MultiStream application but
             'the SizePerSet value for the application is 25 or 50 or 100
             'then the following message appear
@@ -388,8 +387,8 @@ Partial Class ATVArray
 
     Public Overloads Function GetElement(ByVal Element As Short) As ATVInterfacesVB.IATVScalar Implements ATVInterfacesVB.IATVArray.GetElement
         GetElement = Nothing
-        Dim oLeakBag As New ATVScalar
-        With oLeakBag
+        Dim elementScalar As New ATVScalar
+        With elementScalar
             .VType = VTypes(0)
             .VName = mVName
             .Uom0 = mUom
@@ -415,8 +414,8 @@ Partial Class ATVArray
             ' The scalar keeps a link back to this array and its element.
             .SetArray(Me, Element)
         End With
-        GetElement = oLeakBag
-        oLeakBag = Nothing
+        GetElement = elementScalar
+        elementScalar = Nothing
 
     End Function
 
@@ -634,12 +633,12 @@ Partial Class ATVArray
     ''' Drops the references to the control, scalar, application and cell lists.
     ''' </summary>
     Private Sub Class_Terminate_Renamed()
-        'leak PERSISTENT ID: SO-257 (prevent this object from being saved
+        'leak: prevent this object from being saved
         If Not mControl Is Nothing Then
             mControl = Nothing
         End If
 
-        'leak PERSISTENT ID: SO-257 (prevent this object from being saved
+        'leak: prevent this object from being saved
         If Not mScalar Is Nothing Then
             mScalar = Nothing
         End If

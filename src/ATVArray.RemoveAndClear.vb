@@ -390,13 +390,13 @@ Partial Public Class ATVArray
     End Sub
     Public Overridable Function TrimMe2(Optional ByVal Index As Short = 1, Optional ByVal DataSet As Short = 0) As String Implements ATVInterfacesVB.IATVArray.TrimMe
         Dim mAbsIndex As Integer
-        Dim aSet As Boolean
+        Dim wasAbsIndex As Boolean
 
-        mAbsIndex = GetAbsIndex(Index, aSet)
+        mAbsIndex = GetAbsIndex(Index, wasAbsIndex)
         ' The set-relative Index is converted to an absolute index first. Because the argument is
         ' an expression, the ByRef update in TrimMe does not reach Index here.
         TrimMe2 = TrimMe(AbsIndex(Index, DataSet, 0))
-        ResetGetAbsIndex(aSet)
+        ResetGetAbsIndex(wasAbsIndex)
     End Function
     ''' <summary>
     ''' Index is ByRef, so a variable passed by the caller is replaced with the absolute index from
@@ -405,11 +405,11 @@ Partial Public Class ATVArray
     Public Function TrimMe(Optional ByRef Index As Short = 1) As String
         Dim szVal As String
         Dim UomCls As ATVUOMCls
-        Dim aSet As Boolean
+        Dim wasAbsIndex As Boolean
         Dim nVal As Double
         'AbsIndex
         If Index > mSize Then TrimMe = "" : Exit Function 'No need to continue 
-        Index = GetAbsIndex(Index, aSet)
+        Index = GetAbsIndex(Index, wasAbsIndex)
 
         szVal = Me.szValues(Index)
 
@@ -417,7 +417,7 @@ Partial Public Class ATVArray
         ' returned unchanged.
         If mCategory <> modCommon.AtvDataType.adPQ And mCategory <> modCommon.AtvDataType.adNumeric Then
             TrimMe = szVal
-            ResetGetAbsIndex(aSet)
+            ResetGetAbsIndex(wasAbsIndex)
             Exit Function
         End If
 
@@ -445,7 +445,7 @@ Partial Public Class ATVArray
 
         UomCls = Nothing
         ' ResetGetAbsIndex must follow every GetAbsIndex call on each exit path.
-        ResetGetAbsIndex(aSet)
+        ResetGetAbsIndex(wasAbsIndex)
 
     End Function
 

@@ -104,13 +104,13 @@ Partial Public Class ATVArray
     '     so it will be called from here and uses its arguments
     Public Sub CheckStatusElement(ByRef iElement As Short)
         Dim Status As Short
-        Dim OldIndex As Boolean
+        Dim wasAbsIndex As Boolean
         ' GetAbsIndex rewrites iElement and returns a flag that ResetGetAbsIndex must restore
         ' on every exit, including the early one below.
-        iElement = GetAbsIndex(iElement, OldIndex)
+        iElement = GetAbsIndex(iElement, wasAbsIndex)
         Status = GetFieldStatusElement(iElement)
         If mApp.DoCheck = False Then
-            ResetGetAbsIndex(OldIndex)
+            ResetGetAbsIndex(wasAbsIndex)
             Exit Sub
         End If
         ' this function sends the status back to the app by calling statusnotify
@@ -135,13 +135,13 @@ Partial Public Class ATVArray
                 End If
             Next
         End If
-        ResetGetAbsIndex(OldIndex)
+        ResetGetAbsIndex(wasAbsIndex)
     End Sub
 
     ' here we should check if it is required or not and if the input value is filled or not and gives 0,1 as a return
     Public Function GetFieldStatusElement(ByRef iElement As Short) As Short
-        Dim ExtIndex As Boolean
-        iElement = GetAbsIndex(iElement, ExtIndex)
+        Dim wasAbsIndex As Boolean
+        iElement = GetAbsIndex(iElement, wasAbsIndex)
 
         ' Disabled or optional elements always count as complete (1). Only a required,
         ' enabled, empty element gives 0.
@@ -162,7 +162,7 @@ Partial Public Class ATVArray
         Else
             GetFieldStatusElement = 1 ' if not required >>> alwayscomplete
         End If
-        ResetGetAbsIndex(ExtIndex)
+        ResetGetAbsIndex(wasAbsIndex)
     End Function
 
     ' <summary>
@@ -350,8 +350,8 @@ Partial Public Class ATVArray
     Public Function ClearControlElement(ByRef iElement As Short)
         ' Only text, input and source are cleared. PureSI and the per-element flags keep their
         ' values.
-        Dim OldIndex As Boolean
-        iElement = GetAbsIndex(iElement, OldIndex)
+        Dim wasAbsIndex As Boolean
+        iElement = GetAbsIndex(iElement, wasAbsIndex)
 
         mText(iElement - 1) = ""
         mInputs(iElement - 1) = ""
@@ -369,7 +369,7 @@ Partial Public Class ATVArray
             ' The color is recomputed after clearing so the cell shows the new empty status.
             mControl.ChangeColorElement(iElement, Me.GetFieldStatusElement(iElement))
         End If
-        ResetGetAbsIndex(OldIndex)
+        ResetGetAbsIndex(wasAbsIndex)
     End Function
     Public Overridable Sub EnabledDataset(ByRef iSet As Short, ByVal vData As Boolean)
         Dim I As Short
@@ -762,22 +762,22 @@ Partial Public Class ATVArray
 
     Public Overridable Property Values3PureSI(Optional ByVal Index As Short = 1, Optional ByVal DataSet As Short = 0, Optional ByVal Stream As Short = 0) As Object
         Get
-            Dim sChar As String
-            Dim OldIndex As Boolean
+            Dim valuePureSI As String
+            Dim wasAbsIndex As Boolean
 
-            Dim inx As Integer = GetAbsIndex(Index, OldIndex)
-            sChar = CStr(ValuesPureSI(AbsIndex(Index, DataSet, 0)))
+            Dim inx As Integer = GetAbsIndex(Index, wasAbsIndex)
+            valuePureSI = CStr(ValuesPureSI(AbsIndex(Index, DataSet, 0)))
 
-            ResetGetAbsIndex(OldIndex)
-            Return sChar
+            ResetGetAbsIndex(wasAbsIndex)
+            Return valuePureSI
 
         End Get
         Set(ByVal Value As Object)
-            Dim OldIndex As Boolean
+            Dim wasAbsIndex As Boolean
             ' Each GetAbsIndex call is paired with a ResetGetAbsIndex to restore the flag.
-            Dim inx As Integer = GetAbsIndex(Index, OldIndex)
+            Dim inx As Integer = GetAbsIndex(Index, wasAbsIndex)
             InputsPureSI(AbsIndex(Index, DataSet, Stream)) = Value
-            ResetGetAbsIndex(OldIndex)
+            ResetGetAbsIndex(wasAbsIndex)
         End Set
 
     End Property

@@ -7,10 +7,9 @@ Imports Microsoft.Win32
 Partial Public Class ATVArray
     Implements ATVINTERFACESLib.ATVPersistence
 
-    'BEXTeamB - ATV 8L : Output Array Size can not be defined during ATV construction Start
-    'XI 6630 can get property quality for ATVArray during PROC execute when array contains items exceeding its default/initial size.
+    'Output Array Size can not be defined during ATV construction.
+    'Can get property quality for ATVArray during PROC execute when array contains items exceeding its default/initial size.
     'Added new lock object
-    'BEXTeamB - ATV 8L : Output Array Size can not be defined during ATV construction End
 
     Private Sub CheckStatus()
         Dim nStatus As Short
@@ -44,9 +43,9 @@ Partial Public Class ATVArray
 
                 ' Slice bounds for the current set. Example: CurrentSet 3 and SizePerSet 4 give
                 ' elements 9 to 12.
-                Dim curSzPSet As Short = (CurrentSet - 1) * SizePerSet + 1
-                Dim szSet As Short = CurrentSet * SizePerSet
-                If GetNonEmptyStreamSize(curSzPSet, szSet) > 0 Then
+                Dim setFirst As Short = (CurrentSet - 1) * SizePerSet + 1
+                Dim setLast As Short = CurrentSet * SizePerSet
+                If GetNonEmptyStreamSize(setFirst, setLast) > 0 Then
                     iStatus = 1
                 Else
                     iStatus = 0
@@ -344,7 +343,7 @@ Partial Public Class ATVArray
     ''' copy. Index is relative to the current set and stream.
     ''' </summary>
     Public Sub SetField(ByVal Dat As String, Optional ByVal Index As Short = 1) Implements ATVInterfacesVB.IATVArray.SetField
-        Dim blAddedNewStreams As Boolean
+        Dim wasAbsIndex As Boolean
 
         ' Index resolution and any growth of the arrays happen under the lock; the source, cell
         ' and SI updates after it do not.
@@ -354,7 +353,7 @@ Partial Public Class ATVArray
                 mScalar.SetField(Dat)
                 Return
             End If
-            Index = GetAbsIndex(Index, blAddedNewStreams)
+            Index = GetAbsIndex(Index, wasAbsIndex)
 
 
             ' Writing past the end grows the arrays and keeps the existing elements.
@@ -394,9 +393,9 @@ Partial Public Class ATVArray
                 ' Without a unit set, or for an empty value, the SI copy is the raw text.
                 If uom Is Nothing Or Dat = "" Then
                     mInputsPureSI(Index - 1) = Dat
-                    ' GetAbsIndex may add streams and reports it in blAddedNewStreams; the flag is
+                    ' GetAbsIndex saved the absolute-index state in wasAbsIndex; the flag is
                     ' handed back here before returning.
-                    ResetGetAbsIndex(blAddedNewStreams)
+                    ResetGetAbsIndex(wasAbsIndex)
                     Return
                 End If
                 ' Converts from the field's unit to the SI default unit. CDouble throws if the
@@ -407,12 +406,12 @@ Partial Public Class ATVArray
                         mInputsPureSI(Index - 1) = GetStringData(.ConvertUnit(CDouble(mInputs(Index - 1)), .GetUOMIndex(mUom), .DefaultUOM(BaseUnitsUOMEnum.SIUnits)), mCategory)
                     End With
                 End If
-                ResetGetAbsIndex(blAddedNewStreams)
+                ResetGetAbsIndex(wasAbsIndex)
             Else
-                ResetGetAbsIndex(blAddedNewStreams)
+                ResetGetAbsIndex(wasAbsIndex)
             End If
         Else
-            ResetGetAbsIndex(blAddedNewStreams)
+            ResetGetAbsIndex(wasAbsIndex)
         End If
     End Sub
 
@@ -420,12 +419,12 @@ Partial Public Class ATVArray
     ''' Index is ByRef, so the caller gets back the absolute index.
     ''' </summary>
     Public Sub SetValue(ByRef vData As String, Optional ByRef Index As Short = 1)
-        Dim blAddedNewStreams As Boolean
+        Dim wasAbsIndex As Boolean
         If Not mScalar Is Nothing Then
             mScalar.SetValue(vData, 0)
         Else
             SyncLock lockObject
-                Index = GetAbsIndex(Index, blAddedNewStreams)
+                Index = GetAbsIndex(Index, wasAbsIndex)
 
                 If Index > mSize Then
                     SetSize(Index, "", False)
@@ -434,7 +433,7 @@ Partial Public Class ATVArray
                 ' An unchanged value returns early, so status, display, SI copy and cells are not
                 ' touched.
                 If mInputs(Index - 1) = vData Then
-                    ResetGetAbsIndex(blAddedNewStreams)
+                    ResetGetAbsIndex(wasAbsIndex)
                     Return
                 End If
                 mInputs(Index - 1) = vData
@@ -471,7 +470,7 @@ Partial Public Class ATVArray
             End If
 
             If Not (mApp.EnableExcel) Then
-                ResetGetAbsIndex(blAddedNewStreams)
+                ResetGetAbsIndex(wasAbsIndex)
             Else
                 ' Only list fields refresh their cells here, and only cells whose display type
                 ' ends in 3.
@@ -498,7 +497,7 @@ Partial Public Class ATVArray
                     Next
                 End If
 
-                ResetGetAbsIndex(blAddedNewStreams)
+                ResetGetAbsIndex(wasAbsIndex)
             End If
 
         End If

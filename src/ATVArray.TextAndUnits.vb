@@ -31,9 +31,9 @@ Partial Public Class ATVArray
                 If mSize = 0 Then Return Nothing
 
                 If Index = 0 Or Index > mSize Then
-                    szInputs = "" ' this bug produced wrong Inputs(0) if the array had size 0. Fixed 5-23-03
+                    szInputs = "" ' this bug produced wrong Inputs(0) if the array had size 0.
                 Else
-                    ' trim string 8/16/2004 pts #33442
+                    ' trim string
                     szInputs = RTrim(mInputs(Index - 1))
                 End If
             End If
@@ -94,47 +94,47 @@ Partial Public Class ATVArray
     ''Returns the string associated with the value
     Public Overridable Property Text3(Optional ByVal Index As Short = 0, Optional ByVal DataSet As Short = 0, Optional ByVal Stream As Short = 0) As String
         Get
-            Dim bDirty As Boolean
-            Dim IDX As Integer = GetAbsIndex(Index, bDirty)
+            Dim wasAbsIndex As Boolean
+            Dim IDX As Integer = GetAbsIndex(Index, wasAbsIndex)
             ' AbsIndex folds index, data set and stream into the single index that Text expects.
             Text3 = Text(AbsIndex(Index, DataSet, Stream))
-            ResetGetAbsIndex(bDirty)
+            ResetGetAbsIndex(wasAbsIndex)
         End Get
         Set(ByVal Value As String)
 
-            Dim bDirty As Boolean
-            Dim IDX As Integer = GetAbsIndex(Index, bDirty)
+            Dim wasAbsIndex As Boolean
+            Dim IDX As Integer = GetAbsIndex(Index, wasAbsIndex)
             Text(AbsIndex(Index, DataSet, Stream)) = Value
-            ResetGetAbsIndex(bDirty)
+            ResetGetAbsIndex(wasAbsIndex)
         End Set
     End Property
     ''Returns the string associated with the value
     Public Overridable Property Text2(Optional ByVal Index As Short = 0, Optional ByVal DataSet As Short = 0) As String
         Get
 
-            Dim bDirty As Boolean
-            Dim IDX As Integer = GetAbsIndex(Index, bDirty)
+            Dim wasAbsIndex As Boolean
+            Dim IDX As Integer = GetAbsIndex(Index, wasAbsIndex)
             ' Same as Text3 with stream fixed at 0.
             Text2 = Text(AbsIndex(Index, DataSet, 0))
-            ResetGetAbsIndex(bDirty)
+            ResetGetAbsIndex(wasAbsIndex)
         End Get
         Set(ByVal Value As String)
 
-            Dim bDirty As Boolean
-            Dim IDX As Integer = GetAbsIndex(Index, bDirty)
+            Dim wasAbsIndex As Boolean
+            Dim IDX As Integer = GetAbsIndex(Index, wasAbsIndex)
             Text(AbsIndex(Index, DataSet, 0)) = Value
-            ResetGetAbsIndex(bDirty)
+            ResetGetAbsIndex(wasAbsIndex)
         End Set
     End Property
     '''<exclude/>
     Public Property Text(Optional ByVal Index As Short = 0) As String Implements IATVArray.Text
         Get
-            Dim bDirty As Boolean
+            Dim wasAbsIndex As Boolean
             Dim ATVList As ATVList
             Dim ListIndex As Short
             Dim ATVService As IATVService = mApp.ATVService
             Dim sInputs As String
-            Index = GetAbsIndex(Index, bDirty)
+            Index = GetAbsIndex(Index, wasAbsIndex)
 
 
             'Call the scalar object
@@ -148,7 +148,7 @@ Partial Public Class ATVArray
             Else
                 If mSize = 0 Then
                     ' Reset before the early exit so the GetAbsIndex call above is balanced.
-                    ResetGetAbsIndex(bDirty)
+                    ResetGetAbsIndex(wasAbsIndex)
                     Text = String.Empty
                     Exit Property
                 End If
@@ -161,7 +161,7 @@ Partial Public Class ATVArray
                     ' name is found, so the Or is non-zero if any of the three occurs.
                     If (InStr(UCase(mVName), UCase("PROPMETHOD")) Or InStr(UCase(mVName), UCase("PROPERTYMETHOD")) Or _
                         InStr(UCase(mVName), UCase("FREEWATERMETHOD"))) Then
-                        ' TFS Bug 4975 If User want to view the property Methods in French language
+                        ' If User want to view the property Methods in French language
                         ' An additional array with property method as "PropertyMethod" + "String" needs to check Text.
                         If Me.mText(Index - 1) = "" Then
                             Dim PropertyStringMethodArrayName As String
@@ -175,7 +175,7 @@ Partial Public Class ATVArray
                             If Not mApp.Arrays(PropertyStringMethodArrayName) Is Nothing Then
                                 Text = mApp.Arrays(PropertyStringMethodArrayName).Values(Index, "")
                                 If Not String.IsNullOrEmpty(Text) Then
-                                    ResetGetAbsIndex(bDirty)
+                                    ResetGetAbsIndex(wasAbsIndex)
                                     Exit Property
                                 End If
                             End If
@@ -233,14 +233,14 @@ Partial Public Class ATVArray
                     End If
                 End If
             End If
-            ResetGetAbsIndex(bDirty)
+            ResetGetAbsIndex(wasAbsIndex)
         End Get
         Set(ByVal Value As String)
-            Dim bDirty As Boolean
-            Index = GetAbsIndex(Index, bDirty)
+            Dim wasAbsIndex As Boolean
+            Index = GetAbsIndex(Index, wasAbsIndex)
             If Not mScalar Is Nothing Then
                 mScalar.Text = Value
-                ResetGetAbsIndex(bDirty)
+                ResetGetAbsIndex(wasAbsIndex)
             Else
                 If Index > mSize Then SetSize(Index, "", False)
                 ' Index 0 writes the last element rather than being ignored; on an empty array it is ignored.
@@ -249,7 +249,7 @@ Partial Public Class ATVArray
                 Else
                     mText(Index - 1) = Value
                 End If
-                ResetGetAbsIndex(bDirty)
+                ResetGetAbsIndex(wasAbsIndex)
             End If
         End Set
     End Property
@@ -397,8 +397,8 @@ Partial Public Class ATVArray
     ''' <exclude/>
     Public Property szValuesPureSI(Optional ByVal Index As Short = 0) As String Implements IATVArray.szValuesPureSI
         Get
-            Dim bDirty As Boolean
-            Index = GetAbsIndex(Index, bDirty)
+            Dim wasAbsIndex As Boolean
+            Index = GetAbsIndex(Index, wasAbsIndex)
 
             If Me.szInputsPureSI(Index) <> "" Then ' intuitive idea
                 Select Case mCategory
@@ -415,13 +415,13 @@ Partial Public Class ATVArray
             Else
                 szValuesPureSI = Me.szInputsPureSI(Index)
             End If
-            ResetGetAbsIndex(bDirty)
+            ResetGetAbsIndex(wasAbsIndex)
         End Get
         Set(ByVal Value As String)
-            Dim bDirty As Boolean
+            Dim wasAbsIndex As Boolean
             Dim ATVService As IATVService = mApp.ATVService
             Dim atvUom As ATVUOMCls
-            Index = GetAbsIndex(Index, bDirty)
+            Index = GetAbsIndex(Index, wasAbsIndex)
 
             ' Trimmed first so both the SI copy and the display value derived from it are free of
             ' surrounding spaces.
@@ -439,13 +439,13 @@ Partial Public Class ATVArray
                     ' category, with no conversion.
                     szInputs(Index) = GetStringData(Me.InputsPureSI(Index), mCategory)
                 End If
-                ResetGetAbsIndex(bDirty)
+                ResetGetAbsIndex(wasAbsIndex)
             Else
                 With atvUom
                     szInputs(Index) = _
                         GetStringData(.ConvertUnit(CDouble(InputsPureSI(Index)), .DefaultUOM(atvUOMRow.atvUOMSI), .GetUOMIndex(mUom)), mCategory)
                 End With
-                ResetGetAbsIndex(bDirty)
+                ResetGetAbsIndex(wasAbsIndex)
             End If
 
         End Set
@@ -456,34 +456,34 @@ Partial Public Class ATVArray
     ''' </summary>
     Public Overridable Property szValues3PureSI(Optional ByVal Index As Short = 1, Optional ByVal DataSet As Short = 0, Optional ByVal Stream As Short = 0) As String
         Get
-            Dim bDirty As Boolean
-            Dim IDX As Integer = GetAbsIndex(Index, bDirty)
+            Dim wasAbsIndex As Boolean
+            Dim IDX As Integer = GetAbsIndex(Index, wasAbsIndex)
 
             szValues3PureSI = szInputsPureSI(AbsIndex(Index, DataSet, Stream))
-            ResetGetAbsIndex(bDirty)
+            ResetGetAbsIndex(wasAbsIndex)
         End Get
         Set(ByVal Value As String)
-            Dim bDirty As Boolean
-            Dim IDX As Integer = GetAbsIndex(Index, bDirty)
+            Dim wasAbsIndex As Boolean
+            Dim IDX As Integer = GetAbsIndex(Index, wasAbsIndex)
             ' Writes go through SetFieldPureSI at the folded index.
             Me.SetFieldPureSI(Value, AbsIndex(Index, DataSet, Stream))
-            ResetGetAbsIndex(bDirty)
+            ResetGetAbsIndex(wasAbsIndex)
         End Set
     End Property
 
     'Used for cases in which Index and Dataset are 1 Based
     Public Overridable Property szValues2PureSI(Optional ByVal Index As Short = 1, Optional ByVal DataSet As Short = 0) As String Implements IATVArray.szValues2PureSI
         Get
-            Dim bDirty As Boolean
-            Dim IDX As Integer = GetAbsIndex(Index, bDirty)
+            Dim wasAbsIndex As Boolean
+            Dim IDX As Integer = GetAbsIndex(Index, wasAbsIndex)
             szValues2PureSI = szInputsPureSI(AbsIndex(Index, DataSet, 0))
-            ResetGetAbsIndex(bDirty)
+            ResetGetAbsIndex(wasAbsIndex)
         End Get
         Set(ByVal Value As String)
-            Dim bDirty As Boolean
-            Dim IDX As Integer = GetAbsIndex(Index, bDirty)
+            Dim wasAbsIndex As Boolean
+            Dim IDX As Integer = GetAbsIndex(Index, wasAbsIndex)
             SetFieldPureSI(Value, AbsIndex(Index, DataSet, 0))
-            ResetGetAbsIndex(bDirty)
+            ResetGetAbsIndex(wasAbsIndex)
         End Set
     End Property
 

@@ -46,7 +46,7 @@ Partial Public Class ATVArray
     ''' forms at the 1-based Index. Nothing happens when mApp is Nothing.
     ''' </summary>
     Private Sub SetFieldPureSI(ByVal DatPureSI As String, Optional ByVal Index As Short = 1)
-        Dim varsiout As String
+        Dim displayValue As String
         Dim objATVService As ATVInterfacesVB.IATVService
         Dim UomPureSI As ATVUOMCls
         If Not (mApp Is Nothing) Then
@@ -55,24 +55,23 @@ Partial Public Class ATVArray
 
             ' An empty value, or a type with no unit, is stored without conversion.
             If UomPureSI Is Nothing Or DatPureSI = "" Then
-                varsiout = DatPureSI
+                displayValue = DatPureSI
             Else
                 With UomPureSI
-                    varsiout = modCommon.GetStringData(.ConvertUnit(modCommon.CDouble(DatPureSI), .DefaultUOM(9), .GetUOMIndex(mUom)), mCategory)
+                    displayValue = modCommon.GetStringData(.ConvertUnit(modCommon.CDouble(DatPureSI), .DefaultUOM(9), .GetUOMIndex(mUom)), mCategory)
                 End With
             End If
 
             ' A scalar-backed array forwards the converted value and leaves the pure SI array
             ' untouched.
             If mScalar IsNot Nothing Then
-                mScalar.SetField(varsiout)
+                mScalar.SetField(displayValue)
             Else
                 ' A write past the end grows every array to Index first.
                 If Index > mSize Then SetSize(Index, "", False)
-                'Add by EDR to save the pure SI value - START
+                'Save the pure SI value
                 mInputsPureSI(Index - 1) = DatPureSI
-                'Add by EDR to save the pure SI value - END
-                mInputs(Index - 1) = varsiout
+                mInputs(Index - 1) = displayValue
                 If Not mApp Is Nothing Then RefreshExcel(Index)
                 If Not mApp Is Nothing Then RefreshExcelGear(Index)
                 If Not mControl Is Nothing Then
@@ -92,12 +91,12 @@ Partial Public Class ATVArray
     End Sub
 
     Friend Sub SetPureSIString(ByVal DatPureSI As String, Optional ByVal Index As Short = 1)
-        Dim bCompress As Boolean
+        Dim wasAbsIndex As Boolean
         ' The index goes through GetAbsIndex, and ResetGetAbsIndex must follow with the same flag.
         ' Only the pure SI copy is stored; mInputs and the views are not updated.
-        Index = CShort(GetAbsIndex(Index, bCompress))
+        Index = CShort(GetAbsIndex(Index, wasAbsIndex))
         mInputsPureSI(Index - 1) = DatPureSI
-        ResetGetAbsIndex(bCompress)
+        ResetGetAbsIndex(wasAbsIndex)
     End Sub
 
     ''' <summary>
@@ -108,7 +107,7 @@ Partial Public Class ATVArray
         Dim tempValue As String
         Dim TempStringArray() As String
         Dim TempStringArray1() As String
-        Dim bCompress As Boolean
+        Dim wasAbsIndex As Boolean
         Dim indentX6, indentX5 As String
         Dim j As Short ' for startigIndex used in SetSource and SetTexttag when we load single value
         Dim AbsIndex As Integer
@@ -116,8 +115,8 @@ Partial Public Class ATVArray
 
         indentX6 = vbTab & vbTab & vbTab & vbTab & vbTab & vbTab
         indentX5 = vbTab & vbTab & vbTab & vbTab & vbTab
-        ' GetAbsIndex and ResetGetAbsIndex must be called as a pair with the same bCompress flag.
-        AbsIndex = GetAbsIndex(1, bCompress)
+        ' GetAbsIndex and ResetGetAbsIndex must be called as a pair with the same wasAbsIndex flag.
+        AbsIndex = GetAbsIndex(1, wasAbsIndex)
         j = i
 
         For Each n As XElement In xmlElem.Nodes.OfType(Of XElement)()
@@ -339,7 +338,7 @@ Partial Public Class ATVArray
                     End Select
             End Select
         Next
-        ResetGetAbsIndex(bCompress)
+        ResetGetAbsIndex(wasAbsIndex)
     End Function
 
     ''' <summary>

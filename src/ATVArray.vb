@@ -778,10 +778,10 @@ Partial Public Class ATVArray
             ResetGetAbsIndex(ret)
         End Get
         Set(ByVal Value As String)
-            Dim bDirty As Boolean
+            Dim wasAbsIndex As Boolean
             Dim ATVService As IATVService = mApp.ATVService
             Dim atvUom As ATVUOMCls
-            Index = GetAbsIndex(Index, bDirty)
+            Index = GetAbsIndex(Index, wasAbsIndex)
 
             ' Grow the array first so the source, input and conversion writes below stay in range.
             If Index > mSize Then
@@ -797,7 +797,7 @@ Partial Public Class ATVArray
                     ' rather than user; every other application still marks it user.
                     Select Case mApp.Name
                         Case "Tasc", "Acol", "Aple", "Fire", "PlateFin", "CoilWound"
-                            ' PPR 2833, no need to send back in source
+                            ' No need to send back in source
                             Me.Source(Index) = ATVDataSource.atvOptional
                         Case Else
                             Me.Source(Index) = ATVDataSource.atvUser
@@ -815,7 +815,7 @@ Partial Public Class ATVArray
             ' CDouble is only reached for a non-empty value with a unit set.
             If atvUom Is Nothing Or Value = "" Then
                 szInputsPureSI(Index) = Value
-                ResetGetAbsIndex(bDirty)
+                ResetGetAbsIndex(wasAbsIndex)
             Else
                 With atvUom
                     ' Converts from the array's current unit index to the SI default of the same
@@ -823,7 +823,7 @@ Partial Public Class ATVArray
                     InputsPureSI(Index) = _
                             .ConvertUnit(CDouble(Me.Inputs(Index)), .GetUOMIndex(mUom), .DefaultUOM(atvUOMRow.atvUOMSI))
                 End With
-                ResetGetAbsIndex(bDirty)
+                ResetGetAbsIndex(wasAbsIndex)
             End If
         End Set
     End Property

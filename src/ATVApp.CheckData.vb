@@ -303,7 +303,7 @@ Partial Public Class ATVApp
         Dim iTemp As Short
         Dim iDatTemp As Short
         Dim ArrayDat As ATVArray
-        Dim DoCheck As Boolean
+        Dim savedDoCheck As Boolean
 
         nOK = 0
 
@@ -321,7 +321,7 @@ Partial Public Class ATVApp
         ' and Var2 {"1",""} give Var2 status 0.
         If NumMustBeTrue = 100 Then
             'Like Column Composition
-            DoCheck = mDoCheck
+            savedDoCheck = mDoCheck
             mDoCheck = False
             ' Starts at 1, so Var1 only serves as the reference column and its own status is never
             ' set here.
@@ -341,7 +341,7 @@ Partial Public Class ATVApp
                     Next iTemp
                 End If
             Next iDatTemp
-            mDoCheck = DoCheck
+            mDoCheck = savedDoCheck
             For iTemp = 1 To 7
                 If Dat(iTemp) Is Nothing Then Exit For
                 Dat(iTemp).Status = Stat(iTemp)

@@ -352,7 +352,7 @@ Partial Public Class ATVApp
         'Retrieve input variables and fill array Dat with pointers to them
         Dim anOK As Short
         Dim Dat(8) As Object
-        Dim strInputVar(8) As Short
+        Dim inputStatus(8) As Short
         Dim i As Short
         Dim nRow As Short
         Dim nDatFilled As Short
@@ -389,7 +389,7 @@ Partial Public Class ATVApp
                     Exit For
                 End If
 
-                strInputVar(i) = 1
+                inputStatus(i) = 1
             Next i
 
             'Change to no input if an empty field is found
@@ -409,7 +409,7 @@ Partial Public Class ATVApp
                         End If
 
                         If Dat(i).szValues(nRow) = "" Then
-                            strInputVar(i) = False
+                            inputStatus(i) = False
                         End If
                     Next i
                 End If
@@ -424,7 +424,7 @@ Partial Public Class ATVApp
                     Exit For
                 End If
 
-                Dat(i).Status = strInputVar(i)
+                Dat(i).Status = inputStatus(i)
             Next i
         Else
             ' If fewer than NumMustBeTrue fields are set, each keeps its own field status.
@@ -494,15 +494,15 @@ Partial Public Class ATVApp
 
 
     ''' <summary>
-    ''' Returns True when any named field is empty, despite the variable's name. Checking stops at
+    ''' Returns True when any named field is empty. Checking stops at
     ''' the first empty field. A blank name counts as not empty, and an unknown name counts as empty
     ''' after the message.
     ''' </summary>
     Public Function IsEmpty(ByVal Var1 As String, Optional ByVal Var2 As String = "", Optional ByVal Var3 As String = "", Optional ByVal Var4 As String = "", Optional ByVal Var5 As String = "", Optional ByVal Var6 As String = "", Optional ByVal Var7 As String = "", Optional ByVal Var8 As String = "") As Boolean
 
-        Dim bAllEmpty As Boolean
+        Dim anyEmpty As Boolean
 
-        bAllEmpty = True
+        anyEmpty = True
 
         If IsEmptyOne(Var1) Then
         ElseIf IsEmptyOne(Var2) Then
@@ -513,10 +513,10 @@ Partial Public Class ATVApp
         ElseIf IsEmptyOne(Var7) Then
         ElseIf IsEmptyOne(Var8) Then
         Else
-            bAllEmpty = False
+            anyEmpty = False
         End If
 
-        Return bAllEmpty
+        Return anyEmpty
     End Function
 
 

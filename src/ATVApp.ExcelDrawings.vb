@@ -17,7 +17,7 @@ Partial Public Class ATVApp
     Implements INotifyPropertyChanged
 
     Private Sub DisplayDrawingForExecel(ByRef myCell As clsExcelCell)
-        Dim msExcelApp As MetaFile = Nothing
+        Dim drawingMetafile As MetaFile = Nothing
         Dim myExcelSheet As Object = myCell.xlCell.Parent
 
         Dim piccell As String
@@ -53,12 +53,12 @@ Partial Public Class ATVApp
                 Case 4  'PictureFromMetaFile
                     Dim scale As Single = 1 'increase or descrease picture size
                     ' The name must hold a "-" before a "_", or Substring throws and nothing
-                    ' is drawn. For "frmA-Hot_Tube": di = 4, pi = 8, DrawName = "frmA", phase
+                    ' is drawn. For "frmA-Hot_Tube": dashPos = 4, underscorePos = 8, DrawName = "frmA", phase
                     ' = "Hot".
-                    Dim di As Short = InStr(myCell.Name, "-") - 1
-                    Dim pi As Short = InStr(myCell.Name, "_") - 1
-                    Dim DrawName As String = myCell.Name.Substring(0, di)
-                    Dim phase As String = myCell.Name.Substring(di + 1, pi - di - 1)
+                    Dim dashPos As Short = InStr(myCell.Name, "-") - 1
+                    Dim underscorePos As Short = InStr(myCell.Name, "_") - 1
+                    Dim DrawName As String = myCell.Name.Substring(0, dashPos)
+                    Dim phase As String = myCell.Name.Substring(dashPos + 1, underscorePos - dashPos - 1)
                     Dim width As Double
                     Dim height As Double
                     If Name = "Tasc" Then
@@ -82,7 +82,7 @@ Partial Public Class ATVApp
                             Application.Current.Dispatcher.Invoke(
                                 New System.Action(Sub()
                                                       Clipboard.Clear()
-                                                      msExcelApp = Me.ATVService.GetProgDrawingForExecel(DrawName, "", currentUnit:=0, metaDataType:=3, orientation:=0, leg:=cell.DrawingColor, parms:=phase & "#" & DrawName)
+                                                      drawingMetafile = Me.ATVService.GetProgDrawingForExecel(DrawName, "", currentUnit:=0, metaDataType:=3, orientation:=0, leg:=cell.DrawingColor, parms:=phase & "#" & DrawName)
                                                   End Sub))
                         End If
                     Catch ex As Exception
@@ -146,7 +146,7 @@ Partial Public Class ATVApp
 
                         If Application.Current IsNot Nothing Then
                             ' The helper's result must cast to MetaFile, or the call throws.
-                            Application.Current.Dispatcher.Invoke(New System.Action(Sub() msExcelApp = DirectCast(
+                            Application.Current.Dispatcher.Invoke(New System.Action(Sub() drawingMetafile = DirectCast(
                                 _ExcelExportHelperAssembly.CreateInstance(arg_ExcelExportHelperString).GetType().InvokeMember(
                                     "GetDrawingForExcel", BindingFlags.InvokeMethod, Nothing,
                                     _ExcelExportHelperAssembly.CreateInstance(arg_ExcelExportHelperString), args), MetaFile)))
@@ -176,7 +176,7 @@ Partial Public Class ATVApp
     End Sub
 
     Private Sub DisplayDrawingForExecelGear(ByRef myCell As clsExcelCell)
-        Dim msExcelApp As MetaFile = Nothing
+        Dim drawingMetafile As MetaFile = Nothing
         Dim myExcelSheet As Object = myCell.xlCell.Sheet
         Dim shapepic As Object = Nothing
         Dim drawingOriginal As Object

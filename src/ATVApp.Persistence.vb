@@ -79,9 +79,7 @@ Partial Public Class ATVApp
     Private Function DrawingExists0(ByRef DrawName As String) As Boolean
 
         Dim I As Integer
-        ' UPGRADE_WARNING: Couldn't resolve default property of object mBFDDoc.GetSize(). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
         For I = 0 To mBFDDoc.GetSize() - 1
-            ' UPGRADE_WARNING: Couldn't resolve default property of object mBFDDoc.GetName(). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
             If UCase(DrawName) = UCase(mBFDDoc.GetName(I)) Then
                 Return True
             End If
@@ -125,8 +123,6 @@ Partial Public Class ATVApp
                     NewName = NewName & "-" & ShName & "_" & VB.Mid(InpName, 4) & ".DXF"
                     ' Delete the DXF file if it already
                     ' exists.
-                    ' UPGRADE_WARNING: Use of Null/IsNull() detected. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="2EED02CB-5C0E-4DC1-AE94-4FAA3A30F51A"'
-                    ' UPGRADE_WARNING: Empty has a new behavior. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="2EED02CB-5C0E-4DC1-AE94-4FAA3A30F51A"'
                     If MyDir(NewName, FileAttribute.Normal) <> "" Then
                         Kill(NewName)
                     End If
@@ -139,8 +135,6 @@ Partial Public Class ATVApp
                         InpName = NewName & "-" & ShName & "_" & VB.Mid(key, 4) & ".DXF"
                         ' Delete the DXF file if it already
                         ' exists.
-                        ' UPGRADE_WARNING: Use of Null/IsNull() detected. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="2EED02CB-5C0E-4DC1-AE94-4FAA3A30F51A"'
-                        ' UPGRADE_WARNING: Empty has a new behavior. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="2EED02CB-5C0E-4DC1-AE94-4FAA3A30F51A"'
                         If MyDir(InpName, FileAttribute.Normal) <> "" Then
                             Kill(InpName)
                         End If
@@ -266,17 +260,16 @@ Partial Public Class ATVApp
             m_Engine = Nothing
             mLicensed = False
         Case "Teams", "Teamsc"
-            ' This local hides the mName field and holds the sibling application's name. Teams and
+            ' This local holds the sibling application's name. Teams and
             ' Teamsc share the engine, so it is shut down only when the sibling is not open.
-            Dim mName As String
-            ' UPGRADE_WARNING: Couldn't resolve default property of object mService.GetAppByName(). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+            Dim siblingName As String
             If mService IsNot Nothing Then
                 If Me.Name = "Teamsc" Then
-                    mName = "Teams"
+                    siblingName = "Teams"
                 Else
-                    mName = "Teamsc"
+                    siblingName = "Teamsc"
                 End If
-                If mService.GetAppByName(mName) IsNot Nothing Then
+                If mService.GetAppByName(siblingName) IsNot Nothing Then
                     Return
                 End If
             End If
@@ -302,12 +295,10 @@ Partial Public Class ATVApp
     ''' </summary>
     Public Function GetArray(ByVal VarName As String, Optional ByVal IsScalar As Boolean = False) As IATVArray Implements IATVApp.GetArray
         If IsScalar Then
-            ' UPGRADE_WARNING: Couldn't resolve default property of object mScalars().
             Dim myScalar As ATVScalar = mScalars(VarName)
             If myScalar Is Nothing Then Return Nothing
             Return myScalar.SetToArray
         Else
-            ' UPGRADE_WARNING: Couldn't resolve default property of object mArrays().
             Return mArrays(VarName)
         End If
     End Function
@@ -316,7 +307,6 @@ Partial Public Class ATVApp
         ' Element 0 or below means a plain scalar; a positive Element reads that element of the
         ' array with the same name.
         If Element > 0 Then
-            ' UPGRADE_WARNING: Couldn't resolve default property of object mArrays(). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
             Dim myArray As ATVArray = mArrays(VarName)
             If myArray Is Nothing Then
                 Return Nothing
@@ -326,26 +316,22 @@ Partial Public Class ATVApp
                 If GetScalar IsNot Nothing Then GetScalar.NodeIndex = myArray.NodeIndex
             End If
         Else
-            ' UPGRADE_WARNING: Couldn't resolve default property of object mScalars(VarName). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
             GetScalar = mScalars(VarName)
         End If
     End Function
 
     Public Function GetResultArray(ByVal VarName As String, Optional ByVal IsScalar As Boolean = False) As IATVArray Implements IATVApp.GetResultArray
         If IsScalar Then
-            ' UPGRADE_WARNING: Couldn't resolve default property of object mResultScalars().
             Dim myScalar As ATVScalar = mResultScalars(VarName)
             If myScalar Is Nothing Then Return Nothing
             Return myScalar.SetToArray
         Else
-            ' UPGRADE_WARNING: Couldn't resolve default property of object mResultArrays()
             Return mResultArrays(VarName)
         End If
     End Function
 
     Public Function GetResultScalar(ByVal VarName As String, Optional ByVal Element As Integer = 0) As IATVScalar Implements IATVApp.GetResultScalar
         If Element > 0 Then
-            ' UPGRADE_WARNING: Couldn't resolve default property of object mResultArrays(). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
             Dim myArray As ATVArray = mResultArrays(VarName)
             If myArray Is Nothing Then
                 Return Nothing
@@ -353,17 +339,14 @@ Partial Public Class ATVApp
                 ' Reading past the end grows the result array to Element, so this getter resizes
                 ' the stored array as a side effect.
                 If myArray.GetSize < Element Then myArray.SetSize(Element, "", False)
-                ' UPGRADE_WARNING: Couldn't resolve default property of object mResultArrays(VarName)
                 Return mResultArrays(VarName).GetElement(Element)
             End If
         Else
-            ' UPGRADE_WARNING: Couldn't resolve default property of object mResultScalars(VarName). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
             GetResultScalar = mResultScalars(VarName)
         End If
     End Function
 
     Public Function GetRecapArray(ByVal VarName As String) As IATVArray Implements IATVApp.GetRecapArray
-        ' UPGRADE_WARNING: Couldn't resolve default property of object mRecapArrays(). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
         Return mRecapArrays(VarName)
     End Function
 
@@ -416,7 +399,6 @@ Partial Public Class ATVApp
                     ' Any type other than "input", including a missing attribute, loads into the
                     ' result collection.
                     If scalarsStr = "input" Then
-                        ' UPGRADE_WARNING: Couldn't resolve default property of object persist. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
                         persist = Scalars
                     Else
                         persist = ResultScalars
@@ -426,7 +408,6 @@ Partial Public Class ATVApp
                 Case "arrays"
                     scalarsStr = iNode.Attribute("type")
                     If scalarsStr = "input" Then
-                        ' UPGRADE_WARNING: Couldn't resolve default property of object persist. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
                         persist = Arrays
                         ' The type is set before loading, so the array collection knows whether it
                         ' holds input or results.
@@ -438,7 +419,6 @@ Partial Public Class ATVApp
                     persist.LoadFromXMLString(iNode.ToString)
 
                 Case "objects"
-                    ' UPGRADE_WARNING: Couldn't resolve default property of object persist. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
                     persist = Objects
                     persist.LoadFromXMLString(iNode.ToString)
 
@@ -491,7 +471,6 @@ Partial Public Class ATVApp
 
         Dim persist As ATVPersistence
         If Scalars IsNot Nothing Then
-            ' UPGRADE_WARNING: Couldn't resolve default property of object persist. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
             persist = Scalars
             ' The type attribute written here is what the loader uses to route the section back to
             ' input or results.
@@ -499,25 +478,21 @@ Partial Public Class ATVApp
             xmlStr &= persist.SaveToXMLString
         End If
         If Arrays IsNot Nothing Then
-            ' UPGRADE_WARNING: Couldn't resolve default property of object persist. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
             persist = Arrays
             Arrays.ArrayType = "input"
             xmlStr &= persist.SaveToXMLString
         End If
         If ResultScalars IsNot Nothing Then
-            ' UPGRADE_WARNING: Couldn't resolve default property of object persist. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
             persist = ResultScalars
             ResultScalars.ScalarType = "results"
             xmlStr &= persist.SaveToXMLString
         End If
         If ResultArrays IsNot Nothing Then
-            ' UPGRADE_WARNING: Couldn't resolve default property of object persist. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
             persist = ResultArrays
             ResultArrays.ArrayType = "results"
             xmlStr &= persist.SaveToXMLString
         End If
         If Objects IsNot Nothing Then
-            ' UPGRADE_WARNING: Couldn't resolve default property of object persist. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
             persist = Objects
             xmlStr &= persist.SaveToXMLString
         End If

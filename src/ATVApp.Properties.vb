@@ -83,11 +83,11 @@ Partial Public Class ATVApp
             Dim postfix = DateTime.Now.ToString("yyyMMdd.hhmmss.fff")
             Dim logfolder = Environment.GetFolderPath(Environment.SpecialFolder.Personal)
             Dim filename = logfolder & "\\AspenEDRLogger" & postfix & ".log"
-            Dim dz1 As New IO.StreamWriter(filename)
-            dz1.WriteLine("Additional Information:")
-            dz1.WriteLine(ex.ToString())
+            Dim logWriter As New IO.StreamWriter(filename)
+            logWriter.WriteLine("Additional Information:")
+            logWriter.WriteLine(ex.ToString())
             MessageBox.Show("Additional Information can be found at: " & filename)
-            dz1.Close()
+            logWriter.Close()
         End Try
         Return Nothing
     End Function

@@ -390,11 +390,11 @@ Partial Public Class ATVApp
     Public Function GetVarForComment(ByVal comment As String) As Object
 
         Dim varType As ExcelVarType
-        Dim varName As Object = Nothing
+        Dim foundVar As Object = Nothing
         If IsJALDEVIKVar(comment, varType) Then
-            GetCellType(varType, varName, Nothing)
+            GetCellType(varType, foundVar, Nothing)
         End If
-        Return varName
+        Return foundVar
 
 
     End Function

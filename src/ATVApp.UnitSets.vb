@@ -52,25 +52,23 @@ Partial Public Class ATVApp
 
 
         If ContainerName <> "" Then
-            Dim aaANode As clsPrintNode
+            Dim printNode As clsPrintNode
 
             Try
-                'PVCS 11973
 
-                aaANode = mPrintNodes(VBFormName & "." & ContainerName)
+                printNode = mPrintNodes(VBFormName & "." & ContainerName)
 
             Catch
                 Exit Sub
             End Try
 
-            aaANode.Enabled = Value
+            printNode.Enabled = Value
 
             Exit Sub
         End If
 
         ' While there is no result status, enabling is ignored but disabling still applies.
         If (Value = True And mResultStatus = 0) Then
-            'PVCS 6435
             'PRINT FEATURE IS ENABLED AS THE APP FINISHES CALCULATION
             Exit Sub
         End If
@@ -104,10 +102,8 @@ Partial Public Class ATVApp
         Dim bStoreConvertPQValue As Boolean
         Dim Browser As Object
 
-        'PVCS 13039
         Dim myval As Short = Math.Abs(vData)
 
-        'PVCS 13039
         If mUomSet = myval Then
             Exit Sub
         End If
@@ -234,11 +230,11 @@ Partial Public Class ATVApp
                             Item.Uom0 = uom.GetUom(New_u)
                             ' The source is saved before SetField and put back after it, so a unit
                             ' conversion keeps the value's original source.
-                            Dim status As ATVDataSource = Item.Source
+                            Dim savedSource As ATVDataSource = Item.Source
                             ' The converted value is stored as Single, so each conversion can
                             ' round it to single precision.
                             Item.SetField(CSingle(keepval))
-                            Item.Source = status
+                            Item.Source = savedSource
 
 
                         End If
@@ -280,7 +276,7 @@ Partial Public Class ATVApp
                 uom = mService.GetUom(Item.VType)
                 If uom Is Nothing Then
                     '
-                    ' Bug 51934 - Only arrays that are involved in the calculation have their units initialized, thus
+                    ' Only arrays that are involved in the calculation have their units initialized, thus
                     ' no scalar or array should be left with an invalid uom index.  Continue if one is found.
                     '
                     Continue For
@@ -305,9 +301,9 @@ Partial Public Class ATVApp
                                 ' Changing orders so that uom is set first then the value
                                 '
                                 Item.Uom0 = uom.GetUom(New_u)
-                                Dim Status As ATVDataSource = Item.Source(i)
+                                Dim savedSource As ATVDataSource = Item.Source(i)
                                 Item.SetField(CSingle(keepval), i)
-                                Item.Source(i) = Status
+                                Item.Source(i) = savedSource
 
                             End If
                         Next
@@ -422,56 +418,56 @@ Partial Public Class ATVApp
     ''' names.
     ''' </summary>
     Public Sub HeatLoadCalc(Item As Short, Side As String)
-        Dim HLArraysOld As Boolean
-        Dim temp As ATVScalar
-        Dim temp2, temp3 As ATVArray
-        Dim temp1 As ATVArray
+        Dim savedDoCheck As Boolean
+        Dim flowScalar As ATVScalar
+        Dim cumulLoad, enthalpy As ATVArray
+        Dim incrLoad As ATVArray
         Dim i As Short, j As Short
         Dim i1 As Short
         Dim uom1, uom2 As String
         Dim limit As Short
         Dim flow As Single
 
-        HLArraysOld = mDoCheck
+        savedDoCheck = mDoCheck
         mDoCheck = False
 
-        temp = mScalars("FlRa" & Side)
+        flowScalar = mScalars("FlRa" & Side)
         ' With no flow there is nothing to compute. mDoCheck is restored before leaving because it
         ' was cleared above.
-        If temp.IsEmpty Then
-            mDoCheck = HLArraysOld
+        If flowScalar.IsEmpty Then
+            mDoCheck = savedDoCheck
             Exit Sub
         End If
         ' The flow is read in kg/s so that W divided by it gives J/kg and kg/s times J/kg gives W.
-        flow = temp.Value("kg/s")
+        flow = flowScalar.Value("kg/s")
 
-        temp2 = mArrays("HtLdCumul" & Side)
-        temp1 = mArrays("HtLdIncr" & Side)
-        temp3 = mArrays("HtLdEnth" & Side)
+        cumulLoad = mArrays("HtLdCumul" & Side)
+        incrLoad = mArrays("HtLdIncr" & Side)
+        enthalpy = mArrays("HtLdEnth" & Side)
 
         'Initialize cumulative & incremental arrays
-        For i = 1 To temp2.Sets
-            temp2.szValues2(1, i) = 0
-            temp1.szValues2(1, i) = 0
+        For i = 1 To cumulLoad.Sets
+            cumulLoad.szValues2(1, i) = 0
+            incrLoad.szValues2(1, i) = 0
 
-            If IsNumeric(temp3.szValues2(1, i)) = False Then
-                temp3.szValues2(1, i) = 0
+            If IsNumeric(enthalpy.szValues2(1, i)) = False Then
+                enthalpy.szValues2(1, i) = 0
             End If
         Next
 
         Select Case Item
             'cumulative heat load
             Case 2
-                With temp3
+                With enthalpy
                     limit = .GetSize()
                     If limit = 0 Then Exit Select
-                    temp2.SetSize(.GetSize, "", False)
-                    temp1.SetSize(.GetSize, "", False)
+                    cumulLoad.SetSize(.GetSize, "", False)
+                    incrLoad.SetSize(.GetSize, "", False)
 
-                    uom1 = temp2.Uom : uom2 = temp1.Uom
+                    uom1 = cumulLoad.Uom : uom2 = incrLoad.Uom
                     ' Both arrays are worked in W and converted back to their saved units after
                     ' the loop, so the flow in kg/s times J/kg needs no further factor.
-                    temp2.Uom0 = "W" : temp1.Uom0 = "W"
+                    cumulLoad.Uom0 = "W" : incrLoad.Uom0 = "W"
 
                     For i = 1 To .Sets
                         j = 1
@@ -482,35 +478,35 @@ Partial Public Class ATVApp
                                 ' cumulative of 0 + 100000 = 100000 W. j holds the last numeric
                                 ' row, so a blank row is skipped and the next step differences
                                 ' against the row before it.
-                                temp1.szValues2(i1, i) = flow * (.Values2(i1, i, "J/kg") - .Values2(j, i, "J/kg"))
-                                temp2.szValues2(i1, i) = temp2.Values2(j, i) + temp1.Values2(i1, i)
+                                incrLoad.szValues2(i1, i) = flow * (.Values2(i1, i, "J/kg") - .Values2(j, i, "J/kg"))
+                                cumulLoad.szValues2(i1, i) = cumulLoad.Values2(j, i) + incrLoad.Values2(i1, i)
                                 j = i1
                             Else
-                                temp1.szValues2(i1, i) = ""
-                                temp2.szValues2(i1, i) = ""
+                                incrLoad.szValues2(i1, i) = ""
+                                cumulLoad.szValues2(i1, i) = ""
                             End If
                         Next
                     Next
 
-                    temp1.ConvertUom(uom2)
-                    temp2.ConvertUom(uom1)
-                    temp1.Uom0 = uom2
-                    temp2.Uom0 = uom1
+                    incrLoad.ConvertUom(uom2)
+                    cumulLoad.ConvertUom(uom1)
+                    incrLoad.Uom0 = uom2
+                    cumulLoad.Uom0 = uom1
                 End With
                 'incremental heat load
             Case 3
-                With temp1
+                With incrLoad
                     limit = .GetSize()
                     If limit = 0 Then Exit Select
-                    temp2.SetSize(.GetSize, "", False)
+                    cumulLoad.SetSize(.GetSize, "", False)
 
                     ' The first enthalpy is stored again in J/kg before the unit is switched to
                     ' J/kg, so that the base row keeps its physical value. Every later row is
                     ' rebuilt from it.
-                    temp3.SetField(temp3.Values(1, "J/kg"), 1)
-                    uom2 = temp3.Uom : temp3.Uom = "J/kg"
-                    temp3.SetSize(.GetSize, "", False)
-                    uom1 = temp2.Uom
+                    enthalpy.SetField(enthalpy.Values(1, "J/kg"), 1)
+                    uom2 = enthalpy.Uom : enthalpy.Uom = "J/kg"
+                    enthalpy.SetSize(.GetSize, "", False)
+                    uom1 = cumulLoad.Uom
                     For i = 1 To .Sets
                         j = 1
                         For i1 = 2 To .SizePerSet
@@ -518,29 +514,29 @@ Partial Public Class ATVApp
                                 ' The cumulative load is the running sum of the increments.
                                 ' Enthalpy rises by increment / flow, so 100000 W at 2 kg/s adds
                                 ' 50000 J/kg.
-                                temp2.szValues2(i1, i) = .Values2(i1, i, uom1) + temp2.Values2(j, i)
-                                temp3.szValues2(i1, i) = temp3.Values2(j, i) + temp1.Values2(i1, i, "W") / flow
+                                cumulLoad.szValues2(i1, i) = .Values2(i1, i, uom1) + cumulLoad.Values2(j, i)
+                                enthalpy.szValues2(i1, i) = enthalpy.Values2(j, i) + incrLoad.Values2(i1, i, "W") / flow
                                 j = i1
                             Else
-                                temp2.szValues2(i1, i) = ""
-                                temp3.szValues2(i1, i) = ""
+                                cumulLoad.szValues2(i1, i) = ""
+                                enthalpy.szValues2(i1, i) = ""
                             End If
                         Next
                     Next
 
-                    temp3.ConvertUom(uom2)
-                    temp3.Uom0 = uom2
+                    enthalpy.ConvertUom(uom2)
+                    enthalpy.Uom0 = uom2
                 End With
             Case Else
-                With temp2
+                With cumulLoad
                     limit = .GetSize()
                     If limit = 0 Then Exit Select
-                    temp1.SetSize(.GetSize, "", False)
+                    incrLoad.SetSize(.GetSize, "", False)
 
-                    temp3.SetField(temp3.Values(1, "J/kg"), 1)
-                    uom2 = temp3.Uom : temp3.Uom0 = "J/kg"
-                    temp3.SetSize(.GetSize, "", False)
-                    uom1 = temp1.Uom
+                    enthalpy.SetField(enthalpy.Values(1, "J/kg"), 1)
+                    uom2 = enthalpy.Uom : enthalpy.Uom0 = "J/kg"
+                    enthalpy.SetSize(.GetSize, "", False)
+                    uom1 = incrLoad.Uom
                     For i = 1 To .Sets
                         j = 1
                         For i1 = 2 To .SizePerSet
@@ -548,22 +544,22 @@ Partial Public Class ATVApp
                                 ' The increment is the difference of consecutive numeric
                                 ' cumulative rows, so cumulative 0, 100000 and 250000 give
                                 ' increments of 100000 and 150000.
-                                temp1.szValues2(i1, i) = .Values2(i1, i, uom1) - .Values2(j, i, uom1)
-                                temp3.szValues2(i1, i) = temp3.Values2(j, i) + temp1.Values2(i1, i, "W") / flow
+                                incrLoad.szValues2(i1, i) = .Values2(i1, i, uom1) - .Values2(j, i, uom1)
+                                enthalpy.szValues2(i1, i) = enthalpy.Values2(j, i) + incrLoad.Values2(i1, i, "W") / flow
                                 j = i1
                             Else
-                                temp1.szValues2(i1, i) = ""
-                                temp3.szValues2(i1, i) = ""
+                                incrLoad.szValues2(i1, i) = ""
+                                enthalpy.szValues2(i1, i) = ""
                             End If
                         Next
                     Next
 
-                    temp3.ConvertUom(uom2)
-                    temp3.Uom0 = uom2
+                    enthalpy.ConvertUom(uom2)
+                    enthalpy.Uom0 = uom2
                 End With
         End Select
 
-        mDoCheck = HLArraysOld
+        mDoCheck = savedDoCheck
     End Sub
 
 End Class

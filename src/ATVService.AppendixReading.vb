@@ -409,7 +409,7 @@ Partial Public Class ATVService
         Dim l As Short
         Dim buffer As String = Space(32)
         Dim pApp As ATVApp
-        Dim nLanguage As Integer, pAppUowSet As Short
+        Dim nLanguage As Integer, appUomSet As Short
         Dim aResults(1) As Short
 
         'Open it as a binary file
@@ -444,21 +444,21 @@ Partial Public Class ATVService
                 Case "Hetran", "Aerotran", "Teams", "Teamsc", "Plextran", "Compump", "Distill", "Tasc", "Acol", "Aple", "Fire", "PlateFin", "CoilWound"
                     'next item is application UomSet
                     Dim sAppName As String = Trim(buffer)
-                    FileGet(l, pAppUowSet)
+                    FileGet(l, appUomSet)
 
                     pApp = Nothing
 
                     pApp = CType(GetAppByName(sAppName), ATVApp)
                     If (pApp Is Nothing) Then
-                        pApp = LoadNewApp(Trim(buffer), nLanguage, pAppUowSet)
+                        pApp = LoadNewApp(Trim(buffer), nLanguage, appUomSet)
                     End If
                     With pApp
                         If (pApp IsNot Nothing) Then
-                            .UomSet = -pAppUowSet
+                            .UomSet = -appUomSet
                             ' Teams and Teamsc keep the file's unit set as their engine unit set.
                             ' All other applications use 1.
                             If (.Name = "Teams" Or .Name = "Teamsc") Then
-                                .EngineUom = pAppUowSet
+                                .EngineUom = appUomSet
                             Else
                                 .EngineUom = 1
                             End If

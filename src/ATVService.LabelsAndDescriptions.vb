@@ -23,7 +23,7 @@ Partial Public Class ATVService
 
         Dim tempStr As String
         ' Parse the variable name and get the right label
-        ' BJ-40553 - QChex - Concatenation of units(British unit th- least significant number)
+        ' QChex - Concatenation of units(British unit th- least significant number)
         i = InStr(1, VarName, "'", CompareMethod.Text)
         ls = InStr(1, VarName, "+", CompareMethod.Text)
         If i = 0 And ls = 0 Then

@@ -160,35 +160,32 @@ Partial Public Class ATVService
         Next matlRow
     End Sub
 
-    ''' <summary>
-    ''' The local named InStr hides the InStr function inside this method.
-    ''' </summary>
     Private Sub AddUserMat()
-        Dim iFilter As Short
-        Dim InStr As String      'User materials existent after upgrades?
+        Dim fileNum As Short
+        Dim userMatFilePath As String      'User materials existent after upgrades?
         Dim MatRec As TMatRec
         Dim hMyReg As New CRegAid
 
-        InStr = System.IO.Path.Combine(ConfigHelper.GetConfigHeper().SettingsSection.Settings.CustomizedDatabaseFolder, "N_PRIVP.PDA")
+        userMatFilePath = System.IO.Path.Combine(ConfigHelper.GetConfigHeper().SettingsSection.Settings.CustomizedDatabaseFolder, "N_PRIVP.PDA")
         ' An empty MyDir result is taken as no file. The customized database folder is checked
         ' first, and the install DAT\PDA folder is the fallback. If neither has the file, no user
         ' materials are added.
-        If MyDir(InStr, FileAttribute.Normal) = "" Then
-            InStr = GetPath() & "DAT\PDA\N_PRIVP.PDA"
+        If MyDir(userMatFilePath, FileAttribute.Normal) = "" Then
+            userMatFilePath = GetPath() & "DAT\PDA\N_PRIVP.PDA"
         End If
-        If MyDir(InStr, FileAttribute.Normal) = "" Then
+        If MyDir(userMatFilePath, FileAttribute.Normal) = "" Then
             Exit Sub
         End If
 
         'Open property database.
-        iFilter = CShort(FreeFile())
+        fileNum = CShort(FreeFile())
         ' The file opens as random access with 1220-byte records, and each FileGet reads one
         ' TMatRec.
-        FileOpen(iFilter, InStr, OpenMode.Random, , , 1220)
+        FileOpen(fileNum, userMatFilePath, OpenMode.Random, , , 1220)
 
-        Do While Not EOF(iFilter)
+        Do While Not EOF(fileNum)
             Try
-                FileGet(iFilter, MatRec)
+                FileGet(fileNum, MatRec)
                 ' Only user numbers 9000 to 9199 inclusive are loaded. Data(4) = 151 sends the
                 ' record to the gasket list.
                 If Not (MatRec.Data(1) > 9199 Or MatRec.Data(1) < 9000) Then
@@ -204,7 +201,7 @@ Partial Public Class ATVService
             End Try
         Loop
 
-        FileClose(iFilter)
+        FileClose(fileNum)
     End Sub
 
     Private Sub AddMatl(ByVal dbPath As String, ByVal tableName As String)
@@ -279,7 +276,6 @@ Partial Public Class ATVService
                 ' because ModLicense stays 0.
                 Select Case tmpApp.Name
                     Case "Hetran"
-                        'UPGRADE_WARNING: Couldn't resolve default property of object SecurityLoginVB(). Click for more: 'ms-help://MS.VSCC.V90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
                         ModLicense = SecurityLoginVB(1)
                     Case "Tasc", "Acol", "Aple", "Fire", "PlateFin", "Teams", "Teamsc", "CoilWound"
                         ' This Gives the Application an Opportunity to Process the Sentinel Information
@@ -290,19 +286,14 @@ Partial Public Class ATVService
                             tmpApp.Engine.ThermoInit(keyInfo)
                         End If
                     Case "Aerotran"
-                        'UPGRADE_WARNING: Couldn't resolve default property of object SecurityLoginVB(). Click for more: 'ms-help://MS.VSCC.V90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
                         ModLicense = SecurityLoginVB(2)
                     Case "Props"
-                        'UPGRADE_WARNING: Couldn't resolve default property of object SecurityLoginVB(). Click for more: 'ms-help://MS.VSCC.V90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
                         ModLicense = SecurityLoginVB(6)
                     Case "Qchex"
-                        'UPGRADE_WARNING: Couldn't resolve default property of object SecurityLoginVB(). Click for more: 'ms-help://MS.VSCC.V90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
                         ModLicense = SecurityLoginVB(7)
                     Case "Ensea"
-                        'UPGRADE_WARNING: Couldn't resolve default property of object SecurityLoginVB(). Click for more: 'ms-help://MS.VSCC.V90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
                         ModLicense = SecurityLoginVB(8)
                     Case "Metals"
-                        'UPGRADE_WARNING: Couldn't resolve default property of object SecurityLoginVB(). Click for more: 'ms-help://MS.VSCC.V90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
                         ModLicense = SecurityLoginVB(13)
                     Case "ResearchNetwork"
                         ModLicense = 0

@@ -124,7 +124,7 @@ Partial Public Class ATVService
     Public Function LoadDataForRecap(ByVal nCase As Integer, ByVal pApp As IATVApp, ByVal varName As String, ByRef isResult As Boolean) As Object
 
         Dim fn As Short
-        Dim sAppName As String
+        Dim recapFileName As String
         Dim varUserInput As Object
         Dim varResult As Object
         Dim retVar As Object = Nothing
@@ -132,9 +132,9 @@ Partial Public Class ATVService
         Dim temp(1) As Short
 
         fn = FreeFile()
-        sAppName = pApp.RecapFileNames(nCase - 1)
+        recapFileName = pApp.RecapFileNames(nCase - 1)
         Try
-            FileOpen(fn, sAppName, OpenMode.Binary)
+            FileOpen(fn, recapFileName, OpenMode.Binary)
         Catch ex As Exception
             Return Nothing
         End Try
@@ -166,22 +166,22 @@ Partial Public Class ATVService
             If Not varUserInput Is Nothing And Not varResult Is Nothing Then
                 retVar = varResult
                 If TypeName(varUserInput) = "ATVScalar" And TypeName(varResult) = "ATVScalar" Then
-                    Dim result As ATVScalar = varUserInput
-                    Dim input As ATVScalar = varResult
+                    Dim inputScalar As ATVScalar = varUserInput
+                    Dim resultScalar As ATVScalar = varResult
                     ' An empty pure-SI value in the result-section scalar, while the input-section
                     ' scalar has one, returns the input with isResult False.
-                    If String.IsNullOrEmpty(input.szValuePureSI) And Not String.IsNullOrEmpty(result.szValuePureSI) Then 'If input was erased than we need to use result.
+                    If String.IsNullOrEmpty(resultScalar.szValuePureSI) And Not String.IsNullOrEmpty(inputScalar.szValuePureSI) Then 'If resultScalar was erased than we need to use inputScalar.
                         isResult = False
                         retVar = varUserInput
                         Return retVar
                     End If
                 ElseIf TypeName(varUserInput) = "ATVArray" And TypeName(varResult) = "ATVArray" Then
-                    Dim array1 As ATVArray = varUserInput
-                    Dim array2 As ATVArray = varResult
+                    Dim inputArray As ATVArray = varUserInput
+                    Dim resultArray As ATVArray = varResult
                     ' Only the positions both arrays have are compared; positions are 1-based.
-                    Dim nSize As Short = Math.Min(array1.GetSize, array2.GetSize)
+                    Dim nSize As Short = Math.Min(inputArray.GetSize, resultArray.GetSize)
                     For i As Short = 1 To nSize
-                        If String.IsNullOrEmpty(array2.szInputsPureSI(i)) And Not String.IsNullOrEmpty(array1.szInputsPureSI(i)) Then
+                        If String.IsNullOrEmpty(resultArray.szInputsPureSI(i)) And Not String.IsNullOrEmpty(inputArray.szInputsPureSI(i)) Then
                             isResult = False
                             retVar = varUserInput
                             Return retVar

@@ -132,11 +132,11 @@ Partial Public Class ATVService
                 ' Each line's characters are encoded in the installed OEM code page and converted
                 ' to Unicode before being stored.
                 Dim codepage As Integer = CultureInfo.InstalledUICulture.TextInfo.OEMCodePage
-                Dim ascii As Encoding = Encoding.GetEncoding(codepage)
-                If ascii IsNot Encoding.Unicode Then
-                    Dim unicodeBytes As Byte() = ascii.GetBytes(sLine)
-                    Dim asciiBytes As Byte() = Encoding.Convert(ascii, Encoding.Unicode, unicodeBytes)
-                    ret = New String(Encoding.Unicode.GetChars(asciiBytes))
+                Dim oemEncoding As Encoding = Encoding.GetEncoding(codepage)
+                If oemEncoding IsNot Encoding.Unicode Then
+                    Dim oemBytes As Byte() = oemEncoding.GetBytes(sLine)
+                    Dim utf16Bytes As Byte() = Encoding.Convert(oemEncoding, Encoding.Unicode, oemBytes)
+                    ret = New String(Encoding.Unicode.GetChars(utf16Bytes))
                 Else
                     ret = sLine
                 End If

@@ -44,7 +44,7 @@ Partial Public Class ATVService : Implements ATVInterfacesVB.IATVService
         Dim RunID As String
 
         Dim retVal As Integer
-        Dim ibFirstLaunchDoneInSimulator As Boolean
+        Dim isFirstLaunch As Boolean
         Dim iOptPathItemNum As Short
         Dim iOptPathOffset As Short
 
@@ -90,16 +90,16 @@ Partial Public Class ATVService : Implements ATVInterfacesVB.IATVService
             theScalar = theApp.Scalars.Item("LastCallFromSimulator")
             If Not theScalar Is Nothing Then
                 If theScalar.Value("") = 1 Then
-                    ibFirstLaunchDoneInSimulator = True
+                    isFirstLaunch = True
                 Else
-                    ibFirstLaunchDoneInSimulator = False
+                    isFirstLaunch = False
                 End If
                 theScalar = Nothing
             Else
-                ibFirstLaunchDoneInSimulator = True
+                isFirstLaunch = True
             End If
             If mStartUpMode = 4 Then
-                ibFirstLaunchDoneInSimulator = True
+                isFirstLaunch = True
             End If
 
             ' The checking is switched off while Calc_FullOutput is rewritten, so the forced value
@@ -110,12 +110,12 @@ Partial Public Class ATVService : Implements ATVInterfacesVB.IATVService
                 Dim tmpVal As Boolean
                 tmpVal = theApp.DoCheck
                 theApp.DoCheck = False
-                If ibFirstLaunchDoneInSimulator Then
-                    If theScalar.Value("") <> 1 Then 'Reset Change by simulator only if ibFirstLaunchDoneInSimulator is yes
+                If isFirstLaunch Then
+                    If theScalar.Value("") <> 1 Then 'Reset Change by simulator only if isFirstLaunch is yes
                         theScalar.Value("") = 1
                     End If
                 Else
-                    If theScalar.Value("") <> 2 Then 'Change option to Customized report, if ibFirstLaunchDoneInSimulator is No
+                    If theScalar.Value("") <> 2 Then 'Change option to Customized report, if isFirstLaunch is No
                         theScalar.Value("") = 2
                     End If
                 End If
@@ -123,7 +123,7 @@ Partial Public Class ATVService : Implements ATVInterfacesVB.IATVService
                 theScalar = Nothing
             End If
         Else
-            ibFirstLaunchDoneInSimulator = True
+            isFirstLaunch = True
         End If
 
         If Not mMainForm Is Nothing Then
@@ -352,7 +352,6 @@ Partial Public Class ATVService : Implements ATVInterfacesVB.IATVService
                             MapResultsToRecap(theApp, iOptPathItemNum)
                         End If
 
-                        'CR-2000-040
                         DirectCast(theApp.Objects.Item("BEXStructure").Value, ATVINTERFACESLib.IATVObject).SetProperty("BexFilename", GetTempPath() & theApp.RunID & ".BEX")
                     End If
                 End If
@@ -381,7 +380,7 @@ Partial Public Class ATVService : Implements ATVInterfacesVB.IATVService
                 ' On the first launch, the input layout is copied through XML into
                 ' ResultsTubeLayout, and that group becomes the engine's RootGroup. Errors while
                 ' setting it are ignored and the run goes on.
-                If (ibFirstLaunchDoneInSimulator) Then  'Load tube layout only once during simulation, then reuse what has been resulted in 1st run.
+                If (isFirstLaunch) Then  'Load tube layout only once during simulation, then reuse what has been resulted in 1st run.
                     'Data gets cleared and reloaded later, so take a backup and reload
                     objMainTubeLayout = theApp.Objects.Item("TubeLayout")
                     aXMLString = objMainTubeLayout.SaveToXMLString()
@@ -444,7 +443,7 @@ Partial Public Class ATVService : Implements ATVInterfacesVB.IATVService
                     End If
                 End Try
                 theApp.TransferResults()
-                If ibFirstLaunchDoneInSimulator Then
+                If isFirstLaunch Then
                     theApp.CheckData(False)
                 End If
                 ' The case number is reset after every Tasc run, including runs that fail.
@@ -483,7 +482,7 @@ Partial Public Class ATVService : Implements ATVInterfacesVB.IATVService
                     Else
                         ' This runs only after a successful first launch. The results layout
                         ' replaces the input layout, and FirstRun is cleared only here.
-                        If ibFirstLaunchDoneInSimulator Then
+                        If isFirstLaunch Then
                             'Copy the results tube layout back into the input tube layout
                             objMainTubeLayout = theApp.Objects.Item("ResultsTubeLayout")
                             aXMLString = objMainTubeLayout.SaveToXMLString()
@@ -505,12 +504,12 @@ Partial Public Class ATVService : Implements ATVInterfacesVB.IATVService
                             theApp.ResultScalars.Item("OptPathItemNum").SetField(theApp.ResultArrays.Item("arTotalPrice").GetSize())
                             theApp.ResultStatus = 1
                             ' Recap mapping happens only on a first launch.
-                            If ibFirstLaunchDoneInSimulator Then MapResultsToRecap(theApp, iOptPathItemNum)
+                            If isFirstLaunch Then MapResultsToRecap(theApp, iOptPathItemNum)
                             theApp.Scalars.Item("OptPathOffset").SetField((theApp.ResultScalars.Item("OptPathOffset").Value("")))
                         Else
                             theApp.ResultScalars.Item("OptPathItemNum").SetField(iOptPathItemNum)
                             theApp.ResultStatus = 1
-                            If ibFirstLaunchDoneInSimulator Then MapResultsToRecap(theApp, iOptPathItemNum)
+                            If isFirstLaunch Then MapResultsToRecap(theApp, iOptPathItemNum)
                         End If
                     End If
                 End If
@@ -593,7 +592,7 @@ Partial Public Class ATVService : Implements ATVInterfacesVB.IATVService
                 End Try
 
                 theApp.TransferResults()
-                If ibFirstLaunchDoneInSimulator Then
+                If isFirstLaunch Then
                     theApp.CheckData(False)
                 End If
                 oMon = Nothing
@@ -626,23 +625,23 @@ Partial Public Class ATVService : Implements ATVInterfacesVB.IATVService
                 End If
             Case "Aple"
                 RunHtfsApplication(theApp, iOptPathItemNum, retVal, EngFile, "AP", "ApleMsg")
-                If ibFirstLaunchDoneInSimulator Then
+                If isFirstLaunch Then
                     theApp.CheckData(False)
                 End If
             Case "Fire"
                 RunHtfsApplication(theApp, iOptPathItemNum, retVal, EngFile, "FI", "FireMsg")
-                If ibFirstLaunchDoneInSimulator Then
+                If isFirstLaunch Then
                     theApp.CheckData(False)
                 End If
             Case "PlateFin"
                 RunHtfsApplication(theApp, iOptPathItemNum, retVal, EngFile, "PL", "PlateFinMsg")
-                If ibFirstLaunchDoneInSimulator Then
+                If isFirstLaunch Then
                     theApp.CheckData(False)
                 End If
             Case "CoilWound"
                 ' CoilWound uses the same "PL" RunID prefix as PlateFin.
                 RunHtfsApplication(theApp, iOptPathItemNum, retVal, EngFile, "PL", "CoilWoundMsg")
-                If ibFirstLaunchDoneInSimulator Then
+                If isFirstLaunch Then
                     theApp.CheckData(False)
                 End If
 
@@ -667,7 +666,6 @@ Partial Public Class ATVService : Implements ATVInterfacesVB.IATVService
                 oMon.ATVService = Me
                 oMon.App = theApp
                 '*****************************************************
-                'CR-1026
                 'Data gets cleared later, so take a backup and reload
                 Dim objMainTubeLayout As ATVINTERFACESLib.ATVPersistence
                 Dim aXMLString As String = ""

@@ -45,7 +45,6 @@ Partial Public Class ATVService
                 If (str = "[Input-Array]") Then Exit Do
 
                 s = CType(mApp.Scalars.Item(CStr(str)), ATVScalar)
-                'UPGRADE_NOTE: IsEmpty was upgraded to IsNothing. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="2EED02CB-5C0E-4DC1-AE94-4FAA3A30F51A"'
                 If s IsNot Nothing Then
                     With (s)
                         ' Only category 0 takes the file's unit, and only when it is non-empty and
@@ -89,7 +88,6 @@ Partial Public Class ATVService
                 End If
                 a = CType(mApp.Arrays.Item(CStr(str)), ATVArray)
 
-                'UPGRADE_NOTE: IsEmpty was upgraded to IsNothing. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="2EED02CB-5C0E-4DC1-AE94-4FAA3A30F51A"'
                 If a IsNot Nothing Then
                     With (a)
                         If .Category = 0 And CStr(uom) <> "" And uom <> .Uom Then
@@ -183,7 +181,6 @@ Partial Public Class ATVService
 
                 a = CType(mApp.ResultArrays.Item(CStr(str)), ATVArray)
 
-                'UPGRADE_NOTE: IsEmpty was upgraded to IsNothing. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="2EED02CB-5C0E-4DC1-AE94-4FAA3A30F51A"'
                 If a IsNot Nothing Then
                     With (a)
                         If .Category = 0 And CStr(uom) <> "" Then .Uom0 = CStr(uom)

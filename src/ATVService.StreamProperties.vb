@@ -53,7 +53,7 @@ Partial Public Class ATVService
 
         '-- Loop through the database
         For Each rcd In DBTable.Rows
-            'For! 40696 - Search in the DB both concatenations of "source" application_"DataReference" application and "DataReference" application_"source" application  
+            'Search in the DB both concatenations of "source" application_"DataReference" application and "DataReference" application_"source" application  
             '--If there's no part of setting for the PropertyVariable
             Dim ColumnName As String = FromApp + ToApp
             If DBTable.Columns.Contains(ColumnName) = False Then
@@ -179,7 +179,7 @@ NextRecord:
                         Target.Text(iMember) = .Text(ValidRSet)
                         Target.SetField(.szValues(ValidRSet), iMember)
                 End Select
-                'For Topic #36864 The display colors are not perserved when swapping tubsides
+                'The display colors are not perserved when swapping tubsides
                 'Need to e valued the source from the orginal value
                 Target.Source(iMember) = Source.Source(ValidRSet)
 
@@ -433,7 +433,7 @@ NextRecord:
                         ARSpr = mApp.Arrays("AspenFileName")
                         ARTgt = mApp.Arrays("DBToBeUsed")
                         If ARSpr IsNot Nothing AndAlso ARTgt IsNot Nothing AndAlso ARTgt.szValues(iStr) = "2" Then
-                            'Bug-52061: Script to create new HTRI 9 version files FX5AP, TERRACE and SEC.Added code to handle like Scalar we did before. Now we will handle like Array.
+                            'Script to create new HTRI 9 version files FX5AP, TERRACE and SEC.Added code to handle like Scalar we did before. Now we will handle like Array.
                             If mApp.objAspenProp(1) Is Nothing OrElse mApp.LegacyAspenProperties(iStr) Then
                                 mApp.ValidateAPFilenameForStream(ARSpr, iStr)
                             Else
@@ -442,10 +442,10 @@ NextRecord:
                             End If
                         End If
                 End Select
-                'Dont call MMakeAssayInCommon here as this function testing why to make backup during init app even though user have not asked for change. for more refer: Topic Support: 40269-Need an error dialog if aspen properties can not be accessed. Show Retry or Abort.
+                'Dont call MMakeAssayInCommon here as this function testing why to make backup during init app even though user have not asked for change. Need an error dialog if aspen properties can not be accessed. Show Retry or Abort.
                 'For the abort case - we can not call AbortProcessing function during of InitializeAspenPropInfo as IApp is also not created at this point.
 
-                '14-NOV-2013 (VSTS 51847) remember if app has assay
+                '14-NOV-2013 remember if app has assay
                 HasAssay = DirectCast(mApp.APropInterface, ATVPropertiesHelper.AspenProperties).FileHasComponentType(mApp.objAspenProp(1), "ASSAY")   ' For ATV 9.0
 
                 ' A file that contains an assay goes through the same resolve step as an
@@ -543,7 +543,7 @@ NextRecord:
     ''' <remarks></remarks>
     Public Function ResizeArraysOverrideSize(ByRef objApp As ATVInterfacesVB.IATVApp, ByVal VarName As String, Optional ByVal IsResult As Boolean = False, Optional ByVal NewSize As Integer = 1) As Integer Implements ATVInterfacesVB.IATVService.ResizeArraysOverrideSize
 
-        Dim SQLStmt As String
+        Dim tableName As String
         Dim DBTable As DataTable
         Dim DTRow As DataRow = Nothing      'For iterating in the datatable
         Dim VName As String 'For a Variable Name in the Database
@@ -553,18 +553,18 @@ NextRecord:
         If objApp.Name = "ResearchNetwork" Then Exit Function
 
         'Find the List of variables that need to be changed
-        'Bug #56828 Change such that looper of _Result appends in sqlstmt only.
+        'Change such that looper of _Result appends in tableName only.
         'Tables are not different for result and source, so selecting from same table for both cases
         If IsResult = False Then
             ' The table name is the app name, with "_RESULT" added for result arrays. For example,
             ' "Tasc" reads "Tasc" or "Tasc_RESULT".
-            SQLStmt = objApp.Name
+            tableName = objApp.Name
         Else
-            SQLStmt = objApp.Name & "_RESULT"
+            tableName = objApp.Name & "_RESULT"
         End If
 
         'Find variables affected
-        DBTable = GetJaldeVikDataBaseTable(SQLStmt)
+        DBTable = GetJaldeVikDataBaseTable(tableName)
 
         For Each DTRow In DBTable.Rows
             Select Case DTRow("DataType")

@@ -19,20 +19,20 @@ Partial Public Class ATVService
         Dim xmlDoc As New XmlDocument
         Dim xn As XmlNode
         Dim xe As XmlElement
-        Dim i As String
+        Dim signatureText As String
 
         'Crée un élément racine
         xn = xmlDoc.CreateElement("HTEdata")
         xmlDoc.AppendChild(xn)
 
         If MainForm Is Nothing Then
-            i = "BelneLia/EDR " & VersionPub & " (" & Version & ")"
+            signatureText = "BelneLia/EDR " & VersionPub & " (" & Version & ")"
         Else
-            i = "BelneLia/EDR " & mMainForm.GetVersionLong
+            signatureText = "BelneLia/EDR " & mMainForm.GetVersionLong
         End If
 
         xe = xmlDoc.DocumentElement
-        xe.SetAttribute("FileSignature", i)
+        xe.SetAttribute("FileSignature", signatureText)
         xe.SetAttribute("Date", CStr(Today))
         xe.SetAttribute("Time", CStr(TimeOfDay))
         xe.SetAttribute("FileDescription", mFileDescription)
@@ -183,7 +183,6 @@ Partial Public Class ATVService
             sKey = app.Attribute("name").Value
 
             If sKey = "Acol" Then
-                'EURL - 502015
                 'Remove streamnumber 3 tags if present.
                 'Condensing zone will be added after reading in paramters, by GetDefaultProfile.
                 app.Descendants().Elements().Where(Function(elem) (elem.Attribute("streamnumber") IsNot Nothing) AndAlso elem.Attribute("streamnumber").Value.Equals("3")).Remove()
@@ -231,7 +230,7 @@ Partial Public Class ATVService
 
                 If Not objApp Is Nothing Then
                     Dim sFileVersion As String
-                    Dim version1 As Short
+                    Dim lastDotPos As Short
                     Dim version2 As Short
 
                     ' Files without the signature prefix, and 7.0 files, get the default property
@@ -242,8 +241,8 @@ Partial Public Class ATVService
                         If InStr(mFileVersion, "BelneLia/EDR 7.0") <> 0 Then
 
 
-                            version1 = InStrRev(mFileVersion, ".")
-                            version2 = Val(Mid(mFileVersion, version1 + 1, Len(mFileVersion) - 1 - version1))
+                            lastDotPos = InStrRev(mFileVersion, ".")
+                            version2 = Val(Mid(mFileVersion, lastDotPos + 1, Len(mFileVersion) - 1 - lastDotPos))
                             'loading data from older version of file
                             SetDefaultPropertyDatabase(objApp, False, 1)
                         End If
@@ -269,7 +268,6 @@ Partial Public Class ATVService
                         If InStr(mFileVersion, "BelneLia/EDR 7.0") <> 0 Then
                             SetDefaultPropertyDatabase(objApp, True, 1)
                         Else
-                            'EURL - 558277
                             'Change old database files to revMinor 1
                             If IsThermalFileAndOlderThanV88(mFileVersion, sKey) Then
                                 SetPropertyDatabaseIfDefault(objApp, 1)
@@ -302,8 +300,8 @@ Partial Public Class ATVService
         Dim ResultArray As ATVArray
         Dim InputArray As ATVArray
         Dim oResult As ATVInterfacesVB.IATVScalar
-        Dim oInput As ATVInterfacesVB.IATVScalar
-        Dim oSResult As ATVInterfacesVB.IATVScalar
+        Dim targetResultScalar As ATVInterfacesVB.IATVScalar
+        Dim targetInputScalar As ATVInterfacesVB.IATVScalar
         Dim oSInput As ATVInterfacesVB.IATVScalar
         Dim oAResult As ATVInterfacesVB.IATVArray
         Dim oAInput As ATVInterfacesVB.IATVArray
@@ -311,7 +309,6 @@ Partial Public Class ATVService
         For Each objApp In mcolApp.Values
             ' Only the first app with a matching name is updated; Exit For stops the search.
             If objApp.Name = myApp.Name Then
-                'EURL - 234696
                 oSource = CType(myApp.Objects("TubeLayout"), ATVINTERFACESLib.ATVPersistence)
                 If oSource IsNot Nothing Then LayoutXML = oSource.SaveToXMLString
 
@@ -378,8 +375,8 @@ Partial Public Class ATVService
                     ' Results with no SI value are not copied and stay cleared from above.
                     If ResultScalar.szValuePureSI <> "" Then 'copy only results
                         oResult = ResultScalar
-                        oInput = objApp.ResultScalars(ResultScalar.Name)
-                        CopyScalar(oResult, oInput)
+                        targetResultScalar = objApp.ResultScalars(ResultScalar.Name)
+                        CopyScalar(oResult, targetResultScalar)
                         ResultScalar = CType(oResult, ATVScalar)
                         ' After CopyScalar, the SI value, unit, value and source are assigned
                         ' again on the target scalar.
@@ -402,8 +399,8 @@ Partial Public Class ATVService
                     ' Inputs with no SI value are not copied and stay cleared from above.
                     If InputScalar.szValuePureSI <> "" Then
                         oSInput = InputScalar
-                        oSResult = objApp.Scalars(InputScalar.Name)
-                        CopyScalar(oSInput, oSResult)
+                        targetInputScalar = objApp.Scalars(InputScalar.Name)
+                        CopyScalar(oSInput, targetInputScalar)
                         InputScalar = CType(oSInput, ATVScalar)
                         objApp.Scalars(InputScalar.Name).szValuePureSI = InputScalar.szValuePureSI
                         objApp.Scalars(InputScalar.Name).Uom = InputScalar.Uom

@@ -22,8 +22,8 @@ Partial Public Class ATVService
         Dim AppName As String
         Dim mCalcGasAsStream As Integer
         Dim nNum As Integer
-        Dim nNumInjSteamStreams As Integer
-        Dim nNumInjSteamStreamCharacterization As Integer
+        Dim steamLocation As Integer
+        Dim combinedSteam As Integer
 
 
         AppName = pApp.Name
@@ -47,12 +47,12 @@ Partial Public Class ATVService
             End If
 
 
-            If Integer.TryParse(pApp.Scalars("InjSteam_CombinedStreamProps").szValue, nNumInjSteamStreamCharacterization) Then
-                If nNumInjSteamStreamCharacterization = 2 Then
+            If Integer.TryParse(pApp.Scalars("InjSteam_CombinedStreamProps").szValue, combinedSteam) Then
+                If combinedSteam = 2 Then
                     ' An injection stream is counted only when combined properties is 2 and the
                     ' location parses to something other than 1.
-                    If Integer.TryParse(pApp.Scalars("InjSteam_Location50").szValue, nNumInjSteamStreams) Then
-                        If nNumInjSteamStreams <> 1 Then
+                    If Integer.TryParse(pApp.Scalars("InjSteam_Location50").szValue, steamLocation) Then
+                        If steamLocation <> 1 Then
                             pApp.NumberOfStreams = pApp.NumberOfStreams + 1
                         End If
                     End If

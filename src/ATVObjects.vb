@@ -35,7 +35,7 @@ Public Class ATVObjects
     ''' </summary>
     Public Function Add(ByVal pApp As IATVApp, ByRef szValue As ATVINTERFACESLib.ATVObject, ByVal VName As String, ByVal VType As String, _
                         Optional ByVal Required As Boolean = False, _
-                        Optional ByVal HelpID As Short = 0) As IATVObjectVB Implements IATVObjectsVB.Add '#4999 (VbScript)
+                        Optional ByVal HelpID As Short = 0) As IATVObjectVB Implements IATVObjectsVB.Add
         'create a new object
         Dim objNewMember As ATVObject
         objNewMember = New ATVObject
@@ -126,9 +126,9 @@ Public Class ATVObjects
         Dim DBNode As XmlElement
         Dim ao As ATVINTERFACESLib.ATVPersistence
         Dim ao1 As ATVINTERFACESLib.ATVObject
-        Dim xmlDocPlotFromDB As New XmlDocument
-        Dim PlotFromDBNode As XmlElement
-        Dim PlotFromDBNodes As DBS2NodeList
+        Dim propsDoc As New XmlDocument
+        Dim propsNode As XmlElement
+        Dim propsNodes As DBS2NodeList
 
         xDoc.LoadXml(XMLString)
         rootNode = xDoc.DocumentElement
@@ -148,11 +148,11 @@ Public Class ATVObjects
                             ao.LoadFromXMLString((DBNode.OuterXml))
                         ElseIf DBNode.GetAttribute("name").IndexOf("ASPENPROPERTIES", StringComparison.OrdinalIgnoreCase) >= 0 Then  'suppress the empty APS object loading from old compound xml file.
                             If String.IsNullOrEmpty(DBNode.OuterXml) = False Then
-                                xmlDocPlotFromDB.LoadXml((DBNode.OuterXml))
-                                PlotFromDBNode = xmlDocPlotFromDB.DocumentElement
-                                If PlotFromDBNode IsNot Nothing Then
-                                    PlotFromDBNodes = ATVDBSys2CoreclsGlobal_definst.getChildElementsByTagName(PlotFromDBNode, "*", 1)
-                                    If PlotFromDBNodes.Length > 0 Then
+                                propsDoc.LoadXml((DBNode.OuterXml))
+                                propsNode = propsDoc.DocumentElement
+                                If propsNode IsNot Nothing Then
+                                    propsNodes = ATVDBSys2CoreclsGlobal_definst.getChildElementsByTagName(propsNode, "*", 1)
+                                    If propsNodes.Length > 0 Then
                                         ao1 = New ATVAspenProperties
                                         ao = Add(mCol.Values(0).App, ao1, DBNode.GetAttribute("name"), "ATVAspenProps.ATVAspenProperties")
                                         ao.LoadFromXMLString((DBNode.OuterXml))

@@ -277,7 +277,7 @@ Public Class ATVScalar
             If UCase(Value) = UCase(mUom) Then Exit Property
             mUom = Value
             If mApp Is Nothing Then Exit Property
-            If mApp.DoCheck = True Then mApp.IsDirty = True 'MESADSR678467 set application status to dirty
+            If mApp.DoCheck = True Then mApp.IsDirty = True 'set application status to dirty
             Dim atvService As IATVService, convUom As ATVUOMCls
 
             mUom = GetValidUom(Value)
@@ -289,7 +289,7 @@ Public Class ATVScalar
             mConvert = False ' Temporarily disable the auto-conversion mechanism
             convUom = atvService.GetUom(mVType)
             ' An empty display value is skipped because CDouble("") would throw.
-            If Not convUom Is Nothing And Not szInp = "" Then 'MESADSR 755258 - Don't convert if szInp = ""
+            If Not convUom Is Nothing And Not szInp = "" Then 'Don't convert if szInp = ""
                 'here is where we set the unit, notice the call to convInpPureSI, if we had done just convInp at this point
                 'there would be a loss of precision
                 InpPureSI = convUom.ConvertUnit(CDouble(Inp), convUom.GetUOMIndex(mUom), convUom.DefaultUOM(9))
@@ -572,7 +572,7 @@ Public Class ATVScalar
             End If
         End Get
         Set(ByVal Value As String)
-            If mApp.DoCheck = True Then mApp.IsDirty = True 'MESADSR678467 set application status to dirty
+            If mApp.DoCheck = True Then mApp.IsDirty = True 'set application status to dirty
             SetInternalValuePureSI(Value)
         End Set
     End Property
@@ -616,7 +616,7 @@ Public Class ATVScalar
             ' An empty value clears the display value without conversion. Without a unit type, the
             ' SI string is copied through GetData and GetStringData unchanged.
             If (convUom Is Nothing) Or (Value = "") Then
-                If Value = "" Then 'MESADSR 696419
+                If Value = "" Then
                     szInp = Value
                 Else
                     szInp = GetStringData(InpPureSI, mCategory)
@@ -651,8 +651,8 @@ Public Class ATVScalar
         ' "Previous" and "Recent" are removed anywhere in the name. For example, "PreviousTubeOD"
         ' looks up "TubeOD". Quotes are doubled because DataTable.Select uses SQL-style string
         ' literals.
-        Dim strVariantName = VName.Replace("Previous", "").Replace("Recent", "")
-        Dim sel() As DataRow = mDataTable.Select("[Name] = '" & strVariantName.Replace("'", "''") & "'")
+        Dim variableName = VName.Replace("Previous", "").Replace("Recent", "")
+        Dim sel() As DataRow = mDataTable.Select("[Name] = '" & variableName.Replace("'", "''") & "'")
         If sel.Length = 0 Then Return VariableType
 
         Dim Category As String = sel(0)("VariableCategory").ToString().Trim()
@@ -699,7 +699,7 @@ Public Class ATVScalar
                 oldLogfile = oldFolderPath.Replace(".MDF", "_log.ldf")
                 newLogFile = newDBPath.Replace(".MDF", "_log.ldf")
                 File.Copy(oldLogfile, newLogFile)
-                '2009/8/6, APED1-545 make log file readable
+                '2009/8/6, make log file readable
                 Dim logFileInfo As New FileInfo(newLogFile)
                 If logFileInfo.IsReadOnly Then
                     logFileInfo.IsReadOnly = False
@@ -746,7 +746,7 @@ Public Class ATVScalar
 
 
         Dim parseValue As Double = 0.0
-        'DQMS #679516 Extract allowed UOM from UOM.MDF take decimal point value as round number in Aspen EDR.
+        'Extract allowed UOM from UOM.MDF take decimal point value as round number in Aspen EDR.
         Double.TryParse(orginValue, parseValue)
 
         Dim dp As Long = GetDecimalPoint()
@@ -822,7 +822,7 @@ Public Class ATVScalar
                     Case Else
                         Me.Source = ATVInterfacesVB.ATVDataSource.adInputTor
                 End Select
-            ElseIf CStr(Value) = m_InitialValue Then 'MESADSR655171
+            ElseIf CStr(Value) = m_InitialValue Then
                 Select Case mApp.Name
                     Case "Tasc", "Acol", "Aple", "Fire", "PlateFin", "CoilWound"
                         If m_InitialValue = "" Or m_InitialValue = "0" Then
@@ -878,7 +878,7 @@ Public Class ATVScalar
             End If
         End Get
         Set(ByVal Value As String)
-            If mApp.DoCheck = True Then mApp.IsDirty = True 'MESADSR678467 set application status to dirty
+            If mApp.DoCheck = True Then mApp.IsDirty = True 'set application status to dirty
             SetInternalValue(Value)
 
             If Not mArray Is Nothing Then
@@ -935,7 +935,7 @@ Public Class ATVScalar
             Dim atvService As IATVService, convUom As ATVUOMCls
             atvService = mApp.ATVService ' Create ATVService interface
             convUom = CType(atvService.GetUom(mVType), ATVUOMCls)
-            If (convUom Is Nothing) Or (Value = "") Then 'MESADSR 739415; cannot set szValuePureSI to Nothing; setter will fail with NullReferenceException
+            If (convUom Is Nothing) Or (Value = "") Then 'cannot set szValuePureSI to Nothing; setter will fail with NullReferenceException
                 szInpPureSI = Value
                 mConvert = True
                 Exit Property
@@ -1189,7 +1189,7 @@ Public Class ATVScalar
                 newStrScalar = mVName & newStrScalar
                 If Not mApp.Scalars(newStrScalar) Is Nothing Then
                     GetListText = mApp.Scalars(newStrScalar).Value
-                    'by request 80511 to change the retrived method's text from list to retrieve from results
+                    'change the retrived method's text from list to retrieve from results
                     Exit Function
                 End If
             End If
@@ -1206,7 +1206,7 @@ Public Class ATVScalar
                 If iindex <> -30000 Then
                     GetListText = alist.Item(iindex).Item
                 Else
-                    'Request N72416, Solution for CQWA - 377344 Read material name for the material list types
+                    'Read material name for the material list types
                     Select Case mVType
 
                         Case "MatGeneric", "MatGenericNoTeams", "HTFSMatGeneric", "HTFSMatGenericNoTeams"
@@ -1259,7 +1259,7 @@ Public Class ATVScalar
                     If DecimalPoints >= 0 Then
                         Trimmed = TrimDecimal(CDouble(szValue), DecimalPoints)
                     Else
-                        'DQMS #679516 Extract allowed UOM from UOM.MDF take decimal point value as round number in Aspen EDR.
+                        'Extract allowed UOM from UOM.MDF take decimal point value as round number in Aspen EDR.
                         myUOMObject = CType(atvService.GetUom(mVType), ATVUOMCls)
                         Trimmed = myUOMObject.Trim_Renamed(CDouble(szValue), myUOMObject.GetUOMIndex(Me.mUom), False)
                     End If
@@ -1318,8 +1318,8 @@ Public Class ATVScalar
 
     Public Sub LoadFromXElement(ByVal Xdoc As XElement)
         Dim Text As String
-        Const HC As String = vbTab & vbTab & vbTab & vbTab & vbTab & vbTab   'MESADSR265436
-        Const HC1 As String = vbTab & vbTab & vbTab & vbTab & vbTab     'MESADSR265436
+        Const HC As String = vbTab & vbTab & vbTab & vbTab & vbTab & vbTab
+        Const HC1 As String = vbTab & vbTab & vbTab & vbTab & vbTab
 
         For Each Nod As XElement In Xdoc.Nodes().OfType(Of XElement)()
             Text = RTrim(Nod.Value).Replace(Environment.NewLine, "").Trim()
@@ -1334,7 +1334,7 @@ Public Class ATVScalar
                     ' the other order, the first five characters of every six-character run would
                     ' be taken as the five-tab form. This mirrors the mapping applied in
                     ' SaveToXMLString.
-                    Text = Replace(Text, "??????", HC)    'MESADSR264032 HC1 and HC are internal chars
+                    Text = Replace(Text, "??????", HC)    'HC1 and HC are internal chars
                     Text = Replace(Text, "?????", HC1)
                     If Text = "" Then
                         ' SetField sets Source from the initial-value rules. A source element
@@ -1370,18 +1370,18 @@ Public Class ATVScalar
                     If Not String.IsNullOrEmpty(mUom) AndAlso Not String.IsNullOrEmpty(Text) AndAlso Not mUom.Equals(Text) AndAlso Not mUom.Equals("-") Then
 
                         Dim usUOM As ATVUOMCls = CType(CType(mApp.ATVService, IATVService).GetUom(mVType), ATVUOMCls)
-                        Dim isUOMMissing As Boolean = False
+                        Dim isUomKnown As Boolean = False
                         With usUOM
                             For i As Integer = 0 To .Count - 1
                                 ' The flag becomes True when the file's unit matches an entry in
                                 ' the unit list, compared case-insensitively. The load warning is
                                 ' added only when no entry matches.
                                 If DirectCast(.Coef(1, i), String).Trim().Equals(Text.Trim(), StringComparison.OrdinalIgnoreCase) Then
-                                    isUOMMissing = True
+                                    isUomKnown = True
                                 End If
                             Next
                         End With
-                        If (isUOMMissing = False) Then
+                        If (isUomKnown = False) Then
                             mApp.AddLoadWarning(String.Format(Localization.ATVDataServer.UOMMissing, Text, mVType, mVName))
                         End If
                     End If
@@ -1425,16 +1425,16 @@ Public Class ATVScalar
             Dim atvService As IATVService = DirectCast(mApp.ATVService, IATVService)
             Select Case mCategory
                 Case AtvDataType.adString
-                    Dim HC As String = vbTab & vbTab & vbTab & vbTab & vbTab & vbTab 'MESADSR265436
-                    Dim HC1 As String = vbTab & vbTab & vbTab & vbTab & vbTab 'MESADSR265436
+                    Dim HC As String = vbTab & vbTab & vbTab & vbTab & vbTab & vbTab
+                    Dim HC1 As String = vbTab & vbTab & vbTab & vbTab & vbTab
                     strValue = atvService.StripChr34(szValue)
 
                     ' The six-tab run contains the five-tab run, so it is tested first. Only one
                     ' kind of placeholder is applied per value, and the control-character rewrites
                     ' below are skipped when either one is.
-                    If InStr(1, strValue, HC) Then 'MESADSR 680960 replace subsitute characters by unused character combination
+                    If InStr(1, strValue, HC) Then 'replace subsitute characters by unused character combination
                         strValue = Replace(strValue, HC, "??????")
-                    ElseIf InStr(1, strValue, HC1) Then 'MESADSR 680960 replace subsitute characters by unused character combination
+                    ElseIf InStr(1, strValue, HC1) Then 'replace subsitute characters by unused character combination
                         strValue = Replace(strValue, HC1, "?????")
                     Else
                         ' Chr(30) and Chr(16) are control characters that XML 1.0 does not allow.
@@ -1868,7 +1868,7 @@ Public Class ATVScalar
 
                 Case Else
                     If mCategory = AtvDataType.adPQ Then
-                        'DQMS 696419/APED-1744:  the unit may be special character. we have replaced \_\ \_| |_/ joint. 
+                        'the unit may be special character. we have replaced \_\ \_| |_/ joint. 
                         .xlCell.Value = SpecialCharacterHelper.ReplaceUnitSpecialCode(mUom, False)
                     End If
 

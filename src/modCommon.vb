@@ -383,7 +383,6 @@ Module modCommon
         If Len_Renamed = 0 Then Return Nothing
 
         Do While True
-            'DOBITS-3061
             i = InStr(numCharacter, str_Renamed, delimit, vbTextCompare)
 
             If i = 0 Then
@@ -761,7 +760,7 @@ Module modCommon
     Public Function CorrectUnit(Service As ATVService, Unit As String, VariableType As String) As String
         Dim uom As String = Unit
 
-        'BDOJ2-527 changing m/c unit of measure used for display
+        'changing m/c unit of measure used for display
         If GetMajorVersion(Service.FileVersion) < CDec(38) Then
             If Unit = "N/m2" AndAlso VariableType = "Elasticity" Then
                 uom = "N/mm2"

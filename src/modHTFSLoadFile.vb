@@ -41,18 +41,18 @@ Module modHTFSLoadFile
         Dim iCase As Short
         Dim iDBCase As Object = 0
         Dim iEqpCase As Long
-        Dim iii As Object
+        Dim thermoSourcesVisited As Object
         Dim iIndex As Short
         Dim sFileExten As String
 
         Dim FailBackToInpFile As Boolean
         Dim DBNeedsUpdate(G_NUM_STREAMS) As Boolean
         Dim bStreamWasSwapped As Boolean = False
-        Dim sNEL40CompName As String
+        Dim parseLog As String
         Dim sTAICompName As String
         Dim sComposition As String
         Dim lngI As Short
-        Dim foundMechXExchanger As Boolean
+        Dim anyStreamNeedsTextInput As Boolean
 
         Dim xDoc As XDocument
         Dim thermalElem As XElement
@@ -302,7 +302,7 @@ Module modHTFSLoadFile
             Dim thermoDefinitionElem As Object
 
             iEqpCase = 0
-            iii = 0
+            thermoSourcesVisited = 0
             thermoDefinitionElem = 0
             ' Index 0 of DBNeedsUpdate is never used; streams run from 1 to G_NUM_STREAMS.
             For iChannel = 1 To G_NUM_STREAMS
@@ -438,11 +438,11 @@ Module modHTFSLoadFile
                         End If
                     Next
 
-                    ' iii is never reset between streams. Once any ThermoDataSource element has
+                    ' thermoSourcesVisited is never reset between streams. Once any ThermoDataSource element has
                     ' been visited for an earlier stream, the ThermoDefinitions path at the end of
                     ' this loop is skipped for every later stream.
                     For Each thermoSourceElem In thermoDataSourceElements
-                        iii = iii + 1
+                        thermoSourcesVisited = thermoSourcesVisited + 1
                         Dim sTDSName As String = thermoSourceElem.Attribute("Name").Value
                         'Finds the Correct Section
                         If sTDSName = sStreamSource Then
@@ -544,7 +544,7 @@ Module modHTFSLoadFile
 
                     Next thermoSourceElem
 
-                    If iii = 0 Then
+                    If thermoSourcesVisited = 0 Then
                         For Each thermoDefinitionsElem In thermoDefinitionsElements
                             Dim thermoDefElems = _
                                From elem In thermoDefinitionsElem.Descendants() _
@@ -725,19 +725,19 @@ Module modHTFSLoadFile
         ' The unit set is parsed from the input records in both the XML and plain-text cases.
         Dim hw = ParseInputForUnits(sProgramName, inputList, sUOMFromGeomInput)
 
-        foundMechXExchanger = False
+        anyStreamNeedsTextInput = False
         For iChannel = 1 To G_NUM_STREAMS
             If DBNeedsUpdate(iChannel) Then
-                foundMechXExchanger = True
+                anyStreamNeedsTextInput = True
                 Exit For
             End If
         Next iChannel
 
         ' The text input is parsed for components and compositions only when at least one stream
         ' is still unset.
-        If foundMechXExchanger Then
-            hw = ParseInputForNEL40(sProgramName, inputList, sNEL40CompName, colComponents)
-            hw = ParseInputForComposition(sProgramName, inputList, sNEL40CompName, colCompositions, sFlowUnitFromInput, iMassMoleFlag)
+        If anyStreamNeedsTextInput Then
+            hw = ParseInputForNEL40(sProgramName, inputList, parseLog, colComponents)
+            hw = ParseInputForComposition(sProgramName, inputList, parseLog, colCompositions, sFlowUnitFromInput, iMassMoleFlag)
             For iCase = 1 To G_NUM_STREAMS
                 If DBNeedsUpdate(iCase) Then
                     ' After a swap, flagged case 1 reads and writes stream 2, and any other

@@ -527,12 +527,12 @@ Module modPSFImport
 		Dim k As ATVPropertiesHelper.PropertiesHelper
 		Dim Lastset As Short
 		Dim JumpToCurveSet As Boolean
-		Dim JumpToCurveText As String
-		Dim JumpToCurveData As String
+		Dim rowTempText As String
+		Dim pointTempText As String
 
-		Dim LowerLoop As Short, UpperLoop As Short
-		Dim value2 As Short
-		Dim TempIndex As Short
+		Dim flatIndex As Short, liquid2Row As Short
+		Dim vaporRow As Short
+		Dim liquidRow As Short
 		Dim fVal As Single
 		Dim k1 As Short
 
@@ -626,9 +626,9 @@ Module modPSFImport
 					iPropCount = CType(iPropCount + 1, Short)
 					.Arrays("PressureReference").szValues2PureSI(CShort(iPropCount), CShort(0)) = (1000 * psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(303, 0))
 					.Arrays("PressureReference").Source2(CShort(iPropCount), CShort(0)) = ATVInterfacesVB.ATVDataSource.ADSUser
-					TempIndex = 0
-					value2 = 0
-					UpperLoop = 0
+					liquidRow = 0
+					vaporRow = 0
+					liquid2Row = 0
 					arTemperature.CurrentSet = iPropCount
 					arSpecificEnthalpy.CurrentSet = iPropCount
 					arVaporMassFraction.CurrentSet = iPropCount
@@ -653,20 +653,20 @@ Module modPSFImport
 					arLiquid2Viscosity.CurrentSet = iPropCount
 
 					For ihxLoopFinal = 1 To Lastset
-						LowerLoop = ihxLoopFinal
+						flatIndex = ihxLoopFinal
 						' The flat index of a point is (stream - 1) * SetsPerStream * SizePerSet +
 						' (set - 1) * SizePerSet + point. With 3 sets of 24 points, stream 2, set
 						' 2, point 5 gives 72 + 24 + 5 = 101. The result must fit in a Short, or
 						' the conversion throws.
-						LowerLoop = CType((iStream - 1) * arTemperature.SetsPerStream * arTemperature.SizePerSet + (iPropCount - 1) * arTemperature.SizePerSet + LowerLoop, Short)
+						flatIndex = CType((iStream - 1) * arTemperature.SetsPerStream * arTemperature.SizePerSet + (iPropCount - 1) * arTemperature.SizePerSet + flatIndex, Short)
 
-						JumpToCurveData = .ATVService.TrimNum(ATVInterfacesVB.CIntlSafeConversion.CIntlSafeDbl(psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(321, ihxLoopFinal - 1)), 4)
+						pointTempText = .ATVService.TrimNum(ATVInterfacesVB.CIntlSafeConversion.CIntlSafeDbl(psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(321, ihxLoopFinal - 1)), 4)
 						' A zero temperature at the next point ends the curve at the current
 						' point, so after the first point a temperature of exactly zero is never
 						' stored.
 						If ihxLoopFinal < Lastset Then
-							JumpToCurveText = .ATVService.TrimNum(ATVInterfacesVB.CIntlSafeConversion.CIntlSafeDbl(psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(321, ihxLoopFinal)), 4)
-							If CDbl(JumpToCurveText) = 0 Then
+							rowTempText = .ATVService.TrimNum(ATVInterfacesVB.CIntlSafeConversion.CIntlSafeDbl(psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(321, ihxLoopFinal)), 4)
+							If CDbl(rowTempText) = 0 Then
 								JumpToCurveSet = False
 								Lastset = ihxLoopFinal
 							Else
@@ -678,159 +678,159 @@ Module modPSFImport
 
 						' Temperature, enthalpy, vapour fraction and the molecular weights are
 						' read at the same index as the point.
-						arTemperature.szValuesPureSI(LowerLoop) = JumpToCurveData
+						arTemperature.szValuesPureSI(flatIndex) = pointTempText
 						fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(322, ihxLoopFinal - 1)
 						If CStr(HandleEmpty(fVal)) <> "" Then
 							' Enthalpy, specific heats and thermal conductivities are scaled by
 							' 1000. Densities, viscosities and surface tensions are stored as
 							' read.
-							arSpecificEnthalpy.szValuesPureSI(LowerLoop) = CStr(1000 * fVal)
+							arSpecificEnthalpy.szValuesPureSI(flatIndex) = CStr(1000 * fVal)
 						Else
-							arSpecificEnthalpy.szValuesPureSI(LowerLoop) = ""
+							arSpecificEnthalpy.szValuesPureSI(flatIndex) = ""
 						End If
 						fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(323, ihxLoopFinal - 1)
-						arVaporMassFraction.szValuesPureSI(LowerLoop) = HandleEmpty(fVal)
+						arVaporMassFraction.szValuesPureSI(flatIndex) = HandleEmpty(fVal)
 
 						fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(327, ihxLoopFinal - 1)
-						arLiquidMolecularWeight.szValuesPureSI(LowerLoop) = HandleEmpty(fVal)
+						arLiquidMolecularWeight.szValuesPureSI(flatIndex) = HandleEmpty(fVal)
 
 						fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(328, ihxLoopFinal - 1)
-						arVaporMolecularWeight.szValuesPureSI(LowerLoop) = HandleEmpty(fVal)
+						arVaporMolecularWeight.szValuesPureSI(flatIndex) = HandleEmpty(fVal)
 
 						fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(329, ihxLoopFinal - 1)
-						arLiquid2MolecularWeight.szValuesPureSI(LowerLoop) = HandleEmpty(fVal)
+						arLiquid2MolecularWeight.szValuesPureSI(flatIndex) = HandleEmpty(fVal)
 
 						' Liquid rows have their own index. A row is used only when its
 						' temperature, trimmed to 4 the same way, equals this point's temperature
 						' text. Points without a matching row keep the cleared liquid values.
-						JumpToCurveText = .ATVService.TrimNum(ATVInterfacesVB.CIntlSafeConversion.CIntlSafeDbl(psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(311, TempIndex)), 4)
-						If JumpToCurveData = JumpToCurveText And JumpToCurveData <> "" Then
-							fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(312, TempIndex)
-							arLiquidDensity.szValuesPureSI(LowerLoop) = HandleEmpty(fVal)
+						rowTempText = .ATVService.TrimNum(ATVInterfacesVB.CIntlSafeConversion.CIntlSafeDbl(psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(311, liquidRow)), 4)
+						If pointTempText = rowTempText And pointTempText <> "" Then
+							fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(312, liquidRow)
+							arLiquidDensity.szValuesPureSI(flatIndex) = HandleEmpty(fVal)
 
-							fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(313, TempIndex)
+							fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(313, liquidRow)
 							If CStr(HandleEmpty(fVal)) <> "" Then
-								arLiquidSpecificHeat.szValuesPureSI(LowerLoop) = CStr(1000 * HandleEmpty(fVal))
+								arLiquidSpecificHeat.szValuesPureSI(flatIndex) = CStr(1000 * HandleEmpty(fVal))
 							Else
-								arLiquidSpecificHeat.szValuesPureSI(LowerLoop) = ""
+								arLiquidSpecificHeat.szValuesPureSI(flatIndex) = ""
 							End If
 
-							fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(315, TempIndex)
+							fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(315, liquidRow)
 							If CStr(HandleEmpty(fVal)) <> "" Then
-								arLiquidThermalConductivity.szValuesPureSI(LowerLoop) = CStr(1000 * HandleEmpty(fVal))
+								arLiquidThermalConductivity.szValuesPureSI(flatIndex) = CStr(1000 * HandleEmpty(fVal))
 							Else
-								arLiquidThermalConductivity.szValuesPureSI(LowerLoop) = ""
+								arLiquidThermalConductivity.szValuesPureSI(flatIndex) = ""
 							End If
 
-							fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(314, TempIndex)
-							arLiquidViscosity.szValuesPureSI(LowerLoop) = HandleEmpty(fVal)
+							fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(314, liquidRow)
+							arLiquidViscosity.szValuesPureSI(flatIndex) = HandleEmpty(fVal)
 
-							fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(316, TempIndex)
-							arLiquidSurfaceTension.szValuesPureSI(LowerLoop) = HandleEmpty(fVal)
-							TempIndex = CType(TempIndex + 1, Short)
+							fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(316, liquidRow)
+							arLiquidSurfaceTension.szValuesPureSI(flatIndex) = HandleEmpty(fVal)
+							liquidRow = CType(liquidRow + 1, Short)
 						End If
 
 
-						' Vapour rows follow the same matching rule, with value2 as their own
+						' Vapour rows follow the same matching rule, with vaporRow as their own
 						' index.
-						JumpToCurveText = .ATVService.TrimNum(ATVInterfacesVB.CIntlSafeConversion.CIntlSafeDbl(psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(331, value2)), 4)
-						If JumpToCurveData = JumpToCurveText And JumpToCurveData <> "" Then
-							fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(332, value2)
-							arVaporDensity.szValuesPureSI(LowerLoop) = HandleEmpty(fVal)
+						rowTempText = .ATVService.TrimNum(ATVInterfacesVB.CIntlSafeConversion.CIntlSafeDbl(psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(331, vaporRow)), 4)
+						If pointTempText = rowTempText And pointTempText <> "" Then
+							fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(332, vaporRow)
+							arVaporDensity.szValuesPureSI(flatIndex) = HandleEmpty(fVal)
 
-							fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(333, value2)
+							fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(333, vaporRow)
 							If CStr(HandleEmpty(fVal)) <> "" Then
-								arVaporSpecificHeat.szValuesPureSI(LowerLoop) = CStr(1000 * HandleEmpty(fVal))
+								arVaporSpecificHeat.szValuesPureSI(flatIndex) = CStr(1000 * HandleEmpty(fVal))
 							Else
-								arVaporSpecificHeat.szValuesPureSI(LowerLoop) = ""
+								arVaporSpecificHeat.szValuesPureSI(flatIndex) = ""
 							End If
 
-							fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(335, value2)
+							fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(335, vaporRow)
 							If CStr(HandleEmpty(fVal)) <> "" Then
-								arVaporThermalConductivity.szValuesPureSI(LowerLoop) = CStr(1000 * HandleEmpty(fVal))
+								arVaporThermalConductivity.szValuesPureSI(flatIndex) = CStr(1000 * HandleEmpty(fVal))
 							Else
-								arVaporThermalConductivity.szValuesPureSI(LowerLoop) = ""
+								arVaporThermalConductivity.szValuesPureSI(flatIndex) = ""
 							End If
 
-							fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(334, value2)
-							arVaporViscosity.szValuesPureSI(LowerLoop) = HandleEmpty(fVal)
-							value2 = CType(value2 + 1, Short)
+							fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(334, vaporRow)
+							arVaporViscosity.szValuesPureSI(flatIndex) = HandleEmpty(fVal)
+							vaporRow = CType(vaporRow + 1, Short)
 						End If
 
 						' Second-liquid rows are not matched by temperature. Any non-empty row is
 						' taken by the next point in order.
-						JumpToCurveText = .ATVService.TrimNum(ATVInterfacesVB.CIntlSafeConversion.CIntlSafeDbl(psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(341, UpperLoop)), 4)
-						If JumpToCurveText <> "" Then
-							fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(330, UpperLoop)
-							arLiquid2MassFraction.szValuesPureSI(LowerLoop) = HandleEmpty(fVal)
+						rowTempText = .ATVService.TrimNum(ATVInterfacesVB.CIntlSafeConversion.CIntlSafeDbl(psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(341, liquid2Row)), 4)
+						If rowTempText <> "" Then
+							fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(330, liquid2Row)
+							arLiquid2MassFraction.szValuesPureSI(flatIndex) = HandleEmpty(fVal)
 
-							fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(342, UpperLoop)
-							arLiquid2Density.szValuesPureSI(LowerLoop) = HandleEmpty(fVal)
+							fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(342, liquid2Row)
+							arLiquid2Density.szValuesPureSI(flatIndex) = HandleEmpty(fVal)
 
-							fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(343, UpperLoop)
+							fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(343, liquid2Row)
 							If CStr(HandleEmpty(fVal)) <> "" Then
-								arLiquid2SpecificHeat.szValuesPureSI(LowerLoop) = CStr(1000 * HandleEmpty(fVal))
+								arLiquid2SpecificHeat.szValuesPureSI(flatIndex) = CStr(1000 * HandleEmpty(fVal))
 							Else
-								arLiquid2SpecificHeat.szValuesPureSI(LowerLoop) = ""
+								arLiquid2SpecificHeat.szValuesPureSI(flatIndex) = ""
 							End If
 
-							fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(345, UpperLoop)
+							fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(345, liquid2Row)
 							If CStr(HandleEmpty(fVal)) <> "" Then
-								arLiquid2ThermalConductivity.szValuesPureSI(LowerLoop) = CStr(1000 * HandleEmpty(fVal))
+								arLiquid2ThermalConductivity.szValuesPureSI(flatIndex) = CStr(1000 * HandleEmpty(fVal))
 							Else
-								arLiquid2ThermalConductivity.szValuesPureSI(LowerLoop) = ""
+								arLiquid2ThermalConductivity.szValuesPureSI(flatIndex) = ""
 							End If
 
-							fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(344, UpperLoop)
-							arLiquid2Viscosity.szValuesPureSI(LowerLoop) = HandleEmpty(fVal)
+							fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(344, liquid2Row)
+							arLiquid2Viscosity.szValuesPureSI(flatIndex) = HandleEmpty(fVal)
 
-							fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(346, UpperLoop)
-							arLiquid2SurfaceTension.szValuesPureSI(LowerLoop) = HandleEmpty(fVal)
-							UpperLoop = CType(UpperLoop + 1, Short)
+							fVal = psfScanner.Streams(iStrm).PropertySets(ihxLoop - 1).FileData.fn_fGetNumberedValue(346, liquid2Row)
+							arLiquid2SurfaceTension.szValuesPureSI(flatIndex) = HandleEmpty(fVal)
+							liquid2Row = CType(liquid2Row + 1, Short)
 						End If
 						' Every stored point is marked as user data in all arrays, including cells
 						' left empty.
-						arTemperature.Source(LowerLoop) = ATVInterfacesVB.ATVDataSource.ADSUser
+						arTemperature.Source(flatIndex) = ATVInterfacesVB.ATVDataSource.ADSUser
 
-						arLiquidDensity.Source(LowerLoop) = ATVInterfacesVB.ATVDataSource.ADSUser
+						arLiquidDensity.Source(flatIndex) = ATVInterfacesVB.ATVDataSource.ADSUser
 
-						arLiquidSpecificHeat.Source(LowerLoop) = ATVInterfacesVB.ATVDataSource.ADSUser
+						arLiquidSpecificHeat.Source(flatIndex) = ATVInterfacesVB.ATVDataSource.ADSUser
 
-						arLiquidThermalConductivity.Source(LowerLoop) = ATVInterfacesVB.ATVDataSource.ADSUser
+						arLiquidThermalConductivity.Source(flatIndex) = ATVInterfacesVB.ATVDataSource.ADSUser
 
-						arLiquidViscosity.Source(LowerLoop) = ATVInterfacesVB.ATVDataSource.ADSUser
+						arLiquidViscosity.Source(flatIndex) = ATVInterfacesVB.ATVDataSource.ADSUser
 
-						arLiquidSurfaceTension.Source(LowerLoop) = ATVInterfacesVB.ATVDataSource.ADSUser
+						arLiquidSurfaceTension.Source(flatIndex) = ATVInterfacesVB.ATVDataSource.ADSUser
 
-						arLiquidMolecularWeight.Source(LowerLoop) = ATVInterfacesVB.ATVDataSource.ADSUser
+						arLiquidMolecularWeight.Source(flatIndex) = ATVInterfacesVB.ATVDataSource.ADSUser
 
-						arSpecificEnthalpy.Source(LowerLoop) = ATVInterfacesVB.ATVDataSource.ADSUser
+						arSpecificEnthalpy.Source(flatIndex) = ATVInterfacesVB.ATVDataSource.ADSUser
 
-						arVaporMassFraction.Source(LowerLoop) = ATVInterfacesVB.ATVDataSource.ADSUser
+						arVaporMassFraction.Source(flatIndex) = ATVInterfacesVB.ATVDataSource.ADSUser
 
-						arVaporDensity.Source(LowerLoop) = ATVInterfacesVB.ATVDataSource.ADSUser
+						arVaporDensity.Source(flatIndex) = ATVInterfacesVB.ATVDataSource.ADSUser
 
-						arVaporSpecificHeat.Source(LowerLoop) = ATVInterfacesVB.ATVDataSource.ADSUser
+						arVaporSpecificHeat.Source(flatIndex) = ATVInterfacesVB.ATVDataSource.ADSUser
 
-						arVaporViscosity.Source(LowerLoop) = ATVInterfacesVB.ATVDataSource.ADSUser
+						arVaporViscosity.Source(flatIndex) = ATVInterfacesVB.ATVDataSource.ADSUser
 
-						arVaporThermalConductivity.Source(LowerLoop) = ATVInterfacesVB.ATVDataSource.ADSUser
+						arVaporThermalConductivity.Source(flatIndex) = ATVInterfacesVB.ATVDataSource.ADSUser
 
-						arVaporMolecularWeight.Source(LowerLoop) = ATVInterfacesVB.ATVDataSource.ADSUser
+						arVaporMolecularWeight.Source(flatIndex) = ATVInterfacesVB.ATVDataSource.ADSUser
 
-						arLiquid2Density.Source(LowerLoop) = ATVInterfacesVB.ATVDataSource.ADSUser
+						arLiquid2Density.Source(flatIndex) = ATVInterfacesVB.ATVDataSource.ADSUser
 
-						arLiquid2MassFraction.Source(LowerLoop) = ATVInterfacesVB.ATVDataSource.ADSUser
+						arLiquid2MassFraction.Source(flatIndex) = ATVInterfacesVB.ATVDataSource.ADSUser
 
-						arLiquid2MolecularWeight.Source(LowerLoop) = ATVInterfacesVB.ATVDataSource.ADSUser
+						arLiquid2MolecularWeight.Source(flatIndex) = ATVInterfacesVB.ATVDataSource.ADSUser
 
-						arLiquid2SpecificHeat.Source(LowerLoop) = ATVInterfacesVB.ATVDataSource.ADSUser
+						arLiquid2SpecificHeat.Source(flatIndex) = ATVInterfacesVB.ATVDataSource.ADSUser
 
-						arLiquid2SurfaceTension.Source(LowerLoop) = ATVInterfacesVB.ATVDataSource.ADSUser
+						arLiquid2SurfaceTension.Source(flatIndex) = ATVInterfacesVB.ATVDataSource.ADSUser
 
-						arLiquid2ThermalConductivity.Source(LowerLoop) = ATVInterfacesVB.ATVDataSource.ADSUser
+						arLiquid2ThermalConductivity.Source(flatIndex) = ATVInterfacesVB.ATVDataSource.ADSUser
 
-						arLiquid2Viscosity.Source(LowerLoop) = ATVInterfacesVB.ATVDataSource.ADSUser
+						arLiquid2Viscosity.Source(flatIndex) = ATVInterfacesVB.ATVDataSource.ADSUser
 
 						' The For bound is evaluated only once, so shortening Lastset does not end
 						' the loop by itself; this exit does.

@@ -45,8 +45,8 @@ Friend Module modTeamsHelper
         If pArrMsg IsNot Nothing Then
             Dim cmessage As String = String.Empty
             Dim s As String = String.Empty
-            Dim spiltCMessage() As String
-            Dim lines() As String
+            Dim messageLines() As String
+            Dim words() As String
 
             Dim arrSize As Short = pArrMsg.GetSize()
             For i As Short = 1 To arrSize
@@ -55,10 +55,10 @@ Friend Module modTeamsHelper
                 cmessage = App.GetCalculationMessage(i)
                 ' Only the first line of each message is read. Its second space-separated token is
                 ' the code, so a first line "Msg 922 text" gives 922.
-                spiltCMessage = cmessage.Split(System.Environment.NewLine.ToCharArray())
-                lines = spiltCMessage(0).Split(" "c)
-                If lines.Length > 1 Then
-                    s = lines(1)
+                messageLines = cmessage.Split(System.Environment.NewLine.ToCharArray())
+                words = messageLines(0).Split(" "c)
+                If words.Length > 1 Then
+                    s = words(1)
                 End If
                 Dim x As Integer = 0
                 If Integer.TryParse(s, x) Then

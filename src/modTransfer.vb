@@ -95,7 +95,7 @@ Module modTransfer
         Dim ApplFlag As Double
         Dim ApplCases() As Short
         Dim PresTemp As Double
-        Dim BumbleBee As String
+        Dim swapValue As String
         Dim LogFile As Integer
         LogFile = -1
         If sapp.UomSet = enumUomSet.usMetric Then pApp.Scalars("DesignDimUnits").Value("") = enumDimUnits.dimmm
@@ -488,45 +488,45 @@ Module modTransfer
                 ' array. It works on the already remapped target layout, not on the 23-point
                 ' source layout.
                 For i = 1 To 24
-                    BumbleBee = pApp.Arrays("HtldEnthHS").szValues(i + 24)
+                    swapValue = pApp.Arrays("HtldEnthHS").szValues(i + 24)
                     pApp.Arrays("HtldEnthHS").szValues(i + 24) = pApp.Arrays("HtldEnthHS").szValues(i + 48)
-                    pApp.Arrays("HtldEnthHS").szValues(i + 48) = BumbleBee
-                    BumbleBee = pApp.Arrays("ViscLiqHS").szValues(i + 24)
+                    pApp.Arrays("HtldEnthHS").szValues(i + 48) = swapValue
+                    swapValue = pApp.Arrays("ViscLiqHS").szValues(i + 24)
                     pApp.Arrays("ViscLiqHS").szValues(i + 24) = pApp.Arrays("ViscLiqHS").szValues(i + 48)
-                    pApp.Arrays("ViscLiqHS").szValues(i + 48) = BumbleBee
-                    BumbleBee = pApp.Arrays("ViscVapHS").szValues(i + 24)
+                    pApp.Arrays("ViscLiqHS").szValues(i + 48) = swapValue
+                    swapValue = pApp.Arrays("ViscVapHS").szValues(i + 24)
                     pApp.Arrays("ViscVapHS").szValues(i + 24) = pApp.Arrays("ViscVapHS").szValues(i + 48)
-                    pApp.Arrays("ViscVapHS").szValues(i + 48) = BumbleBee
-                    BumbleBee = pApp.Arrays("ThCoLiqHS").szValues(i + 24)
+                    pApp.Arrays("ViscVapHS").szValues(i + 48) = swapValue
+                    swapValue = pApp.Arrays("ThCoLiqHS").szValues(i + 24)
                     pApp.Arrays("ThCoLiqHS").szValues(i + 24) = pApp.Arrays("ThCoLiqHS").szValues(i + 48)
-                    pApp.Arrays("ThCoLiqHS").szValues(i + 48) = BumbleBee
-                    BumbleBee = pApp.Arrays("ThCoVapHS").szValues(i + 24)
+                    pApp.Arrays("ThCoLiqHS").szValues(i + 48) = swapValue
+                    swapValue = pApp.Arrays("ThCoVapHS").szValues(i + 24)
                     pApp.Arrays("ThCoVapHS").szValues(i + 24) = pApp.Arrays("ThCoVapHS").szValues(i + 48)
-                    pApp.Arrays("ThCoVapHS").szValues(i + 48) = BumbleBee
-                    BumbleBee = pApp.Arrays("DensLiqHS").szValues(i + 24)
+                    pApp.Arrays("ThCoVapHS").szValues(i + 48) = swapValue
+                    swapValue = pApp.Arrays("DensLiqHS").szValues(i + 24)
                     pApp.Arrays("DensLiqHS").szValues(i + 24) = pApp.Arrays("DensLiqHS").szValues(i + 48)
-                    pApp.Arrays("DensLiqHS").szValues(i + 48) = BumbleBee
-                    BumbleBee = pApp.Arrays("DensVapHS").szValues(i + 24)
+                    pApp.Arrays("DensLiqHS").szValues(i + 48) = swapValue
+                    swapValue = pApp.Arrays("DensVapHS").szValues(i + 24)
                     pApp.Arrays("DensVapHS").szValues(i + 24) = pApp.Arrays("DensVapHS").szValues(i + 48)
-                    pApp.Arrays("DensVapHS").szValues(i + 48) = BumbleBee
-                    BumbleBee = pApp.Arrays("SpHtLiqHS").szValues(i + 24)
+                    pApp.Arrays("DensVapHS").szValues(i + 48) = swapValue
+                    swapValue = pApp.Arrays("SpHtLiqHS").szValues(i + 24)
                     pApp.Arrays("SpHtLiqHS").szValues(i + 24) = pApp.Arrays("SpHtLiqHS").szValues(i + 48)
-                    pApp.Arrays("SpHtLiqHS").szValues(i + 48) = BumbleBee
-                    BumbleBee = pApp.Arrays("SpHtVapHS").szValues(i + 24)
+                    pApp.Arrays("SpHtLiqHS").szValues(i + 48) = swapValue
+                    swapValue = pApp.Arrays("SpHtVapHS").szValues(i + 24)
                     pApp.Arrays("SpHtVapHS").szValues(i + 24) = pApp.Arrays("SpHtVapHS").szValues(i + 48)
-                    pApp.Arrays("SpHtVapHS").szValues(i + 48) = BumbleBee
-                    BumbleBee = pApp.Arrays("TempHS").szValues(i + 24)
+                    pApp.Arrays("SpHtVapHS").szValues(i + 48) = swapValue
+                    swapValue = pApp.Arrays("TempHS").szValues(i + 24)
                     pApp.Arrays("TempHS").szValues(i + 24) = pApp.Arrays("TempHS").szValues(i + 48)
-                    pApp.Arrays("TempHS").szValues(i + 48) = BumbleBee
-                    BumbleBee = pApp.Arrays("VapFrcHS").szValues(i + 24)
+                    pApp.Arrays("TempHS").szValues(i + 48) = swapValue
+                    swapValue = pApp.Arrays("VapFrcHS").szValues(i + 24)
                     pApp.Arrays("VapFrcHS").szValues(i + 24) = pApp.Arrays("VapFrcHS").szValues(i + 48)
-                    pApp.Arrays("VapFrcHS").szValues(i + 48) = BumbleBee
-                    BumbleBee = pApp.Arrays("MolWtVapHS").szValues(i + 24)
+                    pApp.Arrays("VapFrcHS").szValues(i + 48) = swapValue
+                    swapValue = pApp.Arrays("MolWtVapHS").szValues(i + 24)
                     pApp.Arrays("MolWtVapHS").szValues(i + 24) = pApp.Arrays("MolWtVapHS").szValues(i + 48)
-                    pApp.Arrays("MolWtVapHS").szValues(i + 48) = BumbleBee
-                    BumbleBee = pApp.Arrays("SuTeLiqHS").szValues(i + 24)
+                    pApp.Arrays("MolWtVapHS").szValues(i + 48) = swapValue
+                    swapValue = pApp.Arrays("SuTeLiqHS").szValues(i + 24)
                     pApp.Arrays("SuTeLiqHS").szValues(i + 24) = pApp.Arrays("SuTeLiqHS").szValues(i + 48)
-                    pApp.Arrays("SuTeLiqHS").szValues(i + 48) = BumbleBee
+                    pApp.Arrays("SuTeLiqHS").szValues(i + 48) = swapValue
                 Next i
             End If
         End If
@@ -621,45 +621,45 @@ Module modTransfer
             End If
             If ApplCaseCS = 1 Then
                 For i = 1 To 24
-                    BumbleBee = pApp.Arrays("HtldEnthCS").szValues(i + 24)
+                    swapValue = pApp.Arrays("HtldEnthCS").szValues(i + 24)
                     pApp.Arrays("HtldEnthCS").szValues(i + 24) = pApp.Arrays("HtldEnthCS").szValues(i + 48)
-                    pApp.Arrays("HtldEnthCS").szValues(i + 48) = BumbleBee
-                    BumbleBee = pApp.Arrays("ViscLiqCS").szValues(i + 24)
+                    pApp.Arrays("HtldEnthCS").szValues(i + 48) = swapValue
+                    swapValue = pApp.Arrays("ViscLiqCS").szValues(i + 24)
                     pApp.Arrays("ViscLiqCS").szValues(i + 24) = pApp.Arrays("ViscLiqCS").szValues(i + 48)
-                    pApp.Arrays("ViscLiqCS").szValues(i + 48) = BumbleBee
-                    BumbleBee = pApp.Arrays("ViscVapCS").szValues(i + 24)
+                    pApp.Arrays("ViscLiqCS").szValues(i + 48) = swapValue
+                    swapValue = pApp.Arrays("ViscVapCS").szValues(i + 24)
                     pApp.Arrays("ViscVapCS").szValues(i + 24) = pApp.Arrays("ViscVapCS").szValues(i + 48)
-                    pApp.Arrays("ViscVapCS").szValues(i + 48) = BumbleBee
-                    BumbleBee = pApp.Arrays("ThCoLiqCS").szValues(i + 24)
+                    pApp.Arrays("ViscVapCS").szValues(i + 48) = swapValue
+                    swapValue = pApp.Arrays("ThCoLiqCS").szValues(i + 24)
                     pApp.Arrays("ThCoLiqCS").szValues(i + 24) = pApp.Arrays("ThCoLiqCS").szValues(i + 48)
-                    pApp.Arrays("ThCoLiqCS").szValues(i + 48) = BumbleBee
-                    BumbleBee = pApp.Arrays("ThCoVapCS").szValues(i + 24)
+                    pApp.Arrays("ThCoLiqCS").szValues(i + 48) = swapValue
+                    swapValue = pApp.Arrays("ThCoVapCS").szValues(i + 24)
                     pApp.Arrays("ThCoVapCS").szValues(i + 24) = pApp.Arrays("ThCoVapCS").szValues(i + 48)
-                    pApp.Arrays("ThCoVapCS").szValues(i + 48) = BumbleBee
-                    BumbleBee = pApp.Arrays("DensLiqCS").szValues(i + 24)
+                    pApp.Arrays("ThCoVapCS").szValues(i + 48) = swapValue
+                    swapValue = pApp.Arrays("DensLiqCS").szValues(i + 24)
                     pApp.Arrays("DensLiqCS").szValues(i + 24) = pApp.Arrays("DensLiqCS").szValues(i + 48)
-                    pApp.Arrays("DensLiqCS").szValues(i + 48) = BumbleBee
-                    BumbleBee = pApp.Arrays("DensVapCS").szValues(i + 24)
+                    pApp.Arrays("DensLiqCS").szValues(i + 48) = swapValue
+                    swapValue = pApp.Arrays("DensVapCS").szValues(i + 24)
                     pApp.Arrays("DensVapCS").szValues(i + 24) = pApp.Arrays("DensVapCS").szValues(i + 48)
-                    pApp.Arrays("DensVapCS").szValues(i + 48) = BumbleBee
-                    BumbleBee = pApp.Arrays("SpHtLiqCS").szValues(i + 24)
+                    pApp.Arrays("DensVapCS").szValues(i + 48) = swapValue
+                    swapValue = pApp.Arrays("SpHtLiqCS").szValues(i + 24)
                     pApp.Arrays("SpHtLiqCS").szValues(i + 24) = pApp.Arrays("SpHtLiqCS").szValues(i + 48)
-                    pApp.Arrays("SpHtLiqCS").szValues(i + 48) = BumbleBee
-                    BumbleBee = pApp.Arrays("SpHtVapCS").szValues(i + 24)
+                    pApp.Arrays("SpHtLiqCS").szValues(i + 48) = swapValue
+                    swapValue = pApp.Arrays("SpHtVapCS").szValues(i + 24)
                     pApp.Arrays("SpHtVapCS").szValues(i + 24) = pApp.Arrays("SpHtVapCS").szValues(i + 48)
-                    pApp.Arrays("SpHtVapCS").szValues(i + 48) = BumbleBee
-                    BumbleBee = pApp.Arrays("TempCS").szValues(i + 24)
+                    pApp.Arrays("SpHtVapCS").szValues(i + 48) = swapValue
+                    swapValue = pApp.Arrays("TempCS").szValues(i + 24)
                     pApp.Arrays("TempCS").szValues(i + 24) = pApp.Arrays("TempCS").szValues(i + 48)
-                    pApp.Arrays("TempCS").szValues(i + 48) = BumbleBee
-                    BumbleBee = pApp.Arrays("VapFrcCS").szValues(i + 24)
+                    pApp.Arrays("TempCS").szValues(i + 48) = swapValue
+                    swapValue = pApp.Arrays("VapFrcCS").szValues(i + 24)
                     pApp.Arrays("VapFrcCS").szValues(i + 24) = pApp.Arrays("VapFrcCS").szValues(i + 48)
-                    pApp.Arrays("VapFrcCS").szValues(i + 48) = BumbleBee
-                    BumbleBee = pApp.Arrays("MolWtVapCS").szValues(i + 24)
+                    pApp.Arrays("VapFrcCS").szValues(i + 48) = swapValue
+                    swapValue = pApp.Arrays("MolWtVapCS").szValues(i + 24)
                     pApp.Arrays("MolWtVapCS").szValues(i + 24) = pApp.Arrays("MolWtVapCS").szValues(i + 48)
-                    pApp.Arrays("MolWtVapCS").szValues(i + 48) = BumbleBee
-                    BumbleBee = pApp.Arrays("SuTeLiqCS").szValues(i + 24)
+                    pApp.Arrays("MolWtVapCS").szValues(i + 48) = swapValue
+                    swapValue = pApp.Arrays("SuTeLiqCS").szValues(i + 24)
                     pApp.Arrays("SuTeLiqCS").szValues(i + 24) = pApp.Arrays("SuTeLiqCS").szValues(i + 48)
-                    pApp.Arrays("SuTeLiqCS").szValues(i + 48) = BumbleBee
+                    pApp.Arrays("SuTeLiqCS").szValues(i + 48) = swapValue
                 Next i
             End If
         End If
@@ -959,7 +959,7 @@ Module modTransfer
         Dim Applflag As Double
         Dim ApplCase As Short
         Dim PresTemp As Double
-        Dim BumbleBee As String
+        Dim swapValue As String
         Dim LogFile As Integer
         LogFile = -1
         pApp.Scalars("OptPathOffset").Value("") = 0
@@ -1350,57 +1350,57 @@ Module modTransfer
         ' branch it keeps its initial 0.
         If ApplCase = 1 Then
             For i = 1 To 24
-                BumbleBee = pApp.Arrays("HtldEnthTS").szValues(i + 24)
+                swapValue = pApp.Arrays("HtldEnthTS").szValues(i + 24)
                 pApp.Arrays("HtldEnthTS").szValues(i + 24) = pApp.Arrays("HtldEnthTS").szValues(i + 48)
-                pApp.Arrays("HtldEnthTS").szValues(i + 48) = BumbleBee
+                pApp.Arrays("HtldEnthTS").szValues(i + 48) = swapValue
 
-                BumbleBee = pApp.Arrays("ViscLiqTS").szValues(i + 24)
+                swapValue = pApp.Arrays("ViscLiqTS").szValues(i + 24)
                 pApp.Arrays("ViscLiqTS").szValues(i + 24) = pApp.Arrays("ViscLiqTS").szValues(i + 48)
-                pApp.Arrays("ViscLiqTS").szValues(i + 48) = BumbleBee
+                pApp.Arrays("ViscLiqTS").szValues(i + 48) = swapValue
 
-                BumbleBee = pApp.Arrays("ViscVapTS").szValues(i + 24)
+                swapValue = pApp.Arrays("ViscVapTS").szValues(i + 24)
                 pApp.Arrays("ViscVapTS").szValues(i + 24) = pApp.Arrays("ViscVapTS").szValues(i + 48)
-                pApp.Arrays("ViscVapTS").szValues(i + 48) = BumbleBee
+                pApp.Arrays("ViscVapTS").szValues(i + 48) = swapValue
 
-                BumbleBee = pApp.Arrays("ThCoLiqTS").szValues(i + 24)
+                swapValue = pApp.Arrays("ThCoLiqTS").szValues(i + 24)
                 pApp.Arrays("ThCoLiqTS").szValues(i + 24) = pApp.Arrays("ThCoLiqTS").szValues(i + 48)
-                pApp.Arrays("ThCoLiqTS").szValues(i + 48) = BumbleBee
+                pApp.Arrays("ThCoLiqTS").szValues(i + 48) = swapValue
 
-                BumbleBee = pApp.Arrays("ThCoVapTS").szValues(i + 24)
+                swapValue = pApp.Arrays("ThCoVapTS").szValues(i + 24)
                 pApp.Arrays("ThCoVapTS").szValues(i + 24) = pApp.Arrays("ThCoVapTS").szValues(i + 48)
-                pApp.Arrays("ThCoVapTS").szValues(i + 48) = BumbleBee
+                pApp.Arrays("ThCoVapTS").szValues(i + 48) = swapValue
 
-                BumbleBee = pApp.Arrays("DensLiqTS").szValues(i + 24)
+                swapValue = pApp.Arrays("DensLiqTS").szValues(i + 24)
                 pApp.Arrays("DensLiqTS").szValues(i + 24) = pApp.Arrays("DensLiqTS").szValues(i + 48)
-                pApp.Arrays("DensLiqTS").szValues(i + 48) = BumbleBee
+                pApp.Arrays("DensLiqTS").szValues(i + 48) = swapValue
 
-                BumbleBee = pApp.Arrays("DensVapTS").szValues(i + 24)
+                swapValue = pApp.Arrays("DensVapTS").szValues(i + 24)
                 pApp.Arrays("DensVapTS").szValues(i + 24) = pApp.Arrays("DensVapTS").szValues(i + 48)
-                pApp.Arrays("DensVapTS").szValues(i + 48) = BumbleBee
+                pApp.Arrays("DensVapTS").szValues(i + 48) = swapValue
 
-                BumbleBee = pApp.Arrays("SpHtLiqTS").szValues(i + 24)
+                swapValue = pApp.Arrays("SpHtLiqTS").szValues(i + 24)
                 pApp.Arrays("SpHtLiqTS").szValues(i + 24) = pApp.Arrays("SpHtLiqTS").szValues(i + 48)
-                pApp.Arrays("SpHtLiqTS").szValues(i + 48) = BumbleBee
+                pApp.Arrays("SpHtLiqTS").szValues(i + 48) = swapValue
 
-                BumbleBee = pApp.Arrays("SpHtVapTS").szValues(i + 24)
+                swapValue = pApp.Arrays("SpHtVapTS").szValues(i + 24)
                 pApp.Arrays("SpHtVapTS").szValues(i + 24) = pApp.Arrays("SpHtVapTS").szValues(i + 48)
-                pApp.Arrays("SpHtVapTS").szValues(i + 48) = BumbleBee
+                pApp.Arrays("SpHtVapTS").szValues(i + 48) = swapValue
 
-                BumbleBee = pApp.Arrays("TempTS").szValues(i + 24)
+                swapValue = pApp.Arrays("TempTS").szValues(i + 24)
                 pApp.Arrays("TempTS").szValues(i + 24) = pApp.Arrays("TempTS").szValues(i + 48)
-                pApp.Arrays("TempTS").szValues(i + 48) = BumbleBee
+                pApp.Arrays("TempTS").szValues(i + 48) = swapValue
 
-                BumbleBee = pApp.Arrays("VapFrcTS").szValues(i + 24)
+                swapValue = pApp.Arrays("VapFrcTS").szValues(i + 24)
                 pApp.Arrays("VapFrcTS").szValues(i + 24) = pApp.Arrays("VapFrcTS").szValues(i + 48)
-                pApp.Arrays("VapFrcTS").szValues(i + 48) = BumbleBee
+                pApp.Arrays("VapFrcTS").szValues(i + 48) = swapValue
 
-                BumbleBee = pApp.Arrays("MolWtVapTS").szValues(i + 24)
+                swapValue = pApp.Arrays("MolWtVapTS").szValues(i + 24)
                 pApp.Arrays("MolWtVapTS").szValues(i + 24) = pApp.Arrays("MolWtVapTS").szValues(i + 48)
-                pApp.Arrays("MolWtVapTS").szValues(i + 48) = BumbleBee
+                pApp.Arrays("MolWtVapTS").szValues(i + 48) = swapValue
 
-                BumbleBee = pApp.Arrays("SuTeLiqTS").szValues(i + 24)
+                swapValue = pApp.Arrays("SuTeLiqTS").szValues(i + 24)
                 pApp.Arrays("SuTeLiqTS").szValues(i + 24) = pApp.Arrays("SuTeLiqTS").szValues(i + 48)
-                pApp.Arrays("SuTeLiqTS").szValues(i + 48) = BumbleBee
+                pApp.Arrays("SuTeLiqTS").szValues(i + 48) = swapValue
 
             Next i
         End If

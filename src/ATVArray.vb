@@ -258,9 +258,9 @@ Partial Public Class ATVArray
 
     Public Overridable Property Param(Optional ByVal Index As Short = 1) As Integer
         Get
-            Dim retval As Boolean
+            Dim wasAbsIndex As Boolean
 
-            Index = GetAbsIndex(Index, retval)
+            Index = GetAbsIndex(Index, wasAbsIndex)
             ' Reads past the end return 0. The setter instead grows the array with ReDim Preserve
             ' to hold the index.
             If UBound(mParam) + 1 < Index Then
@@ -268,15 +268,15 @@ Partial Public Class ATVArray
             Else
                 Param = mParam(Index - 1)
             End If
-            ResetGetAbsIndex(retval)
+            ResetGetAbsIndex(wasAbsIndex)
         End Get
         Set(ByVal Value As Integer)
-            Dim retval As Boolean
+            Dim wasAbsIndex As Boolean
 
-            Index = GetAbsIndex(Index, retval)
+            Index = GetAbsIndex(Index, wasAbsIndex)
             If UBound(mParam) + 1 < Index Then ReDim Preserve mParam(Index - 1)
             mParam(Index - 1) = Value
-            ResetGetAbsIndex(retval)
+            ResetGetAbsIndex(wasAbsIndex)
         End Set
     End Property
     ''' <summary>
@@ -447,26 +447,26 @@ Partial Public Class ATVArray
 
     Public Overridable Property Values3(Optional Index As Short = 1, Optional DataSet As Short = 0, Optional UomString As String = "", Optional Stream As Short = 0) As Object
         Get
-            Dim ret As Boolean
+            Dim wasAbsIndex As Boolean
             Dim ind As Integer
 
-            ind = GetAbsIndex(Index, ret)
+            ind = GetAbsIndex(Index, wasAbsIndex)
 
             ' GetAbsIndex was called above only to raise the absolute flag. The index passed here
             ' is already absolute, so Values must not map it again.
             Values3 = Values(AbsIndex(Index, DataSet, Stream), UomString)
-            ResetGetAbsIndex(ret)
+            ResetGetAbsIndex(wasAbsIndex)
         End Get
         Set(ByVal Value As Object)
             Dim ind As Integer
             Dim Index2 As Integer
-            Dim ret As Boolean
+            Dim wasAbsIndex As Boolean
 
             ind = AbsIndex(Index, DataSet, Stream)
             Dim serv As IATVService = mApp.ATVService
             Dim un As ATVUOMCls
 
-            Index2 = GetAbsIndex(Index, ret)
+            Index2 = GetAbsIndex(Index, wasAbsIndex)
             Inputs(ind) = Value
 
             ' Index 0 has no element, so no source is recorded for it. In the condition below, And
@@ -509,31 +509,31 @@ Partial Public Class ATVArray
 
             End If
 
-            ResetGetAbsIndex(ret)
+            ResetGetAbsIndex(wasAbsIndex)
         End Set
     End Property
 
     Public Overridable Property Values2(Optional ByVal Index As Short = 1, Optional ByVal DataSet As Short = 0, Optional ByVal UomString As String = "") As Object
         Get
-            Dim ret As Boolean
+            Dim wasAbsIndex As Boolean
             Dim ind As Integer
 
-            ind = GetAbsIndex(Index, ret)
+            ind = GetAbsIndex(Index, wasAbsIndex)
 
             ' As in Values3, the flag raised above stops Values from mapping this already absolute
             ' index a second time.
             Values2 = Values(AbsIndex(Index, DataSet, 0), UomString)
 
-            ResetGetAbsIndex(ret)
+            ResetGetAbsIndex(wasAbsIndex)
         End Get
         Set(ByVal Value As Object)
             Dim Index2 As Integer
-            Dim ret As Boolean
+            Dim wasAbsIndex As Boolean
 
             Dim serv As IATVService = mApp.ATVService
             Dim mUnit As ATVUOMCls
 
-            Index2 = GetAbsIndex(Index, ret)
+            Index2 = GetAbsIndex(Index, wasAbsIndex)
 
             Inputs(AbsIndex(Index, DataSet, 0)) = Value
 
@@ -572,7 +572,7 @@ Partial Public Class ATVArray
                 End If
 
             End If
-            ResetGetAbsIndex(ret)
+            ResetGetAbsIndex(wasAbsIndex)
         End Set
     End Property
 
@@ -580,12 +580,12 @@ Partial Public Class ATVArray
     Public Property Values(Optional ByVal Index As Short = 0, Optional ByVal UomString As String = "") As Object Implements IATVArray.Values
 
         Get
-            Dim ret As Boolean
+            Dim wasAbsIndex As Boolean
             Dim un As ATVUOMCls
             Dim u As String
             Dim serv As IATVService = mApp.ATVService
 
-            Index = GetAbsIndex(Index, ret)
+            Index = GetAbsIndex(Index, wasAbsIndex)
 
             ' Only physical quantities with a requested unit and a non-empty stored value are
             ' converted. Everything else is returned in the stored unit mUom.
@@ -597,7 +597,7 @@ Partial Public Class ATVArray
                 If un Is Nothing Then
                     Values = Inputs(Index)
                     ' This early exit must restore the absolute-index flag like the normal path.
-                    ResetGetAbsIndex(ret)
+                    ResetGetAbsIndex(wasAbsIndex)
                     Exit Property
                 Else
                     With un
@@ -621,15 +621,15 @@ Partial Public Class ATVArray
             Else
                 Values = Inputs(Index)
             End If
-            ResetGetAbsIndex(ret)
+            ResetGetAbsIndex(wasAbsIndex)
         End Get
 
         Set(ByVal Value As Object)
-            Dim ret As Boolean
+            Dim wasAbsIndex As Boolean
             Dim serv As IATVService = mApp.ATVService
             Dim mUnit As ATVUOMCls
 
-            Index = GetAbsIndex(Index, ret)
+            Index = GetAbsIndex(Index, wasAbsIndex)
 
             ' Writing past the end grows the array to Index elements instead of failing.
             If Index > mSize Then SetSize(Index, "", False)
@@ -666,7 +666,7 @@ Partial Public Class ATVArray
                     Debug.Assert(mApp.DontRecord Or mApp.DoReplay)
                     mInputsPureSI(Index - 1) = CStr(Value)
                     ' This early exit must restore the absolute-index flag as well.
-                    ResetGetAbsIndex(ret)
+                    ResetGetAbsIndex(wasAbsIndex)
                     Exit Property
                 Else
                     With mUnit
@@ -676,7 +676,7 @@ Partial Public Class ATVArray
 
 
             End If
-            ResetGetAbsIndex(ret)
+            ResetGetAbsIndex(wasAbsIndex)
         End Set
     End Property
 
@@ -704,20 +704,20 @@ Partial Public Class ATVArray
 
     Public Overridable Property szValues3(Optional Index As Short = 1, Optional DataSet As Short = 0, Optional Stream As Short = 0) As String
         Get
-            Dim ret As Boolean
+            Dim wasAbsIndex As Boolean
             Dim ind As Integer
 
-            ind = GetAbsIndex(Index, ret)
+            ind = GetAbsIndex(Index, wasAbsIndex)
 
             szValues3 = szInputs(AbsIndex(Index, DataSet, Stream))
 
-            ResetGetAbsIndex(ret)
+            ResetGetAbsIndex(wasAbsIndex)
         End Get
         Set(ByVal Value As String)
             Dim ind As Integer
-            Dim ret As Boolean
+            Dim wasAbsIndex As Boolean
 
-            ind = GetAbsIndex(Index, ret)
+            ind = GetAbsIndex(Index, wasAbsIndex)
 
             SetField(Value, AbsIndex(Index, DataSet, Stream))
 
@@ -725,7 +725,7 @@ Partial Public Class ATVArray
             If mApp.DoCheck Then mApp.IsDirty = True
 
 
-            ResetGetAbsIndex(ret)
+            ResetGetAbsIndex(wasAbsIndex)
             If Not mControl Is Nothing Then
                 ' The control must be updated on the WPF dispatcher thread. Off that thread the
                 ' update is queued with BeginInvoke and may run after this setter returns.
@@ -741,26 +741,26 @@ Partial Public Class ATVArray
     End Property
     Public Overridable Property szValues2(Optional Index As Short = 1, Optional DataSet As Short = 0) As String Implements IATVArray.szValues2
         Get
-            Dim ret As Boolean
+            Dim wasAbsIndex As Boolean
             Dim ind As Integer
 
-            ind = GetAbsIndex(Index, ret)
+            ind = GetAbsIndex(Index, wasAbsIndex)
 
             szValues2 = szInputs(AbsIndex(Index, DataSet, 0))
 
-            ResetGetAbsIndex(ret)
+            ResetGetAbsIndex(wasAbsIndex)
         End Get
         Set(ByVal Value As String)
             Dim ind As Integer
-            Dim ret As Boolean
+            Dim wasAbsIndex As Boolean
 
-            ind = GetAbsIndex(Index, ret)
+            ind = GetAbsIndex(Index, wasAbsIndex)
 
             SetField(Value, AbsIndex(Index, DataSet, 0))
 
             If mApp.DoCheck Then mApp.IsDirty = True
 
-            ResetGetAbsIndex(ret)
+            ResetGetAbsIndex(wasAbsIndex)
         End Set
     End Property
     ''' <summary>
@@ -771,11 +771,11 @@ Partial Public Class ATVArray
     ''' <remarks></remarks>
     Public Property szValues(Optional ByVal Index As Short = 0) As String Implements IATVArray.szValues
         Get
-            Dim ret As Boolean
+            Dim wasAbsIndex As Boolean
 
-            Index = GetAbsIndex(Index, ret)
+            Index = GetAbsIndex(Index, wasAbsIndex)
             szValues = szInputs(Index)
-            ResetGetAbsIndex(ret)
+            ResetGetAbsIndex(wasAbsIndex)
         End Get
         Set(ByVal Value As String)
             Dim wasAbsIndex As Boolean

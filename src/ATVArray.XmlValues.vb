@@ -453,17 +453,6 @@ Partial Public Class ATVArray
                         tStringValue = Replace(tStringValue, " " & Chr(30), " |") ' Convert back " " & Chr(30) as " |" 
                         tStringValue = Replace(tStringValue, "-" & Chr(16), "--")
                         Select Case mApp.Name
-                            Case "Aple", "Fire", "PlateFin", "Tasc", "Acol", "CoilWound"
-
-                                If Not objATVService.SaveAsNonMultiStream Then
-                                    ' For these applications commas inside a string are written as
-                                    ' "???" so the comma-joined valueslist splits back into the
-                                    ' same elements; LoadValuesSection turns "???" back into
-                                    ' commas.
-                                    tStringValue = Replace(tStringValue, ",", "???")
-                                Else
-                                End If
-
                             Case "Teams"
                                 tIndent = ""
                         End Select
@@ -475,6 +464,9 @@ Partial Public Class ATVArray
                     Select Case mApp.Name
                         Case "Aple", "Fire", "PlateFin", "Tasc", "Acol", "CoilWound"
                             If Not objATVService.SaveAsNonMultiStream Then
+                                ' For these applications commas inside a string are written as "???" so the
+                                ' comma-joined valueslist splits back into the same elements; LoadValuesSection
+                                ' turns "???" back into commas.
                                 tStringValue = Replace(tStringValue, ",", "???")
                             End If
                     End Select

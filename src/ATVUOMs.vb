@@ -14,8 +14,7 @@ Class ATVUOMs
         objNewMember.Coef = Coef
         objNewMember.Count = Count
         If Len(sKey) = 0 Then
-            ' Unnamed sets each get a generated unique
-            ' key.
+            ' Unnamed sets each get a generated unique key.
             mCol.Add(System.Guid.NewGuid().ToString(), objNewMember)
         Else
             mCol.Add(sKey, objNewMember)

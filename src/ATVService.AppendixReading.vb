@@ -96,10 +96,10 @@ Partial Public Class ATVService
 
                     Try
                         ' Dictionary.Item throws for an unknown name, which is how an application
-                        ' not yet loaded is detected. In that case appUomSet keeps the value from
-                        ' an earlier header, or zero.
-                        pApp = CType(mcolApp.Item(CStr(v2)), ATVApp)
+                        ' not yet loaded is detected. The unit set is stored first, so a new
+                        ' application gets the file's unit set too.
                         appUomSet = CType(v5, Short)
+                        pApp = CType(mcolApp.Item(CStr(v2)), ATVApp)
                         bFound = True
                     Catch
                         bFound = False
@@ -386,14 +386,14 @@ Partial Public Class ATVService
 
         MaxSize = iSize(1)
 
-        item = 2
+        item = 1
         If (MaxSize < iSize(0)) Then
             MaxSize = iSize(0)
             item = 0
         End If
 
-        ' The result is 1 only when HtLdCumul has strictly more non-empty entries than HtLdEnth
-        ' and at least as many as HtLdIncr. In every other case it is 3.
+        ' The result is 1 when HtLdCumul has strictly more non-empty entries than HtLdEnth and at
+        ' least as many as HtLdIncr, 3 when HtLdIncr has the most, and 2 otherwise.
         If (MaxSize < iSize(2)) Then
             MaxSize = iSize(2)
             item = 2

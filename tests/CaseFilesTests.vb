@@ -56,6 +56,18 @@ Public Class CaseFilesTests
         Assert.Equal("77", service2.GetAppByName("Tasc").Scalars("TempInHS").szValue)
     End Sub
 
+    ' An appendix naming a program not yet open gives the new case the file's unit set.
+    <Fact>
+    Public Sub AppendixOfAProgramNotYetOpenKeepsTheFilesUnitSet()
+        Dim file As String = Path.Combine(mFolder, "appendix.dat")
+        IO.File.WriteAllLines(file, New String() {"""x""", """BelneLia/EDR"",""[AspenPlus/B-JAC]"","""",0,0,0,0",
+            """[BeginApplication]"",""Hetran"",0,0,2,""key""", """[EndApplication]"","""","""","""",0,0"})
+        Dim service As ATVService = NewService()
+        service.StartUpMode = 3
+        Assert.True(service.LoadApp(file, 1))
+        Assert.Equal(2, service.GetAppByName("Hetran").UomSet)
+    End Sub
+
     ' The XMLApp getter gives the case as XML, and its setter loads that XML into another service.
     <Fact>
     Public Sub XmlAppCarriesTheCaseToAnotherService()

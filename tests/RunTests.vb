@@ -129,11 +129,17 @@ Public Class RunTests
         Dim service As ATVService = NewService()
         Dim app As IATVApp = service.LoadNewApp(name)
         CType(app, ATVApp).EnableRun = True
+        ' A heat-load curve given by enthalpy fills the cumulative curve before the engine runs.
+        app.UomSet = 2
+        app.Scalars("FlRaHS").szValue = "2"
+        app.Arrays("HtLdEnthHS").szValues(1) = "0"
+        app.Arrays("HtLdEnthHS").szValues(2) = "100"
 
         service.RunApp(name)
 
         Assert.Equal(1250, service.GetExecErrorNum())
         Assert.True(IO.File.Exists(service.GetTempPath() & app.RunID & ".BJT"))
+        Assert.Equal(200.0, CDbl(CType(app.Arrays("HtLdCumulHS"), ATVArray).Values2(2, 1, "kW")), 3)
         service.CleanUp()
     End Sub
 

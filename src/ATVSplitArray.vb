@@ -23,10 +23,9 @@ Public Class ATVSplitArray
 
     Public ReadOnly Property MaxSets() As Short
         Get
-            ' VB's / divides in floating point and CShort rounds the quotient to the nearest whole
-            ' number; it does not truncate. For example, SizePerSet 5 gives 32767 / 5 = 6553.4, so
-            ' MaxSets is 6553. A SizePerSet of 0 makes the quotient infinite and CShort throws.
-            MaxSets = CShort(32767 / SizePerSet)
+            ' VB's \ divides whole numbers and drops the remainder, so MaxSets * SizePerSet never
+            ' passes 32767. For example, SizePerSet 5 gives 6553 and SizePerSet 2 gives 16383.
+            MaxSets = CShort(32767 \ SizePerSet)
         End Get
     End Property
 

@@ -54,6 +54,10 @@ Public Class AllProgramsTests
         points.szValues2(3, beyond) = "75"
         Assert.Equal("75", points.szValues2(3, beyond))
         Assert.Equal("75", points.ContdArray.szValues2(3, 1))
+        ' With 4 points a set, its own sets still end within a Short.
+        points.SizePerSet = 4
+        points.szValues2(1, 1) = "20"
+        Assert.Equal("20", points.GetField(1))
         service.CleanUp()
     End Sub
 

@@ -529,6 +529,14 @@ Module modHTFSLoadFile
                                         Dim thermoPackageVal As String = elemThermoPackage.ToString()
                                         'add information into the HYPO
                                         thermoPackageVal = Replace(thermoPackageVal, "<VaporModel", CaseModel & "<VaporModel")
+                                        ' The package goes to this stream's object, keyed as in the
+                                        ' branch above, which is made if it is missing.
+                                        Dim sObjectKey As String = If(iDBCase = 1, sCOMThermoInfoHS, If(iDBCase = 2, sCOMThermoInfoCS, sCOMThermoCookieCollectionKey & Format(iDBCase)))
+                                        dbObject = myApp.Objects(sObjectKey)
+                                        If dbObject Is Nothing Then
+                                            myApp.Objects.Add(myApp, New ATVInfoContainer, sObjectKey, "ATVThermoInfo.ATVInfoContainer", False, 0)
+                                            dbObject = myApp.Objects(sObjectKey)
+                                        End If
                                         If Not dbObject Is Nothing Then
                                             dbObject.LoadFromXMLString("<object>" & thermoPackageVal & "</object>")
                                         End If

@@ -71,6 +71,13 @@ Public Class HtfsImportTests
         Assert.Equal("2000", amounts.szValues2(1, 0))
         Dim thermo As Object = app.Objects("COMThermoInfoHS")
         Assert.Contains("<StreamDataSource value=""Hot mix"" />", thermo.SaveToXMLString())
+
+        ' A source with its own thermo package loads that package, with its case's model, into
+        ' the stream's object.
+        xml...<ThermoDataSource>.First().Add(<COMThermoPackage><VaporModel name="PR"/></COMThermoPackage>)
+        xml.<ThermalData>.First().Add(<MainRoot CASES="1"><Case0 NAME="Hot mix"><Model kind="Peng"/></Case0></MainRoot>)
+        app = Load("package.TAI", New String() {xml.ToString()})
+        Assert.Matches("<Model kind=""Peng"" />\s*<VaporModel name=""PR"" />", CObj(app.Objects("COMThermoInfoHS")).SaveToXMLString())
     End Sub
 
     ' A component number above 40 in a train's 402 record is passed over like one in a 302 record:

@@ -69,7 +69,7 @@ Partial Public Class ATVArray
             Dim wasAbsIndex As Boolean
             Index = GetAbsIndex(Index, wasAbsIndex)
 
-            Me.InputsPureSI(CShort(AbsIndex(Index, DataSet))) = Value
+            Me.ValuesPureSI(CShort(AbsIndex(Index, DataSet))) = Value
             ResetGetAbsIndex(wasAbsIndex)
         End Set
     End Property
@@ -166,7 +166,10 @@ Partial Public Class ATVArray
                 Return
             End If
             Index = CShort(GetAbsIndex(Index, wasAbsIndex))
-            If Index = 0 Then Return
+            If Index = 0 Then
+                ResetGetAbsIndex(wasAbsIndex)
+                Return
+            End If
 
             If Index > mSize Then
                 SetSize(Index, "", False)
@@ -672,7 +675,10 @@ Partial Public Class ATVArray
             Dim wasAbsIndex As Boolean
             iElement = CShort(GetAbsIndex(iElement, wasAbsIndex))
             ' An unchanged flag skips recolouring and status checks.
-            If m_WarningElement(iElement - 1) = Value Then Return
+            If m_WarningElement(iElement - 1) = Value Then
+                ResetGetAbsIndex(wasAbsIndex)
+                Return
+            End If
             m_WarningElement(iElement - 1) = Value
 
             If Not mApp Is Nothing Then

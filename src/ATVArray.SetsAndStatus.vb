@@ -776,7 +776,7 @@ Partial Public Class ATVArray
             Dim wasAbsIndex As Boolean
             ' Each GetAbsIndex call is paired with a ResetGetAbsIndex to restore the flag.
             Dim inx As Integer = GetAbsIndex(Index, wasAbsIndex)
-            InputsPureSI(AbsIndex(Index, DataSet, Stream)) = Value
+            ValuesPureSI(AbsIndex(Index, DataSet, Stream)) = Value
             ResetGetAbsIndex(wasAbsIndex)
         End Set
 

@@ -19,6 +19,19 @@ Public Class ScalarsTests
         Dim text As String = temperature.Text(1)
         temperature.szValues(1) = "42"
         Assert.Equal({"", "42"}, {CType(temperature, ATVArray).szValues3(1, 1, 1), CType(temperature, ATVArray).szValues3(1, 1, 2)})
+        ' Neither an unchanged warning flag nor the source of element 0 leaves the alias's stream.
+        Dim aliased As ATVArray = CType(temperature, ATVArray)
+        aliased.WarningElement(1) = False
+        aliased.szValues(2) = "43"
+        Dim first As ATVArray = CType(acol.Arrays("TempTS"), ATVArray)
+        first.Source(0) = ATVDataSource.atvUserDefined
+        first.CurrentStream = 2
+        first.szValues(3) = "44"
+        Assert.Equal({"", "43", "", "44"}, {aliased.szValues3(2, 1, 1), aliased.szValues3(2, 1, 2), aliased.szValues3(3, 1, 1), aliased.szValues3(3, 1, 2)})
+        ' A value given in SI shows in the array's unit.
+        Dim plain As ATVArray = CType(acol.Arrays("Temperature"), ATVArray)
+        plain.Values2PureSI(4, 1) = 373.15
+        Assert.Equal(100.0, CDbl(plain.Values2(4, 1, "C")), 6)
         ' A value set in a unit keeps its SI copy at full precision.
         Dim tempIn As IATVScalar = acol.Scalars("TempInTS")
         tempIn.Uom = "F"

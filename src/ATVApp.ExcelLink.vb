@@ -287,7 +287,7 @@ Partial Public Class ATVApp
                 Select Case Mid(xlType.Type, 4, 1)
                     ' These cells have no variable link, so removing the cell entry and the
                     ' comment is enough.
-                    Case "D", "L", "C"
+                    Case "D", "H", "L", "C"
                         xlComment.Delete()
                     Case Else
                         xlTypeCode = GetCellType(xlType, objVar)

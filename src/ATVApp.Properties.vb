@@ -351,8 +351,8 @@ Partial Public Class ATVApp
                 excelDropCount = excelDropCount - 10000
 
                 Select Case mService.VarDragDropType
-                    ' Type 3 links the dropped cell itself and then continues the loop from 1
-                    ' rather than 0.
+                    ' Type 3 links the dropped cell itself, which counts as the first cell, and
+                    ' the loop goes on from the next cell.
                     Case 3
                         Call AddThisCell(xlRange.Offset(0, 0), scalar)
                         If range_name = "V" Then
@@ -360,7 +360,8 @@ Partial Public Class ATVApp
                         Else
                             newRange = xlRange.Offset(0, 1)
                         End If
-                        tStart = 1
+                        tStart = 0
+                        excelDropCount = excelDropCount - 1
                     Case 0, 1, 2
                         newRange = xlRange.Offset(0, 0)
                         tStart = 0
@@ -407,25 +408,28 @@ Partial Public Class ATVApp
         If (IsJALDEVIKVar(textCell, eVartype)) Then
 
             ' This flag stays False while the comment is rewritten and the cell is added. It is
-            ' set back to True only after AddCell returns.
+            ' set back to True when AddCell returns or any step throws.
             mEnableExcelChange = False
+            Try
 
-            'remove unit list info in comment, if exists
-            commentCell = cell.comment
-            If commentCell IsNot Nothing Then
-                Dim comment As String = commentCell.Text
-                If Not String.IsNullOrEmpty(comment) And UnitCommentReg.IsMatch(comment) Then
-                    ClearUnitListCell(cell, comment)
+                'remove unit list info in comment, if exists
+                commentCell = cell.comment
+                If commentCell IsNot Nothing Then
+                    Dim comment As String = commentCell.Text
+                    If Not String.IsNullOrEmpty(comment) And UnitCommentReg.IsMatch(comment) Then
+                        ClearUnitListCell(cell, comment)
+                    End If
+
+                    ' Any old comment is deleted before the cell text is written as the new comment.
+                    commentCell.Delete()
                 End If
 
-                ' Any old comment is deleted before the cell text is written as the new comment.
-                commentCell.Delete()
-            End If
+                cell.AddComment(textCell)
 
-            cell.AddComment(textCell)
-
-            AddCell(cell, scalar)
-            mEnableExcelChange = True
+                AddCell(cell, scalar)
+            Finally
+                mEnableExcelChange = True
+            End Try
         End If
     End Sub
 

@@ -80,6 +80,13 @@ Public Class ExcelLinkTests
         sheet.Range("B4").Value = "0.5"
         app.ExcelSheetChange(sheet.Range("B4"))
         Assert.Equal("0.5", composition.szValues(3))
+
+        ' A variable-and-multiply drop of type 3 counts the dropped cell as the first of its cells.
+        service.VarDragDropType = 3
+        service.ExcelDropCount = 10002
+        Drop("D2", String.Join(vbCrLf, {"JALDEVIKVariable.IAVV.CompositionHS@1", "JALDEVIKVariable.IAVV.CompositionHS@2", "JALDEVIKVariable.IAVV.CompositionHS@3"}))
+        Assert.Equal("JALDEVIKVariable.IAVV.CompositionHS@2", sheet.Range("D3").Comment.Text)
+        Assert.Null(sheet.Range("D4").Comment)
     End Sub
 
     <Fact>
@@ -107,6 +114,11 @@ Public Class ExcelLinkTests
         app.ConvertCellToLabel(sheet.Range("B3"))
         Assert.Equal("JALDEVIKVariable.XXXL.'Inlet'+' side'", sheet.Range("B3").Comment.Text)
         Assert.Equal("Inlet side", sheet.Range("B3").Text)
+
+        ' A drawing cell links no variable, and its link goes too.
+        sheet.Range("B5").AddComment("JALDEVIKVariable.XXXH.1")
+        app.DeleteField(sheet.Range("B5"))
+        Assert.Null(sheet.Range("B5").Comment)
     End Sub
 
     <Fact>

@@ -37,10 +37,10 @@ Public Class clsPrintNodes
         obj.Enabled = True
         obj.fScale = fScale
 
-        ' Keyless entries share the "" key. Unlike clsExcelCells, a repeated key here throws
-        ' ArgumentException instead of replacing.
+        ' Each keyless entry gets a key of its own, so it is reached only by enumeration. Unlike
+        ' clsExcelCells, a repeated key here throws ArgumentException instead of replacing.
         If Len(sKey) = 0 Then
-            mCol.Add("", obj)
+            mCol.Add(Guid.NewGuid().ToString(), obj)
         Else
             mCol.Add(sKey, obj)
         End If

@@ -19,6 +19,11 @@ Public Class PrintNodesTests
         Assert.True(nodes.Item("frmTeaInput.ctlInput").Visible)
         Assert.False(nodes.Item("frmTeaOutWarnings.ctlWarnings").Visible)
         Assert.Equal(0.75F, nodes.Item("frmTeaOutWarnings.ctlWarnings").fScale)
+        ' Nodes the host adds without a key are all kept.
+        For i As Integer = 1 To 2
+            nodes.Add("Results", 2, i, "Extra", False, "frmExtra", "ctlExtra", 1.0F, 0, 0)
+        Next
+        Assert.Equal(4, nodes.Count)
 
         ' One container by its key; a whole form, which the browsers follow; enabling waits for
         ' results.

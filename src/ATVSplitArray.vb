@@ -399,11 +399,15 @@ Public Class ATVSplitArray
     End Function
 
     Public Overrides Function GetValueByComment(nType As Integer, elem As Integer, elemStart As Integer, elemEnd As Integer) As System.Collections.Generic.List(Of String)
-        ' If any of the three indexes passes MaxIndex, all three are remapped. Those at or below
-        ' MaxIndex clamp to 1, so a range that crosses the boundary is read from index 1 of the
-        ' continuation array only.
-        If Math.Max(Math.Max(elem, elemEnd), elemStart) > MaxIndex Then
-            GetValueByComment = ContdArray.GetValueByComment(nType, GetIndexInContdArray(elem), GetIndexInContdArray(elemStart), GetIndexInContdArray(elemEnd))
+        ' A range (elem 0) that crosses MaxIndex reads its local part here and the rest from index
+        ' 1 of the continuation array. A part of one element is read as a single element, since
+        ' the base reads a range only when its end passes its start. Otherwise, if any of the
+        ' three indexes passes MaxIndex, the indexes are remapped and a range keeps elem 0.
+        If elem = 0 And elemStart > 0 And elemStart <= MaxIndex And elemEnd > MaxIndex Then
+            GetValueByComment = MyBase.GetValueByComment(nType, If(elemStart = MaxIndex, elemStart, 0), elemStart, MaxIndex)
+            GetValueByComment.AddRange(ContdArray.GetValueByComment(nType, If(elemEnd = MaxIndex + 1, 1, 0), 1, GetIndexInContdArray(elemEnd)))
+        ElseIf Math.Max(Math.Max(elem, elemEnd), elemStart) > MaxIndex Then
+            GetValueByComment = ContdArray.GetValueByComment(nType, If(elem = 0, 0, GetIndexInContdArray(elem)), GetIndexInContdArray(elemStart), GetIndexInContdArray(elemEnd))
         Else
             GetValueByComment = MyBase.GetValueByComment(nType, elem, elemStart, elemEnd)
         End If

@@ -58,6 +58,15 @@ Public Class AllProgramsTests
         points.SizePerSet = 4
         points.szValues2(1, 1) = "20"
         Assert.Equal("20", points.GetField(1))
+        ' A range across its last own index reads its own part too, then the continuation array.
+        points.Sets = points.MaxSets
+        points.szValues2(3, points.MaxSets) = "21"
+        points.szValues2(4, points.MaxSets) = "22"
+        beyond = CShort(points.MaxSets + 1)
+        points.szValues2(1, beyond) = "23"
+        points.szValues2(2, beyond) = "24"
+        Assert.Equal({"21", "22", "23", "24"}, points.GetValueByComment(&H15, 0, points.MaxIndex - 1, points.MaxIndex + 2))
+        Assert.Equal({"23", "24"}, points.GetValueByComment(&H15, 0, points.MaxIndex + 1, points.MaxIndex + 2))
         service.CleanUp()
     End Sub
 
